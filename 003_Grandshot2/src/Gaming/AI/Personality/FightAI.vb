@@ -1,0 +1,188 @@
+Imports System.Linq
+Imports Grandshot2.Math
+Imports Grandshot2.Math.Geo
+Imports Grandshot2.Gaming
+Imports Grandshot2.Gaming.Weapons
+Imports MathFramework
+
+Namespace Gaming.AI.Personality
+''' <summary>
+''' Fighter that sorts incoming fire, dodges bullets, picks a weapon and goes for ammunition. It
+''' starts in Patrol and moves to Search once it learns of an enemy.
+''' </summary>
+Public Class FightAI
+    Inherits AIHelper
+    Public Sub New()
+        State = AIState.Patrol
+    End Sub
+    Private State As AIState
+    Private PatrolPos As Vector2
+    Private TimeToChangePatrol As Single
+    Private LastEnem As Person
+    Private TimeToRelax As Single
+    Const CTimeToRelax As Single = 15.0F
+    Private NeedAmmo As Boolean
+    Private OnCoverPoint As Boolean
+    Public Shadows Sub Init(ByVal EnemPos As Vector2)
+        MyBase.Init(EnemPos)
+    End Sub
+    Private Sub ProcessShotQueue(ByVal Enem As Person, ByVal Team As IEnumerable(Of Person))
+        If Not IsNothing(Enem) Then
+            ' The count is read before the loop drains the queue, because K is divided by it
+            ' afterwards.
+            Dim c As Integer = Me.ShotQueue.Count
+            If c > 0 Then
+                Dim shot As Bullet
+                Dim K As Vector2
+                If OnCoverPoint Then CoverQuery.SupressCoverPoint(Me.Parent.Pos, Me.GetLastKnown(Enem))
+                Do While ShotQueue.Count <> 0
+                    shot = ShotQueue.Dequeue
+                    If Not Me.Parent.IsFriend(shot.Team) Then
+                        ' Max keeps a longer relax timer instead of cutting it back to 15.
+                        TimeToRelax = Max(TimeToRelax, CTimeToRelax)
+                        K += shot.PositionHint
+                    End If
+                Loop
+                ' Averages the hints. For example, hints (100,0) and (300,0) with c = 2 give
+                ' (200,0).
+                K /= c
+                K = ClampToWorld(K)
+                SetLaskKnown(Enem, K)
+                ' Only Patrol is raised to Search, and every other state is left as it is.
+                If State = AIState.Patrol Then State = AIState.Search
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Adds the mean dodge vector over bullets outside this ragdoll's collision group. With no such
+    ''' bullets, Velocity does not change.
+    ''' </summary>
+    Private Sub TakeEvasive(ByVal Enem As Person)
+        Dim Count As Integer
+        Dim t As Vector2
+        For Each b As Bullet In Me.Enviroment.Guns.Bullets
+            If b.RagdollColGroup <> Parent.Ragdoll.Parts.CollisionGroup Then
+                t += Me.GetEvasiveVector(b, Enem, Me.TimeToRelax)
+                Count = Count + 1
+            End If
+        Next
+        Dim r As Vector2 = t
+        If Count > 0 Then Me.Velocity += t / Count
+    End Sub
+
+    ''' <summary>
+    ''' Picks the weapon with the lowest score. Weapons must not be empty, because a(0) is read
+    ''' first.
+    ''' </summary>
+    Private Sub ChoseGun(ByVal Enem As Person, ByVal Team As IEnumerable(Of Person))
+        Dim a As List(Of Weapon) = Parent.Weapons
+        Dim w As Weapon = a(0)
+        Dim enembox As Box = Enem.AABB
+        Dim mul As Single = 1I
+        If Not IsNothing(Enem.Car) Then mul = 10I
+        Dim val As Single
+        Dim Bestres As Single
+        Dim bestIndex As Integer
+        NeedAmmo = False
+        For i As Integer = 0 To a.Count - 1
+            If a(i).Bullet.BulletType = BulletType.Freezer Then
+                val = (1I - Enem.Freezer.Value)
+            Else
+                ' Life left per unit of damage, floored at 0.001. For example, TotalLive 100 and a
+                ' multiplier product of 0.5 give 200, or 2000 when the enemy is in a car.
+                val = Enem.Live.TotalLive / (Max(Enem.Live.LiveDammageMul * LiveManager.GlobalLiveDamageMul, 10I ^ -3I)) * mul
+            End If
+            Dim res = a(i).EvaluateWeapon(Parent.GunOrigin, Vector2.Normalize(enembox.Center - Parent.GunOrigin), enembox, val, Parent.ClickerTime)
+            ' An already frozen enemy pushes the freezer below every other choice. If the freezer
+            ' is also empty, the next line scores it 1e10 instead.
+            If Enem.Freezer.IsFreezed And (a(i).Bullet.BulletType = BulletType.Freezer) Then res = 1.0E+20F
+            If a(i).TotalBullets <= 0 Then res = 1.0E+10F
+            If a(i).TotalBullets <= a(i).BulletsPerCharge * 1.0F Then NeedAmmo = True
+            ' i = 0 seeds Bestres, which starts at zero and would otherwise never be beaten.
+            If i = 0 Or (res < Bestres) Then
+                Bestres = res
+                w = a(i)
+                bestIndex = i
+            End If
+        Next
+        Dim Am = Me.GetClosest(Parent.Game.Ammo.Ammo)
+        Dim WAM = Me.GetClosest(From Ammo As Ammo In Parent.Game.Ammo.Ammo Where Ammo.Weapon <> Weapon.WeaponID.None)
+        ' With no pickup on the map, NeedAmmo is cleared even when a weapon is low.
+        If IsNothing(Am) Then
+            NeedAmmo = False
+        Else
+            Dim f = Am.Position - Parent.Pos
+            If f.Length < 200I Then NeedAmmo = True
+        End If
+        Dim Dist As Single = 800I
+        ' Weapon pickups are wanted within 800 units, but only within 200 once three or more
+        ' weapons are carried.
+        If Parent.Weapons.Count >= 3 Then Dist = 200I
+        If Not IsNothing(WAM) Then
+            Dim r = WAM.Position - Parent.Pos
+            If r.Length < Dist Then NeedAmmo = True
+        End If
+        Parent.SetWeapon(w, bestIndex)
+    End Sub
+    ''' <summary>
+    ''' Among weapons with TimePerBullet above 10, takes the lowest TimeToAuto. If none qualifies,
+    ''' it keeps index 0.
+    ''' </summary>
+    Private Sub ChoseUnchargedGun()
+        Dim a As List(Of Weapon) = Parent.Weapons
+        Dim w As Weapon = a(0)
+        Dim r As Single = 100000I
+        Dim ind As Integer
+        For i As Integer = 0 To a.Count - 1
+            Dim ta = a(i)
+            If ta.TimePerBullet > 10.0F Then
+                If ta.TimeToAuto < r Then
+                    w = ta
+                    ind = i
+                    r = ta.TimeToAuto
+                End If
+            End If
+        Next
+        Parent.SetWeapon(w, ind)
+    End Sub
+    Private Sub TeamDistance(ByVal P As Person, ByVal Team As IEnumerable(Of Person))
+        If Not IsNothing(P) Then
+            Dim scape = Parent.Pos - P.Pos
+            ' Within 150 units of P, pushes away by a unit vector.
+            If scape.Length < 150I Then Velocity += Vector2.Normalize(scape)
+            If scape.Length > 400I Then
+                ' Only the teammate nearest P moves back to P, so just one member regroups.
+                Dim UsedPerson = GetClosest((From Person In Team Where Person.Index <> P.Index), P.Pos)
+                If UsedPerson.Index = Parent.Index Then Me.GetTo(P.Pos, 0.0F)
+            End If
+        End If
+    End Sub
+    Private NearestAmmo As Ammo
+    Private Sub GetSomeAmmo()
+        ' Weapon pickups come first, and any pickup is the fallback.
+        NearestAmmo = GetClosest(From Ammo In Parent.Game.Ammo.Ammo Where Ammo.Weapon <> Weapon.WeaponID.None)
+        If IsNothing(NearestAmmo) Then NearestAmmo = GetClosest(From Ammo In Parent.Game.Ammo.Ammo)
+        If Not IsNothing(NearestAmmo) Then Me.GetTo(NearestAmmo.Position, 0.0F)
+    End Sub
+    Private Function IsRocketDangerous(ByVal Team As IEnumerable(Of Person), ByVal ExplosionPos As Vector2) As Boolean
+        For Each Person As Person In Team
+            Dim scape = Person.Pos - ExplosionPos
+            ' True when any team member is within 300 units of the explosion.
+            If scape.Length < 300I Then Return True
+        Next
+        Return False
+    End Function
+    Public Overrides Sub JustInformedEnemPos(ByVal Person As Person, ByVal Position As Vector2)
+        LastPersonKnownPositions(Person.Index) = Position
+        ' Zero marks the enemy as just seen.
+        LastTimeInvisibleInfo(Person.Index) = 0I
+        If State = AIState.Patrol Then State = AIState.Search
+    End Sub
+    Public Overrides Sub Reset()
+        MyBase.Reset()
+        TimeToRelax = 0I
+        ShotQueue.Clear()
+    End Sub
+End Class
+End Namespace

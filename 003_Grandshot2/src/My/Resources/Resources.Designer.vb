@@ -1,0 +1,105 @@
+Option Strict On
+Option Explicit On
+
+
+Namespace My.Resources
+    
+    '''<summary>
+    '''  A strongly-typed resource class, for looking up localized strings, etc.
+    '''</summary>
+    <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module Resources
+
+        Private resourceMan As Global.System.Resources.ResourceManager
+
+        Private resourceCulture As Global.System.Globalization.CultureInfo
+
+        '''<summary>
+        '''  Returns the cached ResourceManager instance used by this class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("Grandshot2.Resources", GetType(Resources).Assembly)
+                    resourceMan = temp
+                End If
+                Return resourceMan
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Overrides the current thread's CurrentUICulture property for all
+        '''  resource lookups using this strongly typed resource class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
+        Friend Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set(ByVal value As Global.System.Globalization.CultureInfo)
+                resourceCulture = value
+            End Set
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized string similar to [Size]
+        '''800*600
+        '''[DS-Controls]
+        '''Btn=Esc
+        '''[MP-Controls]
+        '''Jump=Space
+        '''Btn=Esc
+        '''[SP-Controls]
+        '''Jump=Space
+        '''ChangeMode=x
+        '''Fire=Left
+        '''Btn=Esc
+        '''[SP-Configuration]
+        '''Velocity=1
+        '''Sound=16
+        '''LevelMusic=33
+        '''Music=8
+        '''Characters=Default
+        '''[Host]
+        '''Name=Grandshot
+        '''Map=Default
+        '''Time=10
+        '''FullScreen=False
+        '''[FastJoin]
+        '''Port=5003
+        '''[FastHost]
+        '''Port=5003
+        '''Name=Grandshot
+        '''Map=Perila
+        '''Time=[rest of string was truncated]&quot;;.
+        '''</summary>
+        Friend ReadOnly Property MainMenu() As String
+            Get
+                Return ResourceManager.GetString("MainMenu", resourceCulture)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized string similar to [MP-Pause]
+        '''Resume=Reanudar
+        '''SaveConfirm=Save Confirm.
+        '''Yes=Si
+        '''No=No
+        '''Apply=Aplicar
+        '''[SP-Pause]
+        '''Resume=Reanudar
+        '''SaveConfirm=Save Confirm.
+        '''Yes=Si
+        '''No=No
+        '''Apply=Aplicar.
+        '''</summary>
+        Friend ReadOnly Property PauseMenu() As String
+            Get
+                Return ResourceManager.GetString("PauseMenu", resourceCulture)
+            End Get
+        End Property
+    End Module
+End Namespace

@@ -1,0 +1,9 @@
+Public Class SoundWrapper
+    ''' <summary>
+    ''' Always returns Nothing; callers must cope with having no sound creator.
+    ''' </summary>
+    Public Shared Function GetSoundCreator() As Object
+        Dim c As Object
+        Return c
+    End Function
+End Class

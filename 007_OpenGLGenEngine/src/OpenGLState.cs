@@ -1,0 +1,8 @@
+using OpenTK.Graphics.OpenGL;
+using GenGraphicEngine;
+
+using MathFramework;
+
+namespace OpenGLGenEngine
+{
+}
