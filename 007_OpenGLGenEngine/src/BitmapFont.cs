@@ -72,7 +72,7 @@ namespace OpenGLGenEngine
             // lastChar-1 keep empty rectangles.
             this.TextCoords = new Rectangle[255];
 
-            Bitmap Result = new Bitmap(Size, Size, PixelFormat.Format32bppPArgb);
+            Bitmap Result = new Bitmap(Size, Size, System.Drawing.Imaging.PixelFormat.Format32bppPArgb);
             Graphics G = Graphics.FromImage(Result);
             G.SmoothingMode = SmoothingMode.AntiAlias;
             G.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias;
