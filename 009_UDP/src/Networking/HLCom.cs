@@ -84,6 +84,7 @@ namespace UDP.Networking
                     case DataCommand.NameRequest:
                         var Name = Data.ReadString();
                         var Available = this.Names.IsNameAvailable(Name);
+                        if (Available) this.Names.SetClientName(new Client(Sender), Name);
                         var Resp = new DataChunk(DataCommand.NameRequest);
                         Resp.Write(Available);
                         Resp.Write(Name);

@@ -1,0 +1,70 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading;
+using UDP.Networking;
+using Xunit;
+
+public class HLComTests
+{
+    class Recorder
+    {
+        public readonly List<string> Lines = new List<string>();
+        public readonly HLCom Com = new HLCom();
+
+        public Recorder()
+        {
+            var events = new TextHLEvents();
+            events.delPrintText = Text => { lock (Lines) Lines.Add(Text); };
+            Com.EventDriver = events;
+        }
+
+        public void WaitFor(string line)
+        {
+            for (int i = 0; i < 100; i++)
+            {
+                lock (Lines) if (Lines.Contains(line)) return;
+                Thread.Sleep(50);
+            }
+            lock (Lines) Assert.Contains(line, Lines);
+        }
+    }
+
+    [Fact]
+    public void ClientLogsInTakesAFreeNameAndChatsBothWays()
+    {
+        var server = new Recorder();
+        var client = new Recorder();
+        var other = new Recorder();
+        server.Com.InitServer("Host");
+        try
+        {
+            client.Com.InitClient("127.0.0.1");
+            client.WaitFor("     Host");
+            client.WaitFor("State: Connected");
+
+            client.Com.SetName("Ann");
+            client.WaitFor("Ann is OK");
+            Assert.Equal("Ann", client.Com.MyName);
+
+            other.Com.InitClient("127.0.0.1");
+            other.WaitFor("     Host");
+            other.Com.SetName("ann");
+            other.WaitFor("ann isn't available");
+            other.Com.SetName("host");
+            other.WaitFor("host isn't available");
+
+            client.Com.SendChat("hello");
+            server.WaitFor("Ann - hello");
+
+            server.Com.SendChat("welcome");
+            client.WaitFor("Host - welcome");
+        }
+        finally
+        {
+            other.Com.Disconect();
+            client.Com.Disconect();
+            server.Com.Disconect();
+        }
+    }
+}
