@@ -17,7 +17,7 @@ Namespace UI.Controls
                 Select Case MouseState
                     Case ControlState.MouseDown
                         VColor = Drawer.Black
-                    Case ControlState.Hover
+                    Case ControlState.MouseOver
                         VColor = Drawer.White
 
                 End Select
