@@ -134,27 +134,27 @@ namespace GXSound {
 
 
             this.BaseFolder = BaseFolder;
-            AddSound(SoundType.MACHINE_GUN, "\\Weapons\\Machine gun.xwma");
-            AddSound(SoundType.PISTOL, "\\Weapons\\Pistol.xwma");
-            AddSound(SoundType.RIFLE, "\\Weapons\\Rifle.xwma");
-            AddSound(SoundType.SHOTGUN, "\\Weapons\\Shotgun.xwma", 4, 0.5f, 1f, 1f);
-            AddSound(SoundType.EXPLOSION, "\\Explosions\\Explosion.xwma", 4, 0.5f, 1f, 2f);
-            AddSound(SoundType.ROCKETLAUNCHER, "\\Weapons\\Rocket launcher.xwma");
-            AddSound(SoundType.ICEBREAK, "\\Ice\\Break.xwma", 4, 0.5f, 1f, 0.5f);
-            AddSound(SoundType.ICECRACK, "\\Ice\\Crack.xwma", 4, 0.5f, 1f, 0.5f);
-            AddSound(SoundType.ROCKET, "\\Weapons\\Rocket.xwma", 4, 0.3f, 0.7f, 1f);
-            AddSound(SoundType.FLAMEINIT, "\\Weapons\\Flame init.xwma", 4, 0.3f, 0.7f, 1f);
-            AddSound(SoundType.FLAMEMID, "\\Weapons\\Flame mid.xwma", 4, 0.3f, 0.7f, 1f);
-            AddSound(SoundType.FLAMEEND, "\\Weapons\\Flame end.xwma", 4, 0.3f, 0.7f, 1f);
+            AddSound(SoundType.Machinegun, "\\Weapons\\Machine gun.xwma");
+            AddSound(SoundType.Pistol, "\\Weapons\\Pistol.xwma");
+            AddSound(SoundType.Rifle, "\\Weapons\\Rifle.xwma");
+            AddSound(SoundType.Shotgun, "\\Weapons\\Shotgun.xwma", 4, 0.5f, 1f, 1f);
+            AddSound(SoundType.Explosion, "\\Explosions\\Explosion.xwma", 4, 0.5f, 1f, 2f);
+            AddSound(SoundType.RocketLauncher, "\\Weapons\\Rocket launcher.xwma");
+            AddSound(SoundType.IceBreak, "\\Ice\\Break.xwma", 4, 0.5f, 1f, 0.5f);
+            AddSound(SoundType.IceCrack, "\\Ice\\Crack.xwma", 4, 0.5f, 1f, 0.5f);
+            AddSound(SoundType.Rocket, "\\Weapons\\Rocket.xwma", 4, 0.3f, 0.7f, 1f);
+            AddSound(SoundType.FlameInit, "\\Weapons\\Flame init.xwma", 4, 0.3f, 0.7f, 1f);
+            AddSound(SoundType.FlameMid, "\\Weapons\\Flame mid.xwma", 4, 0.3f, 0.7f, 1f);
+            AddSound(SoundType.FlameEnd, "\\Weapons\\Flame end.xwma", 4, 0.3f, 0.7f, 1f);
             // The {0} in the file format is filled per variation, giving 6 shell and 5 impact
             // variations.
-            AddMultiSound(SoundType.SHELL, "\\Shell\\S{0}.xwma", 6, 4, 1f, 1f, 0.4f);
+            AddMultiSound(SoundType.Shell, "\\Shell\\S{0}.xwma", 6, 4, 1f, 1f, 0.4f);
 
             // Menu beeps use a pool of one, so a new beep always stops the previous one.
-            AddSound(SoundType.SMALL_SELECT, "\\Beeps\\Beep.xwma", 1, 1, 1, 0.15f);
-            AddSound(SoundType.BIG_SELECT, "\\Beeps\\Enter.xwma", 4, 0.3f, 0.7f, 0.2f);
+            AddSound(SoundType.Beep, "\\Beeps\\Beep.xwma", 1, 1, 1, 0.15f);
+            AddSound(SoundType.BeepEnter, "\\Beeps\\Enter.xwma", 4, 0.3f, 0.7f, 0.2f);
 
-            AddMultiSound(SoundType.IMPACT, "\\Bullet\\B{0}.xwma", 5, 4, 1, 1, 0.3f);
+            AddMultiSound(SoundType.BulletHit, "\\Bullet\\B{0}.xwma", 5, 4, 1, 1, 0.3f);
         }
 
         /// <summary>
@@ -170,8 +170,8 @@ namespace GXSound {
 
                 // Menu sounds keep their pitch; all other sounds vary from one play to the next.
                 switch (SoundType) {
-                    case SoundType.SMALL_SELECT:
-                    case SoundType.BIG_SELECT:
+                    case SoundType.Beep:
+                    case SoundType.BeepEnter:
                         break;
                     default:
 
