@@ -148,7 +148,7 @@ Public Class GameImplementer
 
     'Main frame per frame
     Sub Update(ByVal TimeStep As Single)
-        Game.Update(TimeStep)
+        Game.Update()
     End Sub
     Sub Update()
         Game.Update()
@@ -160,7 +160,7 @@ Public Class GameImplementer
 
         ' The camera transform is applied only while a match is running or paused. Other states
         ' draw without it.
-        If Game.State = GameState.Gaming Or Game.State = GameState.Paused Then
+        If Game.State = GameState.Playing Or Game.State = GameState.Paused Then
             Drawer.ApplyTransforms(Game.Game.Cam.LastTransform)
         End If
 

@@ -41,7 +41,7 @@ Public Class GraphicManager
 
             ' The back buffer is scaled by BitScale. At 0.5, an 800x600 control gives a 400x300
             ' buffer, stretched back with nearest-neighbour in Draw.
-            Buffer = New Bitmap(CInt(GraphObj.Width * BitScale), CInt(GraphObj.Height * BitScale), PixelFormat.Format32bppPArgb)
+            Buffer = New Bitmap(CInt(GraphObj.Width * BitScale), CInt(GraphObj.Height * BitScale), Imaging.PixelFormat.Format32bppPArgb)
 
             G = Graphics.FromImage(Buffer)
 
