@@ -20,11 +20,11 @@ namespace GSGraphics {
 
         private FontInfo GetFont(TextType TextType) {
             switch (TextType) {
-                case TextType.Small:
+                case TextType.SmallText:
                     return this.SmallTextFont;
                 case TextType.MenuItem:
                     return this.MenuItemFont;
-                case TextType.Title:
+                case TextType.GameTitle:
                     return this.TitleFont;
             }
             // Only reached for a TextType value with no case above.
@@ -168,7 +168,7 @@ namespace GSGraphics {
 
         public override void StopDrawingFire() {
             base.StopDrawingFire();
-            this.G.GraphicsState = new GraphicsState(BlendingMode.Alpha);
+            this.G.GraphicsState = new GraphicsState(BlendingMode.AlphaBlending);
         }
     }
 }
