@@ -711,7 +711,7 @@ Partial Public Class Game
     Public Function GetWeaponByID(ByVal ID As Weapon.WeaponID) As Weapon
         ' IDs not listed return Nothing.
         Select Case ID
-            Case Weapon.WeaponID.Machinegun
+            Case Weapon.WeaponID.Machingun
                 Return Me.Guns.MachineGun
             Case Weapon.WeaponID.Shotgun
                 Return Me.Guns.ShotGun

@@ -120,7 +120,7 @@ Public Class GameManager
                 Else
                     Text = "Connected to " + Net.Net.Net.ServerIP.ToString
                 End If
-            Case UDP.Networking.HLState.WaitingName
+            Case UDP.Networking.HLState.WaitingForName
                 Text = "Waiting for a name..."
         End Select
         ' Right-aligned with a 15-pixel margin from the screen edge.

@@ -1,12 +1,12 @@
 Imports MathFramework
 Namespace Math
 Public Module Extensions
-    Public Function GetSaveString(ByVal V As Vector2) As String
+    <System.Runtime.CompilerServices.Extension()> Public Function GetSaveString(ByVal V As Vector2) As String
         ' Output is "X, Y"; Vector2FromString and BoxFromString split on commas, and Single.Parse
         ' accepts the leading space.
         Return V.X & ", " & V.Y
     End Function
-    Public Function GetSaveString(ByVal B As Box) As String
+    <System.Runtime.CompilerServices.Extension()> Public Function GetSaveString(ByVal B As Box) As String
         Return B.X & ", " & B.Y & ", " & B.Width & ", " & B.Height
     End Function
     Public Function BoxFromString(ByVal Text As String) As Box
@@ -14,7 +14,7 @@ Public Module Extensions
         Dim TextBreaked As String() = Text.Split(New String() {","}, StringSplitOptions.RemoveEmptyEntries)
         Return New Box(Single.Parse(TextBreaked(0)), Single.Parse(TextBreaked(1)), Single.Parse(TextBreaked(2)), Single.Parse(TextBreaked(3)))
     End Function
-    Public Function Vector2FromString(ByVal Text As String) As Vector2
+    <System.Runtime.CompilerServices.Extension()> Public Function Vector2FromString(ByVal Text As String) As Vector2
         Dim TextBreaked As String() = Text.Split(New String() {","}, StringSplitOptions.RemoveEmptyEntries)
         Return New Vector2(Single.Parse(TextBreaked(0)), Single.Parse(TextBreaked(1)))
     End Function

@@ -32,7 +32,7 @@ Public Class NetManager
     Private Sub ClientListReceived(ByVal List As UDP.Networking.ClientList) Implements UDP.Networking.HLEvents.ClientListReceived
     End Sub
 
-    Private _LastState As HLState = UDP.Networking.HLState.Null
+    Private _LastState As HLState = UDP.Networking.HLState.Disconnected
     Private ReadOnly Property LastState() As HLState Implements HLEvents.LastState
         Get
             Return _LastState
@@ -40,9 +40,9 @@ Public Class NetManager
     End Property
 
     Private Sub MessageReceived(ByVal clientName As String, ByVal Client As UDP.Networking.Client, ByVal Data As UDP.Data.DataChunk) Implements UDP.Networking.HLEvents.MessageReceived
-        ' Only Message commands are handled; others are ignored.
+        ' Only Chat commands are handled; others are ignored.
         Select Case Data.Command
-            Case DataCommand.Message
+            Case DataCommand.Chat
                 ' The two strings are read in this order: sender name, then text.
                 Dim Who As String = Data.ReadString, _
                 Text As String = Data.ReadString

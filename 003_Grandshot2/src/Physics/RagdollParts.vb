@@ -327,11 +327,11 @@ Public Class RagdollParts
             With .LeftDownLeg.Body
                 ' AlingSimpleBody points the body from the midpoint toward Target, so these fixed
                 ' offsets turn the legs into their drawn orientation.
-                .Rotation = .Rotation + Geo.HalfPI * 3
+                .Rotation = .Rotation + Geo.PiOverTwo * 3
             End With
             AlingSimpleBody(.LeftUpLeg.Body, DownLeg, DPL)
             With .LeftUpLeg.Body
-                .Rotation = .Rotation + Geo.HalfPI
+                .Rotation = .Rotation + Geo.PiOverTwo
             End With
         End With
     End Sub
@@ -351,11 +351,11 @@ Public Class RagdollParts
             DownLeg = Geo.LimitRadius(DownLeg, DPR, Me.LegSize)
             AlingSimpleBody(.RightDownLeg.Body, DownLeg, Pos)
             With .RightDownLeg.Body
-                .Rotation = .Rotation + Geo.HalfPI * 3
+                .Rotation = .Rotation + Geo.PiOverTwo * 3
             End With
             AlingSimpleBody(.RightUpLeg.Body, DownLeg, DPR)
             With .RightUpLeg.Body
-                .Rotation = .Rotation + Geo.HalfPI
+                .Rotation = .Rotation + Geo.PiOverTwo
             End With
 
         End With

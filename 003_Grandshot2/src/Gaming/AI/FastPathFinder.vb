@@ -62,8 +62,8 @@ Namespace Gaming.AI
             ' exactly fill the canvas. Example: canvas 1000 with cell 30 gives 33.33, rounded to
             ' 33 cells of about 30.30 each.
             Dim Nums As Vector2 = CanvasSize / CellSize
-            Nums.X = Math.Round(Nums.X)
-            Nums.Y = Math.Round(Nums.Y)
+            Nums.X = System.Math.Round(Nums.X)
+            Nums.Y = System.Math.Round(Nums.Y)
             CellSize = CanvasSize / Nums
             ' PositionMapper turns world coordinates into grid units, and GridMapper turns grid
             ' units back into world coordinates.

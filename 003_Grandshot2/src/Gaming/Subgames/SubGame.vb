@@ -143,7 +143,7 @@ Namespace Gaming.Subgames
         Private Function GetPersonName(ByVal Per As Person, ByVal Main As Person) As String
             ' The keyboard-controlled person is checked first so it reads "Main" rather than
             ' "Friend".
-            If Per.ControlType = DataType.ControlType.Keyboard Then _
+            If Per.ControlType = Gaming.ControlType.Keyboard Then _
                 Return "Main"
             If Per.IsFriend(Main.Team) Then Return "Friend"
             Return "Enemy"
