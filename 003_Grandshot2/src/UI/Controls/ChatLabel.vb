@@ -13,7 +13,7 @@ Namespace UI.Controls
         End Sub
 
         Public Overrides Sub Draw(ByVal Drawer As Drawer, ByVal Offset As Vector2)
-            Drawer.FillRectangle(Bounds, New Vector4(0, 0, 0, 0.5F))
+            Drawer.FillRectangle(Bounds + Offset, New Vector4(0, 0, 0, 0.5F))
             Dim LineHeight As Single = Drawer.GetTextHeight(TextType.SmallText)
             ' The newest line is drawn at the bottom, working upward. Lines that would start at or
             ' above Bounds.Y are not drawn, though they stay in Lines.
