@@ -525,9 +525,9 @@ Partial Public Class Game
         Me.Parts.StaticBlood.DrawPolygons(Drawer, Cam.CameraRectangle)
         For Each P In Parts.Particles
             Select Case P.Type
-                Case ParticleType.Fire, ParticleType.Gun, ParticleType.Bomb, ParticleType.Exploadent
+                Case ParticleType.Fire, ParticleType.LittleFire, ParticleType.FireSpark, ParticleType.FireEmiter
                     Drawer.DrawLine(P.OriginP, P.DrawP, Blood, 1)
-                Case ParticleType.BigBlood, ParticleType.BigFire, ParticleType.Flash, ParticleType.Smoke
+                Case ParticleType.BloodMark, ParticleType.BigFire, ParticleType.Shock, ParticleType.Smoke
                     Drawer.FillCircle(P.Pos, 5, Blood, 5)
                 Case Else
                     Dim C As Vector4 = Drawer.White

@@ -17,5 +17,6 @@ Public Enum ParticleType
     ShockWave
     LittleFire
     Ice
+    Shock
 End Enum
 End Namespace
