@@ -1022,7 +1022,7 @@ Partial Public Class Game
         DrawInfoLine += 1
     End Sub
     Private Sub DrawParticles(ByVal Parts As IEnumerable(Of Particle))
-        Me.Parts.Draw(Drawer, Cam.CameraRectangle)
+        Me.Parts.Draw(Drawer, Cam.CameraRectangle, Parts)
     End Sub
     Private Sub DrawGunFire()
         Drawer.StartDrawingBright()
