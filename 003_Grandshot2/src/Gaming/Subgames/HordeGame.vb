@@ -78,7 +78,8 @@ Public Class HordeGame
     End Sub
     Public Overrides ReadOnly Property GameEnded() As Boolean
         Get
-
+            ' A level counts as ended from the latched win or loss until the next one starts.
+            Return advaceAtNext
         End Get
     End Property
     Public Overrides Sub HUDDraw()

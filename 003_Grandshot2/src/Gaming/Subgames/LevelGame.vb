@@ -63,7 +63,8 @@ Public Class LevelGame
     End Sub
     Public Overrides ReadOnly Property GameEnded() As Boolean
         Get
-
+            ' A level counts as ended from the latched win or loss until the next one starts.
+            Return advaceAtNext
         End Get
     End Property
     Public Overrides Sub HUDDraw()

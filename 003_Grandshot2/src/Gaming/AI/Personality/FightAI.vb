@@ -184,5 +184,105 @@ Public Class FightAI
         TimeToRelax = 0I
         ShotQueue.Clear()
     End Sub
+    ''' <summary>
+    ''' One think step: Attack the closest enemy in sight, RunAway to cover while the shield is
+    ''' down, Search where an enemy was last known, and otherwise Patrol the unseen cells.
+    ''' </summary>
+    Public Overrides Sub Update(ByVal dt As Single)
+        MyBase.Update(dt)
+        ' The team holds this fighter too, because TeamDistance looks for it among the members.
+        Dim Team As List(Of Person) = (From P In Enviroment.Persons Where P.IsLive AndAlso (P.Index = Parent.Index OrElse P.IsFriend(Parent.Team))).ToList
+        Dim Enems As List(Of Person) = (From P In Enviroment.Persons Where P.IsLive AndAlso P.Index <> Parent.Index AndAlso Not P.IsFriend(Parent.Team)).ToList
+        Dim Enem As Person = GetClosest(From P In Enems Where CanSee(P))
+        ' A gun is chosen on engaging, and again while it reloads, runs dry or ammo is wanted,
+        ' because EvaluateWeapon restarts the TimeToAuto of every charged weapon.
+        Dim Engage As Boolean = State <> AIState.Attack OrElse Not Enem Is LastEnem
+        ' With nobody in sight, the enemy with the freshest news is the one searched for and the
+        ' one taken as the shooter.
+        LastEnem = If(Enem, Enems.OrderBy(Function(P) LastTimeInvisibleInfo(P.Index)).FirstOrDefault)
+        If Not IsNothing(Enem) AndAlso State <> AIState.RunAway Then State = AIState.Attack
+        If IsNothing(LastEnem) Then State = AIState.Patrol
+
+        ProcessShotQueue(LastEnem, Team)
+        TakeEvasive(LastEnem)
+        EvadeGeoms(Enviroment.World)
+        EvadeFire(Enviroment.Parts)
+
+        Parent.Shoting = False
+        If Not IsNothing(Enem) Then
+            If Engage OrElse NeedAmmo OrElse Parent.Weapon.Reloading OrElse Parent.Weapon.TotalBullets <= 0 Then ChoseGun(Enem, Team)
+            Aim(Enem)
+            ' Fires when on target, with no friend in the line, and holds a rocket whose blast
+            ' would reach the team.
+            Parent.Shoting = (Aiming OrElse InFront(Enem)) AndAlso Not IsFriendInFront() AndAlso
+                Not (Parent.Weapon.Bullet.BulletType = BulletType.Rocket AndAlso IsRocketDangerous(Team, Parent.PointingLaser))
+        End If
+
+        Select Case State
+            Case AIState.Attack
+                If IsNothing(Enem) Then
+                    TimeToRelax = Max(TimeToRelax, CTimeToRelax)
+                    State = AIState.Search
+                ElseIf Parent.Live.Shield <= 0 Then
+                    State = AIState.RunAway
+                Else
+                    mObjetive = GetLastKnown(Enem)
+                    If NeedAmmo Then
+                        GetSomeAmmo()
+                        ' The action takes a weapon pickup once it is within reach.
+                        If Not IsNothing(NearestAmmo) AndAlso NearestAmmo.Weapon <> Weapon.WeaponID.None AndAlso (NearestAmmo.Position - Parent.Pos).Length < 140I Then DoAction = True
+                    ElseIf PositionalDefence.HasValue AndAlso (PositionalDefence.Value - Parent.Pos).Length > 300I Then
+                        GetTo(PositionalDefence.Value, 0.0F)
+                    Else
+                        ' A shared objective gives each member a point about 300 units from it. A
+                        ' lone fighter gets the objective itself and keeps 300 units off.
+                        GetTo(TeamPosition, Max(300I - (TeamPosition - mObjetive).Length, 0I))
+                    End If
+                End If
+            Case AIState.RunAway
+                If IsNothing(LastEnem) OrElse Parent.Live.Shield >= 1I Then
+                    OnCoverPoint = False
+                    State = AIState.Search
+                Else
+                    Dim EnemPos As Vector2 = GetLastKnown(LastEnem)
+                    Dim Covers As List(Of Vector2) = CoverQuery.GetCoverPoints(Parent.Pos, EnemPos)
+                    If Covers.Count > 0 Then
+                        mObjetive = GetClosest(Covers)
+                        OnCoverPoint = GetTo(mObjetive, 0.0F)
+                    Else
+                        StraightAwayFrom(EnemPos, 1000I)
+                    End If
+                End If
+            Case AIState.Search
+                If PositionalDefence.HasValue Then
+                    mObjetive = PositionalDefence.Value
+                Else
+                    mObjetive = LastPersonKnownPositions(LastEnem.Index)
+                End If
+                ' The relax time runs only once the place is reached.
+                If GetTo(mObjetive, 0.0F) Then
+                    TimeToRelax -= dt
+                    If TimeToRelax <= 0 Then State = AIState.Patrol
+                End If
+            Case Else
+                TeamDistance(Team.FirstOrDefault(Function(P) P.Index <> Parent.Index), Team)
+                ChoseUnchargedGun()
+                If PositionalDefence.HasValue Then
+                    mObjetive = PositionalDefence.Value
+                    GetTo(mObjetive, 0.0F)
+                Else
+                    ' Walks to the nearest cell not yet seen, and picks another once it is reached
+                    ' or its time is up.
+                    TimeToChangePatrol -= dt
+                    If TimeToChangePatrol <= 0 Then
+                        PatrolPos = Fogwar.Update(dt, Parent.Pos, Enviroment, True)
+                        TimeToChangePatrol = Fogwar.MaxTimeToReach
+                    End If
+                    mObjetive = PatrolPos
+                    If GetTo(PatrolPos, 0.0F) Then TimeToChangePatrol = 0I
+                End If
+        End Select
+        If IsNothing(Enem) Then Aim(mObjetive)
+    End Sub
 End Class
 End Namespace
