@@ -63,12 +63,12 @@ Partial Public Class Game
         Next
         Geoms.AddRange(World)
         For Each C As Car In Cars
-            Geoms.Add(C.bj)
+            Geoms.Add(C.Geom)
             For Each Wheel As Wheel In C.Wheels
-                Geoms.Add(Wheel.bi)
+                Geoms.Add(Wheel.WheelGeom)
             Next
             For Each W As Wheel In C.Autowheels
-                Geoms.Add(W.bi)
+                Geoms.Add(W.WheelGeom)
             Next
         Next
         For Each A As Ammo In Me.Ammo.Ammo
@@ -92,12 +92,12 @@ Partial Public Class Game
         Dim Geoms As New List(Of FarseerGames.FarseerPhysics.Collisions.Geom)
         Geoms.AddRange(World)
         For Each C In Cars
-            Geoms.Add(C.bj)
+            Geoms.Add(C.Geom)
             For Each Wheel In C.Wheels
-                Geoms.Add(Wheel.bi)
+                Geoms.Add(Wheel.WheelGeom)
             Next
             For Each Wheel In C.Autowheels
-                Geoms.Add(Wheel.bi)
+                Geoms.Add(Wheel.WheelGeom)
             Next
         Next
         Return Geoms
@@ -1055,10 +1055,17 @@ Partial Public Class Game
     Public ParticleTime As Single
 
     Private _AdrenalineMulti As Single
-    Public ReadOnly Property AdrenalineMulti As Single
+    Public Property AdrenalineMulti As Single
         Get
             Return _AdrenalineMulti
         End Get
+        Set(value As Single)
+            ' Like Difficulty, it is set after the persons exist, so it reaches them too.
+            _AdrenalineMulti = value
+            For Each P In Persons
+                P.Adrenaline.ConsumeMultiplier = value
+            Next
+        End Set
     End Property
 
     Public Sound As Grandshot2.Sound.SoundManager

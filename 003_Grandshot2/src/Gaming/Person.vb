@@ -545,7 +545,7 @@ Namespace Gaming
                     If IsNothing(Car) Then
                         Return Ragdoll.ColGeo.Body.LinearVelocity
                     Else
-                        Return Car.bj.Body.LinearVelocity
+                        Return Car.Geom.Body.LinearVelocity
                     End If
                 Else
                     ' A ragdoll that is not posing (dead or limp) reports no velocity. A driver
@@ -1018,6 +1018,39 @@ Namespace Gaming
                 Dim I As BulletImpulse = BulletImpulses.Dequeue
                 I.Apply(Ragdoll.Parts)
             End While
+        End Sub
+
+        ''' <summary>
+        ''' A new person is keyboard-controlled (ControlType's default) with no AI of its own;
+        ''' PersonCreator makes AI persons and hooks the mouse for keyboard ones.
+        ''' </summary>
+        Public Sub New(ByVal Game As Game, ByVal Simulator As PhysicsSimulator, ByVal Guns As GunManager, ByVal Pos As Vector2, ByVal Team As Integer, ByVal Scale As Single, ByVal Index As Integer, ByVal UI As UIConnection, ByVal AdrenalineMulti As Single)
+            Me.Game = Game
+            Me.Simulator = Simulator
+            Me.Pos = Pos
+            Me.Team = Team
+            Me.Index = Index
+            Me.UI = UI
+            KeyboardControls = Game.DefaultControls
+            ' MaxDammage 5: a hit hurts above a quarter of 650 impulse.
+            Ragdoll = New Ragdoll(Simulator, Pos, Scale, 5)
+            Live = New LiveManager(1, 1)
+            Adrenaline = New AdrenalineManager(1, AdrenalineMulti)
+            Freezer = New FreezeManager
+            Stats = New PlayerStats
+            ImpulseQueue = New Queue(Of ImpulseApplyer)
+            BulletImpulses = New Queue(Of BulletImpulse)
+            ActionQueue = New Queue(Of PersonAction)
+            ' The grab tether's other end, moved by hand and never simulated.
+            ObjectGrabber = BodyFactory.Instance.CreateRectangleBody(1, 1, 1)
+            ObjectGrabber.IsStatic = True
+            GunFire = New GunFire
+            FlamethrowerSound = New ComplexSound(SoundType.FlameInit, SoundType.FlameMid, SoundType.FlameEnd)
+            AI = New EmptyAI
+            ClickerTime = 10
+            WalkVelMulti = 1
+            AISpeed = 1
+            InitWeapons(Guns)
         End Sub
 
         Public Shared DeepShit As Boolean = False

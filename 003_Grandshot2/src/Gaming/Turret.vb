@@ -12,6 +12,18 @@ Namespace Gaming
 
         Public TimeToRelax As Single
         ''' <summary>
+        ''' A static 60 by 40 block at Pos carrying a machine gun that faces right.
+        ''' </summary>
+        Public Sub New(ByVal Game As Game, ByVal Pos As Vector2)
+            Me.Game = Game
+            Geom = Physics.Factory.AddStaticRectangle(Game.Simulator, New Box(Pos.X - 30, Pos.Y - 20, 60, 40))
+            Live = New LiveManager(1, 1)
+            Weapon = Game.Guns.MachineGun
+            GunFire = New GunFire
+            FlamethrowerSound = New Sound.ComplexSound(Sound.SoundType.FlameInit, Sound.SoundType.FlameMid, Sound.SoundType.FlameEnd)
+            GunDirection = Vector2.UnitX
+        End Sub
+        ''' <summary>
         ''' Targets the nearest live person within 800 units that has no static geometry on the line
         ''' between them.
         ''' </summary>

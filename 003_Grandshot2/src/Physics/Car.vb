@@ -37,6 +37,79 @@ Namespace Physics
         Private CarSound As Single
         Public Driver As Gaming.Person
         Private LastDt As Single
+        ''' <summary>
+        ''' Builds the chassis of Props.Shape, CarSize * Scale, centred on Position, with the wheels in
+        ''' a row under it: wheel I of N takes mass, radius and depth from the first values to the Last
+        ''' ones, is spaced by the first diameter times 1 + WheelSepMul, hangs Center radii below the chassis
+        ''' and turns on a pin at its centre. The car's geoms share one collision group.
+        ''' </summary>
+        Public Sub New(ByVal Simulator As FarseerGames.FarseerPhysics.PhysicsSimulator, ByVal Position As Vector2, ByVal Scale As Single, ByVal Props As CarProps, ByVal Index As Integer, ByVal Sound As Sound.SoundManager)
+            Me.Index = Index
+            SoundCreator = Sound
+            Me.Sound = Sound.PlaySound(Grandshot2.Sound.SoundType.Car, Position, Vector2.Zero)
+            VelMul = Props.Vel
+            Jump = Props.Jump
+            FlyForce = Props.Fly
+            MaxVelMul = Props.MaxVel
+            Color = Vector3.One * 0.6F
+            Wheels = New List(Of Wheel)
+            Autowheels = New List(Of Wheel)
+            Joints = New List(Of Joint)
+            Dim Half As Vector2 = Props.CarSize * Scale * 0.5F
+            Dim Shape As Single()
+            Select Case Props.Shape
+                Case CarVertices.CarShape.Triangle
+                    Shape = {-1, 1, 0, -1, 1, 1}
+                Case CarVertices.CarShape.BiTriangle
+                    Shape = {-1, 0, 0, -1, 1, 0, 0, 1}
+                Case CarVertices.CarShape.Shield
+                    Shape = {-1, -1, 1, -1, 1, 0, 0, 1, -1, 0}
+                Case CarVertices.CarShape.InvShield
+                    Shape = {-1, 1, -1, 0, 0, -1, 1, 0, 1, 1}
+                Case CarVertices.CarShape.Tractor
+                    Shape = {-1, -1, 0, -1, 0, 0, 1, 0, 1, 1, -1, 1}
+                Case Else
+                    Shape = Nothing
+            End Select
+            If IsNothing(Shape) Then
+                Geom = Factory.CreateRectangle(Simulator, New Box(Position - Half, Position + Half), Vector2.Zero, Props.CarMass)
+            Else
+                Dim Vertices As New Vertices
+                For I As Integer = 0 To Shape.Length - 1 Step 2
+                    Vertices.Add(New Vector2(Shape(I), Shape(I + 1)) * Half)
+                Next
+                Geom = Factory.CreatePolygon(Simulator, Vertices, Position, Props.CarMass)
+            End If
+            Geom.FrictionCoefficient = Props.CarFriction
+            Dim Group As Integer = Factory.ActualCollisionGroup
+            Factory.ActualCollisionGroup += 1
+            Geom.CollisionGroup = Group
+            Geom.Parameters.car = Index
+            Dim Count As Integer = CInt(Props.WheelCount)
+            Dim Spacing As Single = Props.WheelRadius * Scale * 2 * (1 + Props.WheelSepMul)
+            For I As Integer = 0 To Count - 1
+                Dim T As Single = If(Count > 1, I / (Count - 1), 0)
+                Dim R As Single = Geo.Lerp(Props.WheelRadius, Props.LastWheelRadius, T) * Scale
+                Dim Axle As New Vector2((I - (Count - 1) * 0.5F) * Spacing, Half.Y + Geo.Lerp(Props.Center, Props.LastCenter, T) * R)
+                Wheels.Add(AddWheel(Simulator, Position, Axle, R, Geo.Lerp(Props.WheelMass, Props.LastWheelMass, T), Props.WheelSideCount, Group))
+            Next
+            For Each A In Props.Autowheels
+                Dim W As Wheel = AddWheel(Simulator, Position, A.Pos * Scale, A.Size * Scale, A.Mass, A.SideCount, Group)
+                W.MaxVel = A.Vel
+                Autowheels.Add(W)
+            Next
+            MyAABB = Geom.AABB
+            LastPos = MyAABB.Center
+        End Sub
+        Private Function AddWheel(ByVal Simulator As FarseerGames.FarseerPhysics.PhysicsSimulator, ByVal Position As Vector2, ByVal Axle As Vector2, ByVal Radius As Single, ByVal Mass As Single, ByVal Sides As Integer, ByVal Group As Integer) As Wheel
+            Dim G As Geom = Factory.CreateCircle(Simulator, New Box(Position.X + Axle.X - Radius, Position.Y + Axle.Y - Radius, Radius * 2, Radius * 2), Vector2.Zero, Mass, Sides)
+            G.FrictionCoefficient = 1
+            G.CollisionGroup = Group
+            G.Parameters.car = Index
+            Dim Pin As PinJoint = FarseerGames.FarseerPhysics.Factories.JointFactory.Instance.CreatePinJoint(Simulator, Geom.Body, Axle, G.Body, Vector2.Zero)
+            Joints.Add(Pin)
+            Return New Wheel(G, Pin, Radius, 1)
+        End Function
         Public Sub ApplyTorque(ByVal Aceleration As Single)
             ' LastDt comes from the last Update. Update sets it before calling this, so the
             ' driver's input uses the current frame time. The sound level is capped at 1.
@@ -98,17 +171,17 @@ Namespace Physics
             End If
             Geom.Body.LinearVelocity += Simulator.Gravity * dt
             For Each W In Wheels
-                W.Geom.Body.LinearVelocity += Simulator.Gravity * dt
+                W.WheelGeom.Body.LinearVelocity += Simulator.Gravity * dt
                 ' Above 0.8 × MaxVelMul, a wheel loses 5% of its spin each frame. This soft-limits
                 ' the top speed.
-                If System.Math.Abs(W.Geom.Body.AngularVelocity) > 0.8 * MaxVelMul Then
-                    W.Geom.Body.AngularVelocity *= 0.95F
+                If System.Math.Abs(W.WheelGeom.Body.AngularVelocity) > 0.8 * MaxVelMul Then
+                    W.WheelGeom.Body.AngularVelocity *= 0.95F
                 End If
             Next
             For Each AW In Autowheels
-                AW.Geom.Body.LinearVelocity += Simulator.Gravity * dt
-                If System.Math.Abs(AW.Geom.Body.AngularVelocity) > 0.8 * AW.MaxVel Then
-                    AW.Geom.Body.AngularVelocity *= 0.95F
+                AW.WheelGeom.Body.LinearVelocity += Simulator.Gravity * dt
+                If System.Math.Abs(AW.WheelGeom.Body.AngularVelocity) > 0.8 * AW.MaxVel Then
+                    AW.WheelGeom.Body.AngularVelocity *= 0.95F
                 End If
             Next
             ' Auto wheels are always driven at a fixed acceleration, with or without a driver.
@@ -119,7 +192,7 @@ Namespace Physics
             Dim AngularVelocity As Single
             For Each W As Wheel In Wheels
                 MyAABB = Box.Union(MyAABB, W.AABB)
-                AngularVelocity += W.Geom.Body.AngularVelocity
+                AngularVelocity += W.WheelGeom.Body.AngularVelocity
             Next
             For Each W As Wheel In Autowheels
                 MyAABB = Box.Union(MyAABB, W.AABB)

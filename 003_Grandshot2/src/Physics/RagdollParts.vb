@@ -86,6 +86,91 @@ Public Class RagdollParts
     Friend BodyOriginalRotation() As Single
 #End Region
 
+#Region " Constructor "
+    Shared Sub New()
+        HeadRadiusRatio = 0.4F
+        Slim = 0.4F
+        TorsoSizeRatio = New Vector2(0.8F, 1.05F)
+    End Sub
+    ''' <summary>
+    ''' Builds the body standing with its arms stretched out, the head centred on Pos. Sizes follow
+    ''' LegSize, 20 at scale 1; limbs weigh 0.01 per unit of area. Joints are hinges where two parts
+    ''' meet and start disabled, as the ragdoll begins posing.
+    ''' </summary>
+    Public Sub New(ByVal Sim As PhysicsSimulator, ByVal Pos As Vector2, ByVal Scale As Single)
+        _Scale = Scale
+        LegSize = 20 * Scale
+        LegWidth = LegSize * Slim
+        ArmSize = LegSize * 0.75F
+        ArmWidth = ArmSize * Slim
+        ElbowSize = LegSize * 0.1F
+        HeadRadius = LegSize * HeadRadiusRatio
+        TorsoSize = TorsoSizeRatio * LegSize
+        CollisionGroup = Factory.Factory.ActualCollisionGroup
+        Factory.Factory.ActualCollisionGroup += 1
+        Joints = New JointList
+        Geoms = New GeomList
+        Dependences = New Dictionary(Of String, Dependence)
+        GeomJoint = New Dictionary(Of Integer, List(Of Integer))
+
+        HeadMass = Geo.Pi * HeadRadius * HeadRadius * 0.01F
+        Head = Factory.Factory.CreateCircle(Sim, New Box(Pos.X - HeadRadius, Pos.Y - HeadRadius, HeadRadius * 2, HeadRadius * 2), Vector2.Zero, HeadMass, 16)
+        _Mass = HeadMass
+        ' The torso is split 60/40 below a neck gap of ElbowSize.
+        UpTorsoRect = New Box(Pos.X - TorsoSize.X * 0.5F, Pos.Y + HeadRadius + ElbowSize, TorsoSize.X, TorsoSize.Y * 0.6F)
+        UpTorso = CreatePart(Sim, UpTorsoRect)
+        Dim DownTorsoRect As New Box(UpTorsoRect.X, UpTorsoRect.Max.Y + ElbowSize * 0.5F, TorsoSize.X, TorsoSize.Y * 0.4F - ElbowSize * 0.5F)
+        DownTorso = CreatePart(Sim, DownTorsoRect)
+        ArmRect = New Box(UpTorsoRect.Max.X, UpTorsoRect.Y, ArmSize, ArmWidth)
+        RightForearm = CreatePart(Sim, ArmRect)
+        RightArm = CreatePart(Sim, ArmRect + New Vector2(ArmSize, 0))
+        LeftForearm = CreatePart(Sim, ArmRect + New Vector2(-TorsoSize.X - ArmSize, 0))
+        LeftArm = CreatePart(Sim, ArmRect + New Vector2(-TorsoSize.X - ArmSize * 2, 0))
+        Dim Leg As New Box(UpTorsoRect.Max.X - LegWidth, DownTorsoRect.Max.Y, LegWidth, LegSize)
+        RightUpLeg = CreatePart(Sim, Leg)
+        RightDownLeg = CreatePart(Sim, Leg + New Vector2(0, LegSize))
+        Leg.X = UpTorsoRect.X
+        LeftUpLeg = CreatePart(Sim, Leg)
+        LeftDownLeg = CreatePart(Sim, Leg + New Vector2(0, LegSize))
+        AddGeoms()
+        For Each G As Geom In Geoms
+            G.CollisionGroup = CollisionGroup
+        Next
+        SetFriction(0.001F, 0.5F, 0)
+
+        ' Two neck pins across the gap below the head; the second goes with the first.
+        ReDim Neck(1)
+        Dim UpH As Single = UpTorsoRect.Height * 0.5F, DownH As Single = DownTorsoRect.Height
+        Neck(0) = AddJoint(Sim, Head, New Vector2(-HeadRadius * 0.5F, HeadRadius * 0.866F), UpTorso, New Vector2(-HeadRadius * 0.5F, -UpH))
+        AddParentJoint("Neck")
+        Neck(1) = AddJoint(Sim, Head, New Vector2(HeadRadius * 0.5F, HeadRadius * 0.866F), UpTorso, New Vector2(HeadRadius * 0.5F, -UpH))
+        AddChildJoint("Neck")
+        Torso = AddJoint(Sim, UpTorso, New Vector2(0, UpH), DownTorso, New Vector2(0, -DownH * 0.5F))
+        Dim Shoulder As New Vector2(TorsoSize.X * 0.5F, ArmWidth * 0.5F - UpH), ArmEnd As New Vector2(ArmSize * 0.5F, 0)
+        RightShoulder = AddJoint(Sim, UpTorso, Shoulder, RightForearm, -ArmEnd)
+        RightElbow = AddJoint(Sim, RightForearm, ArmEnd, RightArm, -ArmEnd)
+        LeftShoulder = AddJoint(Sim, UpTorso, Shoulder * New Vector2(-1, 1), LeftForearm, ArmEnd)
+        LeftElbow = AddJoint(Sim, LeftForearm, -ArmEnd, LeftArm, ArmEnd)
+        Dim Hip As New Vector2(TorsoSize.X * 0.5F - LegWidth * 0.5F, DownH * 0.5F), LegEnd As New Vector2(0, LegSize * 0.5F)
+        RightPelvis = AddJoint(Sim, DownTorso, Hip, RightUpLeg, -LegEnd)
+        RightKnee = AddJoint(Sim, RightUpLeg, LegEnd, RightDownLeg, -LegEnd)
+        LeftPelvis = AddJoint(Sim, DownTorso, Hip * New Vector2(-1, 1), LeftUpLeg, -LegEnd)
+        LeftKnee = AddJoint(Sim, LeftUpLeg, LegEnd, LeftDownLeg, -LegEnd)
+        SetJointBreakPoints()
+        GenerateGeomJoint(Pos)
+    End Sub
+    Private Function CreatePart(ByVal Sim As PhysicsSimulator, ByVal R As Box) As Geom
+        Dim Mass As Single = R.Width * R.Height * 0.01F
+        _Mass += Mass
+        Return Factory.Factory.CreateRectangle(Sim, R, Vector2.Zero, Mass)
+    End Function
+    Private Function AddJoint(ByVal Sim As PhysicsSimulator, ByVal G1 As Geom, ByVal Anchor1 As Vector2, ByVal G2 As Geom, ByVal Anchor2 As Vector2) As PinJoint
+        Dim J As PinJoint = Factories.JointFactory.Instance.CreatePinJoint(Sim, G1.Body, Anchor1, G2.Body, Anchor2)
+        Joints.Add(J)
+        Return J
+    End Function
+#End Region
+
 #Region "Deacy"
     Public Sub SetJointBreakPoints(ByVal Breackpoint As Single)
 
