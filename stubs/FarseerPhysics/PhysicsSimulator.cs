@@ -169,7 +169,6 @@ namespace FarseerGames.FarseerPhysics.Dynamics
         {
             float sum = 0;
             foreach (Contact c in Contacts) sum += c.Pn;
-            if (sum > 80) { Console.Write($"   arb {GeomA.Id}-{GeomB.Id} fr {friction} "); foreach (Contact c in Contacts) Console.Write($"[{c.Pn:F0} t{c.Pt:F0} s{c.Separation:F2} n{c.Normal.X:F2},{c.Normal.Y:F2} b{c.Bias:F2}] "); Console.WriteLine(); }
             GeomA.Body.TotalImpulse += sum;
             GeomB.Body.TotalImpulse += sum;
         }
