@@ -63,6 +63,8 @@ namespace FarseerGames.FarseerPhysics.Collisions
     public class Geom
     {
         static int lastId;
+        // Vertices this close outside another geom already make (speculative) contacts.
+        internal const float Margin = 1;
         readonly Vertices localVertices, worldVertices;
         readonly Vector2 localCenter;
         // +1 or -1 after the outline's winding, so that edge normals point outward.
@@ -185,15 +187,21 @@ namespace FarseerGames.FarseerPhysics.Collisions
             return best;
         }
 
-        // One contact for each of this geom's vertices inside other, along other's nearest edge
-        // normal times sign, as deep as that edge is away. Both geoms must be refreshed.
+        // One contact for each of this geom's vertices inside other or less than Margin outside it,
+        // along other's nearest edge normal times sign; the separation is the depth (negative for a
+        // gap). Both geoms must be refreshed.
         internal void AddContacts(Geom other, float sign, ContactList contacts)
         {
             AABB box = other.aabb;
             foreach (Vector2 v in worldVertices)
             {
-                if (v.X < box.Min.X || v.X > box.Max.X || v.Y < box.Min.Y || v.Y > box.Max.Y || !PolygonTest.Inside(other.worldVertices, v)) continue;
+                if (v.X < box.Min.X - Margin || v.X > box.Max.X + Margin || v.Y < box.Min.Y - Margin || v.Y > box.Max.Y + Margin) continue;
                 float depth = other.NearestEdge(v, out int edge);
+                if (!PolygonTest.Inside(other.worldVertices, v))
+                {
+                    if (depth > Margin) continue;
+                    depth = -depth;
+                }
                 contacts.Add(new Contact(v, other.normals[edge] * sign, depth));
             }
         }

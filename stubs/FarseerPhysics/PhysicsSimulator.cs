@@ -85,12 +85,12 @@ namespace FarseerGames.FarseerPhysics
             for (int i = 0; i < geoms.Count; i++)
             {
                 Geom a = geoms[i];
-                for (int j = i + 1; j < geoms.Count && geoms[j].AABB.Min.X <= a.AABB.Max.X; j++)
+                for (int j = i + 1; j < geoms.Count && geoms[j].AABB.Min.X <= a.AABB.Max.X + Geom.Margin; j++)
                 {
                     Geom b = geoms[j];
                     if (a.Body == b.Body || (a.CollisionGroup != 0 && a.CollisionGroup == b.CollisionGroup)
                         || (!a.Body.Movable && !b.Body.Movable)
-                        || b.AABB.Min.Y > a.AABB.Max.Y || a.AABB.Min.Y > b.AABB.Max.Y) continue;
+                        || b.AABB.Min.Y > a.AABB.Max.Y + Geom.Margin || a.AABB.Min.Y > b.AABB.Max.Y + Geom.Margin) continue;
                     Arbiter arbiter = new Arbiter(a, b);
                     a.AddContacts(b, -1, arbiter.Contacts);
                     b.AddContacts(a, 1, arbiter.Contacts);
@@ -134,9 +134,10 @@ namespace FarseerGames.FarseerPhysics.Dynamics
                 c.RB = c.Position - b.Position;
                 c.MassNormal = 1 / Body.Resistance(a, b, c.RA, c.RB, c.Normal);
                 c.MassTangent = 1 / Body.Resistance(a, b, c.RA, c.RB, Calc.Perp(c.Normal));
-                c.Bias = BiasFactor / dt * Math.Max(0, c.Separation - Slop);
+                // A gap lets the bodies close it within this step and no faster.
+                c.Bias = c.Separation < 0 ? c.Separation / dt : BiasFactor / dt * Math.Max(0, c.Separation - Slop);
                 float approach = Vector2.Dot(b.VelocityAt(c.RB) - a.VelocityAt(c.RA), c.Normal);
-                if (approach < -1) c.Bias = Math.Max(c.Bias, -restitution * approach);
+                if (approach < -1 && restitution > 0) c.Bias = Math.Max(c.Bias, -restitution * approach);
             }
         }
 
