@@ -36,6 +36,7 @@ namespace UDP.Networking
         {
             if (Socket != null && State != NetManagerState.Disconnected)
             {
+                State = NetManagerState.Disconnected;
                 Socket.Close();
             }
             State = NetManagerState.Disconnected;
@@ -95,7 +96,11 @@ namespace UDP.Networking
             if (Socket.Client != null)
             {
                 IPEndPoint EndPoint = new IPEndPoint(IPAddress.Any, Port);
-                var tData = Socket.EndReceive(Result, ref EndPoint);
+                byte[] tData;
+                // Disconnect closes the socket under a pending receive, which then fails here
+                // (Mono may call back before it clears Socket.Client).
+                try { tData = Socket.EndReceive(Result, ref EndPoint); }
+                catch (Exception) when (State == NetManagerState.Disconnected) { return; }
                 if (MessageReceived != null)
                 {
                     try
