@@ -1,0 +1,255 @@
+Imports MathFramework
+Imports Grandshot2
+Imports Grandshot2.Gaming
+Imports Grandshot2.Gaming.AI
+Imports Grandshot2.Gaming.Weapons
+Imports Grandshot2.Manager
+Imports Grandshot2.NewMainMenu
+Imports Grandshot2.UI
+Imports Grandshot2.UI.Keyboard
+
+''' <summary>
+''' The fighting AI and the end of a level match, in matches started from the main menu.
+''' </summary>
+Public Class AITests
+
+    ''' <summary>
+    ''' Stands in for the screen: draws nothing.
+    ''' </summary>
+    Friend Class NullDrawer
+        Inherits Drawer
+        Public Overrides Sub BeginScene()
+        End Sub
+        Public Overrides Sub EndScene()
+        End Sub
+        Public Overrides Sub FillPolygon(Polygon() As Vector2, Color As Vector4)
+        End Sub
+        Public Overrides Sub FillRectangle(Rect As Math.Box, Color As Vector4)
+        End Sub
+        Public Overrides Sub FillCircle(Position As Vector2, Radius As Single, Color As Vector4, CenterColor As Vector4, Sides As Integer)
+        End Sub
+        Public Overrides Sub FillGradientRectangle(Rect As Math.Box, Color1 As Vector4, Color2 As Vector4, IsVertical As Boolean)
+        End Sub
+        Public Overrides Sub FillDoubleRadiusCircle(Position As Vector2, MinRadius As Single, MaxRadius As Single, CenterColor As Vector4, OutterColor As Vector4, Sides As Integer)
+        End Sub
+        Public Overrides Sub FillCircle(Position As Vector2, Radius As Single, Color As Vector4, Sides As Integer)
+        End Sub
+        Public Overrides Sub FillCapsule(P1 As Vector2, P2 As Vector2, Color As Vector4, Width As Single)
+        End Sub
+        Public Overrides Sub FillCapsule(P1 As Vector2, P2 As Vector2, Color As Vector4, CenterColor As Vector4, Width As Single)
+        End Sub
+        Public Overrides Sub DrawCircle(Position As Vector2, Radius As Single, Color As Vector4, Width As Single, Sides As Integer)
+        End Sub
+        Public Overrides Sub DrawLine(P1 As Vector2, P2 As Vector2, Color As Vector4, Width As Single)
+        End Sub
+        Public Overrides Sub DrawGradientLine(P1 As Vector2, P2 As Vector2, Color1 As Vector4, Color2 As Vector4, Width As Single)
+        End Sub
+        Public Overrides Function GetScreenSize() As Vector2
+            Return New Vector2(1024, 768)
+        End Function
+        Public Overrides Sub BeginDrawScreenSpace()
+        End Sub
+        Public Overrides Function GetTextSize(Text As String, Type As TextType) As Vector2
+            Return New Vector2(Text.Length * 8, 16)
+        End Function
+        Public Overrides Function GetTextHeight(Type As TextType) As Single
+            Return 16
+        End Function
+        Public Overrides Sub DrawText(Text As String, Position As Vector2, Type As TextType, Color As Vector4)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Stands in for the keyboard: nothing is held, and the codes in Pressed were just pressed.
+    ''' </summary>
+    Private Class TestKeyboard
+        Implements IKeyboardConnection
+        Public Pressed As New HashSet(Of Integer)
+        Public Function IsKeyDown(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyDown
+            Return False
+        End Function
+        Public Function IsKeyUp(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyUp
+            Return True
+        End Function
+        Public Function IsKeyPress(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyPress
+            Return Pressed.Contains(Key)
+        End Function
+        Public Function GetPressedKeys() As Integer() Implements IKeyboardConnection.GetPressedKeys
+            Return Pressed.ToArray
+        End Function
+        Public Function GetControlsCombinations() As KeyboardControls() Implements IKeyboardConnection.GetControlsCombinations
+            Return {New KeyboardControls("WASD", 87, 83, 65, 68, 32, 88, 16, 13, 13, 49, 50, 51, 82),
+                    New KeyboardControls("Arrows", 38, 40, 37, 39, 32, 13, 27, 35, 13, 49, 50, 51, 82)}
+        End Function
+        Public Sub Update() Implements IKeyboardConnection.Update
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Stands in for the mouse: still, at the corner, with no button down.
+    ''' </summary>
+    Private Class TestMouse
+        Inherits UI.Mouse.MouseConnection
+        Public Overrides Function Position() As Vector2
+            Return Vector2.Zero
+        End Function
+        Public Overrides Function LeftButton() As Boolean
+            Return False
+        End Function
+        Public Overrides Function MiddleButton() As Boolean
+            Return False
+        End Function
+        Public Overrides Function RightButton() As Boolean
+            Return False
+        End Function
+        Public Overrides Function ScrollWheel() As Integer
+            Return 0
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Selects the menu item Name wherever it lies in the main menu and presses Enter on it.
+    ''' </summary>
+    Private Shared Function StartMatch(Name As String) As GameManager
+        ' A fixed seed gives the same random blocks on every run.
+        Rnd(-1)
+        Randomize(8)
+        Dim Keys As New TestKeyboard
+        Dim GM As New GameManager(New UIConnection(Keys, New TestMouse), New NullDrawer, Nothing)
+        GM.MainMenu.Menu.ActualMenu = FindItem(GM.MainMenu.Menu.ActualMenu, Name)
+        Keys.Pressed.Add(13)
+        GM.Update()
+        Keys.Pressed.Clear()
+        Assert.Equal(GameState.Playing, GM.State)
+        Return GM
+    End Function
+
+    Friend Shared Function FindItem(Menu As SubMenu, Name As String) As SubMenu
+        For I = 0 To Menu.Items.Count - 1
+            If Menu.Items(I).Name = Name Then
+                Menu.Selected = I
+                Return Menu
+            End If
+            If Menu.Items(I).SubItems IsNot Nothing Then
+                Dim Found = FindItem(Menu.Items(I).SubItems, Name)
+                If Found IsNot Nothing Then Return Found
+            End If
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Runs frames about 1/60 s apart until Done holds or the game time reaches Time (in 60 Hz
+    ''' frames). Returns whether Done held.
+    ''' </summary>
+    Friend Shared Function RunUntil(GM As GameManager, Time As Single, Done As Func(Of Boolean)) As Boolean
+        Dim T As Single = 0
+        While T < Time
+            Threading.Thread.Sleep(15)
+            GM.Update()
+            T += GM.Game.dT
+            If Done() Then Return True
+        End While
+        Return False
+    End Function
+
+    Private Shared Function Enemy(Game As Game) As Person
+        Return Game.Persons.First(Function(P) P.Team = 2)
+    End Function
+
+    ''' <summary>
+    ''' Once both have landed, brings the enemy to the first spot 300 to 550 units right of the
+    ''' player with no block in between.
+    ''' </summary>
+    Private Shared Function EnemyInSight(GM As GameManager) As Person
+        Dim Game = GM.Game, Player = Game.MainPerson, Enem = Enemy(Game)
+        RunUntil(GM, 60, Function() False)
+        Dim Spot = Enumerable.Range(6, 6).Select(Function(I) Player.Pos + New Vector2(I * 50, 0)).
+            First(Function(S) GunManager.GetIntersections(Player.Pos, S, Game.GetStaticGeoms).Count = 0)
+        Enem.Revive(Spot)
+        Return Enem
+    End Function
+
+    <Fact>
+    Public Sub EnemyInSightTurnsOnThePlayerAndFires()
+        Dim GM = StartMatch("PlayDuel")
+        Try
+            Dim Game = GM.Game, Player = Game.MainPerson, Enem = EnemyInSight(GM)
+            Assert.True(RunUntil(GM, 240, Function() Game.Guns.TotalBullets > 0UL))
+            Assert.True((Enem.AI.Objetive - Player.Pos).Length < 100)
+            Assert.True(Vector2.Dot(Vector2.Normalize(Player.Pos - Enem.GunOrigin), Enem.GunDirection) > 0.9F)
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EnemyThatLosesSightSearchesWhereThePlayerWasSeen()
+        Dim GM = StartMatch("PlayDuel")
+        Try
+            Dim Game = GM.Game, Player = Game.MainPerson, Enem = EnemyInSight(GM)
+            Assert.True(RunUntil(GM, 120, Function() (Enem.AI.Objetive - Player.Pos).Length < 100))
+            Dim Seen = Player.Pos
+            ' The player goes to the far end, out of the enemy's sight.
+            Player.Revive(New Vector2(Game.Canvas.Max.X - 100, Seen.Y))
+            RunUntil(GM, 10, Function() False)
+            Assert.True((Enem.AI.Objetive - Seen).Length < 100)
+            Assert.False(Enem.Shoting)
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EnemyOutOfSightHoldsFire()
+        Dim GM = StartMatch("PlayDuel")
+        Try
+            Dim Game = GM.Game, Player = Game.MainPerson, Enem = Enemy(Game)
+            ' The duel starts them about 2200 units apart, beyond the 650 that an AI sees.
+            RunUntil(GM, 180, Function() (Enem.Pos - Player.Pos).Length < 700)
+            Assert.Equal(0UL, Game.Guns.TotalBullets)
+            Assert.False(Enem.Shoting)
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DuelEndsWhenItsEnemyIsDead()
+        Dim GM = StartMatch("PlayDuel")
+        Try
+            Dim Game = GM.Game
+            RunUntil(GM, 20, Function() False)
+            Assert.False(Game.SubGame.GameEnded)
+
+            Enemy(Game).IsLive = False
+            Assert.True(RunUntil(GM, 30, Function() Game.SubGame.GameEnded))
+            ' An ended match holds everyone's fire.
+            RunUntil(GM, 2, Function() False)
+            Assert.True(Game.MainPerson.SupressFire)
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' One wall cell in the middle row of a 7 x 3 grid: its open neighbours are the cover points,
+    ''' and from each side only the one straight behind the wall is hidden.
+    ''' </summary>
+    <Fact>
+    Public Sub CoverPointsAreThoseHiddenFromTheEnemyCell()
+        Dim Squares(6, 2) As Square
+        For X = 0 To 6
+            For Y = 0 To 2
+                Squares(X, Y) = New Square(New System.Drawing.Point(X, Y), X = 3 AndAlso Y = 1)
+            Next
+        Next
+        Dim Optimizer As New PathOptimizer(Squares)
+        Optimizer.Optimize()
+
+        Assert.Equal({New Vector2(4, 1)}, Optimizer.GetCoverPoints(New Vector2(0, 1)))
+        Assert.Equal({New Vector2(2, 1)}, Optimizer.GetCoverPoints(New Vector2(6, 1)))
+        Assert.Empty(Optimizer.GetCoverPoints(New Vector2(3, 1)))
+    End Sub
+
+End Class
