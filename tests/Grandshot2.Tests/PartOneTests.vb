@@ -1,0 +1,236 @@
+Imports MathFramework
+Imports Grandshot2
+Imports Grandshot2.Gaming.Effects
+Imports Grandshot2.Manager
+Imports Grandshot2.NewMainMenu
+Imports Grandshot2.UI
+Imports Grandshot2.UI.Keyboard
+Imports FarseerGames.FarseerPhysics
+
+''' <summary>
+''' The menus read from the resources, the particle system, and chat through Networking.NetManager.
+''' </summary>
+Public Class PartOneTests
+
+#Region "Stand-ins for the keyboard and the mouse (AITests.NullDrawer stands in for the screen)"
+    ''' <summary>
+    ''' The key in Pressed counts as just pressed; the arrow set is combination 1.
+    ''' </summary>
+    Private Class KeyboardStandIn
+        Implements IKeyboardConnection
+        Public Pressed As Integer = -1
+        Public Function IsKeyDown(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyDown
+            Return Key = Pressed
+        End Function
+        Public Function IsKeyUp(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyUp
+            Return Key <> Pressed
+        End Function
+        Public Function IsKeyPress(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyPress
+            Return Key = Pressed
+        End Function
+        Public Function GetPressedKeys() As Integer() Implements IKeyboardConnection.GetPressedKeys
+            Return If(Pressed < 0, {}, {Pressed})
+        End Function
+        Public Function GetControlsCombinations() As KeyboardControls() Implements IKeyboardConnection.GetControlsCombinations
+            Return {New KeyboardControls("WASD", 87, 83, 65, 68, 32, 88, 16, 13, 13, 49, 50, 51, 82),
+                    New KeyboardControls("Arrows", 38, 40, 37, 39, 32, 13, 27, 35, 13, 49, 50, 51, 82)}
+        End Function
+        Public Sub Update() Implements IKeyboardConnection.Update
+        End Sub
+    End Class
+
+    Private Class MouseStandIn
+        Inherits UI.Mouse.MouseConnection
+        Public Overrides Function Position() As Vector2
+            Return Vector2.Zero
+        End Function
+        Public Overrides Function LeftButton() As Boolean
+            Return False
+        End Function
+        Public Overrides Function MiddleButton() As Boolean
+            Return False
+        End Function
+        Public Overrides Function RightButton() As Boolean
+            Return False
+        End Function
+        Public Overrides Function ScrollWheel() As Integer
+            Return 0
+        End Function
+    End Class
+#End Region
+
+#Region "Menus"
+    Const KeyUp = 38, KeyDown = 40, KeyLeft = 37, KeyEnter = 13
+
+    Private Shared Sub Press(GM As GameManager, Keys As KeyboardStandIn, Key As Integer)
+        Keys.Pressed = Key
+        GM.Update()
+        Keys.Pressed = -1
+    End Sub
+
+    ''' <summary>
+    ''' Goes back to the top of Menu with Left, then walks Path down with Down and Enter.
+    ''' </summary>
+    Private Shared Sub Choose(GM As GameManager, Keys As KeyboardStandIn, Menu As Menu, ParamArray Path() As String)
+        While Menu.ActualMenu.Parent IsNot Nothing
+            Press(GM, Keys, KeyLeft)
+        End While
+        For Each Name In Path
+            Dim Index = Menu.ActualMenu.Items.FindIndex(Function(I) I.Name = Name)
+            Assert.True(Index >= 0, Name)
+            While Menu.ActualMenu.Selected <> Index
+                Press(GM, Keys, If(Menu.ActualMenu.Selected < Index, KeyDown, KeyUp))
+            End While
+            Press(GM, Keys, KeyEnter)
+        Next
+    End Sub
+
+    Private Shared Function Leaves(Menu As SubMenu) As List(Of String)
+        Dim L As New List(Of String)
+        For Each It In Menu.Items
+            If It.SubItems IsNot Nothing Then
+                L.AddRange(Leaves(It.SubItems))
+            ElseIf It.Name <> "_BACK_" Then
+                L.Add(It.Name)
+            End If
+        Next
+        Return L
+    End Function
+
+    <Fact>
+    Public Sub MenuResourcesHoldEveryHandledItemAndReachTheHandlers()
+        Dim Keys As New KeyboardStandIn
+        Dim GM As New GameManager(New UIConnection(Keys, New MouseStandIn), New AITests.NullDrawer, Nothing)
+        Try
+            Dim Handled = {"PlayHill2", "PlayHill3", "PlayHill4", "PlayKiller", "PlayTeamKiller", "PlayClasicTeamKiller",
+                           "PlaySerialKiller", "PlayLevel", "PlayHorde", "PlayDuel", "PlayPair", "TestLevel", "Online",
+                           "Continue", "DeepShitYes", "DeepShitNo", "ShowInfo", "DrawDebug", "VolNone", "VolLow", "VolMed",
+                           "VolHi", "VolVeryHi", "DifEasy", "DifNormal", "DifHard", "DifExpert", "DifSuicide",
+                           "DifImposible", "VelvoLin", "USFSYes", "USFSNo", "ViewControls", "Exit"}
+            Assert.Equal(Handled.OrderBy(Function(N) N), Leaves(GM.MainMenu.Menu.ActualMenu).OrderBy(Function(N) N))
+            Assert.Equal({"Resume", "Exit"}, Leaves(GM.PauseMenu.ActualMenu))
+
+            Choose(GM, Keys, GM.MainMenu.Menu, "Options", "Difficulty", "DifImposible")
+            Assert.Equal("Hell", GM.ActualGameDif.Name)
+            Choose(GM, Keys, GM.MainMenu.Menu, "Exit")
+            Assert.True(GM.ExitGameFlag)
+            Choose(GM, Keys, GM.MainMenu.Menu, "Online")
+            Assert.Equal(GameState.OnlineMenu, GM.State)
+
+            GM.State = GameState.Paused
+            Choose(GM, Keys, GM.PauseMenu, "Exit")
+            Assert.Equal(GameState.MainMenu, GM.State)
+            GM.State = GameState.Paused
+            Choose(GM, Keys, GM.PauseMenu, "Resume")
+            Assert.Equal(GameState.Playing, GM.State)
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+#End Region
+
+#Region "Particles"
+    Private Shared ReadOnly Silent As New Sound.SoundManager(New Sound.EmptySoundCreator)
+    Private Shared ReadOnly Bounds As New Math.Box(0, 0, 1000, 1000)
+    Private Shared ReadOnly Gravity As New Vector2(0, 0.35F)
+
+    Private Shared Sub Run(Parts As ParticleSystem, Time As Integer, Geoms As IEnumerable(Of Collisions.Geom))
+        For I = 1 To Time
+            Parts.Update(1, Gravity, Silent, Geoms, Bounds)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SpawnedParticlesMoveAndExpire()
+        Dim Parts As New ParticleSystem(Bounds, New Parallel.EmptyTaskManager)
+        Dim NoGeoms As New List(Of Collisions.Geom)
+        Parts.AddSparks(New Vector2(500, 500), New Vector2(0, -150))
+        Parts.AddFire(New Vector2(500, 500), New Vector2(0, -2))
+        Parts.AddSmallSmoke(New Vector2(500, 500), New Vector2(0, -1))
+        Assert.Equal(8, Parts.Particles.Count)
+
+        Run(Parts, 1, NoGeoms)
+        Dim Fire = Parts.Particles.Single(Function(P) P.Type = ParticleType.Fire)
+        Assert.True(Fire.Pos.Y < 500 AndAlso Fire.Life = 1)
+        ' Sparks live 10 to 20, fire 20 to 30 and small smoke 60 to 100.
+        Run(Parts, 20, NoGeoms)
+        Assert.DoesNotContain(Parts.Particles, Function(P) P.Type = ParticleType.BulletSpark)
+        Run(Parts, 10, NoGeoms)
+        Assert.Equal(ParticleType.SmallSmoke, Parts.Particles.Single.Type)
+        Run(Parts, 70, NoGeoms)
+        Assert.Empty(Parts.Particles)
+
+        ' Leaving the bounds by half their size ends a particle at once.
+        Parts.AddBulletRem(New Vector2(-600, 500), New Vector2(1, 0))
+        Run(Parts, 1, NoGeoms)
+        Assert.Empty(Parts.Particles)
+    End Sub
+
+    <Fact>
+    Public Sub ExplosionLeavesAFireThatBurnsOut()
+        Dim Parts As New ParticleSystem(Bounds, New Parallel.EmptyTaskManager)
+        Dim NoGeoms As New List(Of Collisions.Geom)
+        Parts.AddExplosion(New Vector2(500, 500))
+        ' The blast's own big fire is gone by 60; the emitter it left keeps adding more until 100.
+        Run(Parts, 70, NoGeoms)
+        Assert.Contains(Parts.Particles, Function(P) P.Type = ParticleType.BigFire)
+        Run(Parts, 131, NoGeoms)
+        Assert.Empty(Parts.Particles)
+    End Sub
+
+    <Fact>
+    Public Sub BloodSplatsOnTheStaticWorldAndRidesOnMovingBodies()
+        Dim Sim As New PhysicsSimulator(Gravity)
+        Dim Floor = Physics.Factory.AddStaticRectangle(Sim, New Math.Box(0, 600, 1000, 100))
+        Dim Crate = Physics.Factory.CreateRectangle(Sim, New Math.Box(700, 300, 100, 100), Vector2.Zero, 1)
+        ' A fixed seed gives the same drops and splat outline on every run.
+        Rnd(-1)
+        Randomize(5)
+        Dim Parts As New ParticleSystem(Bounds, New Parallel.EmptyTaskManager)
+
+        ' Ten drops on one spot make one splat of radius 5 + 3 * Sqrt(10), about 14.
+        For I = 1 To 10
+            Parts.AddBloodDrops(New Vector2(300, 590), New Vector2(0, 1))
+        Next
+        Run(Parts, 30, {Floor, Crate})
+        Assert.Empty(Parts.Particles)
+        Dim Splat = Parts.StaticBlood.Splats.Single
+        Assert.Equal(10, Splat.BloodCount)
+        Assert.True(Splat.ArrayPoly.Length >= 3)
+        Assert.All(Splat.ArrayPoly, Sub(V) Assert.True(V.Y >= 599))
+
+        Parts.AddBloodDrops(New Vector2(750, 280), New Vector2(0, 1))
+        Run(Parts, 30, {Floor, Crate})
+        Dim Mark = Parts.Particles.Single
+        Assert.Equal(ParticleType.BloodMark, Mark.Type)
+        Assert.Same(Crate, Mark.Relative)
+        Dim Before = Mark.OriginP
+        Crate.Body.Position += New Vector2(50, 0)
+        Run(Parts, 1, {Floor, Crate})
+        Assert.Equal(Before.X + 50, Mark.OriginP.X, 2)
+    End Sub
+#End Region
+
+    <Fact>
+    Public Sub ChatSentByHLComArrivesThroughNetManager()
+        Dim Net As New Networking.NetManager
+        Dim Chat As New List(Of String), Joined As New List(Of String)
+        AddHandler Net.ChatReceived, Sub(Name, Text) Chat.Add(Name & ": " & Text)
+        AddHandler Net.ClientConnected, Sub(Name) Joined.Add(Name)
+
+        For Each Line In {"hello", Networking.NetManager.HiMessage}
+            ' Built as HLCom.SendChat builds it, then through the bytes a datagram carries.
+            Dim Sent As New UDP.Data.DataChunk(UDP.Data.DataCommand.Chat)
+            Sent.Write("Ann")
+            Sent.Write(Line)
+            Dim Wire(UDP.Data.DataChunk.DataChunkSize - 1) As Byte
+            Sent.GetArray(Wire)
+            Dim Received As New UDP.Data.DataChunk(Wire)
+            Received.Tail = 0
+            Net.Net.Net.MessageReceived(New System.Net.IPEndPoint(System.Net.IPAddress.Loopback, 1000), Received)
+        Next
+
+        Assert.Equal({"Ann: hello"}, Chat)
+        Assert.Equal({"Ann"}, Joined)
+    End Sub
+End Class
