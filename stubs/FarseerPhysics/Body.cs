@@ -9,8 +9,8 @@ namespace FarseerGames.FarseerPhysics.Dynamics
 {
     public class Body
     {
-        Vector2 position, force;
-        float rotation, mass, inertia, torque;
+        Vector2 position, force, linearVelocity;
+        float rotation, mass, inertia, torque, angularVelocity;
         // Bumped by every change of position or rotation; geoms recompute their world data on it.
         internal int Version;
         // Set by the simulator each Update: in it, enabled and not static. Anything else is immovable.
@@ -24,8 +24,8 @@ namespace FarseerGames.FarseerPhysics.Dynamics
 
         public Vector2 Position { get { return position; } set { position = value; Version++; } }
         public float Rotation { get { return rotation; } set { rotation = value; Version++; } }
-        public Vector2 LinearVelocity { get; set; }
-        public float AngularVelocity { get; set; }
+        public Vector2 LinearVelocity { get { return linearVelocity; } set { linearVelocity = value; } }
+        public float AngularVelocity { get { return angularVelocity; } set { angularVelocity = value; } }
         public bool IsStatic { get; set; }
         public bool Enabled { get; set; } = true;
         // The game keeps its own sleep; this flag is only stored.
@@ -78,12 +78,13 @@ namespace FarseerGames.FarseerPhysics.Dynamics
         internal float InvMass => Movable ? 1 / mass : 0;
         internal float InvInertia => Movable ? 1 / inertia : 0;
         internal float Spin => Movable ? AngularVelocity : 0;
-        internal Vector2 VelocityAt(Vector2 r) => Movable ? LinearVelocity + Calc.Cross(AngularVelocity, r) : Vector2.Zero;
+        internal Vector2 VelocityAt(Vector2 r) => Movable ? new Vector2(linearVelocity.X - angularVelocity * r.Y, linearVelocity.Y + angularVelocity * r.X) : default(Vector2);
         internal void Push(Vector2 impulse, Vector2 r)
         {
             if (!Movable) return;
-            LinearVelocity += impulse / mass;
-            AngularVelocity += Vector2.Cross(r, impulse) / inertia;
+            linearVelocity.X += impulse.X / mass;
+            linearVelocity.Y += impulse.Y / mass;
+            angularVelocity += (r.X * impulse.Y - r.Y * impulse.X) / inertia;
         }
         internal void Turn(float angularImpulse)
         {
@@ -110,8 +111,6 @@ namespace FarseerGames.FarseerPhysics.Mathematics
             float c = (float)Math.Cos(angle), s = (float)Math.Sin(angle);
             return new Vector2(v.X * c - v.Y * s, v.X * s + v.Y * c);
         }
-        // Angular velocity w crossed with the arm r.
-        internal static Vector2 Cross(float w, Vector2 r) => new Vector2(-w * r.Y, w * r.X);
         internal static Vector2 Perp(Vector2 n) => new Vector2(n.Y, -n.X);
     }
 }

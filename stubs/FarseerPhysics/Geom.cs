@@ -66,6 +66,8 @@ namespace FarseerGames.FarseerPhysics.Collisions
         // Vertices this close outside another geom already make (speculative) contacts.
         internal const float Margin = 1;
         readonly Vertices localVertices, worldVertices;
+        // The same world outline as an array, for the collision loops.
+        readonly Vector2[] world;
         readonly Vector2 localCenter;
         // +1 or -1 after the outline's winding, so that edge normals point outward.
         readonly float winding;
@@ -81,6 +83,7 @@ namespace FarseerGames.FarseerPhysics.Collisions
             Id = ++lastId;
             localVertices = new Vertices(vertices);
             worldVertices = new Vertices(vertices);
+            world = vertices.ToArray();
             normals = new Vector2[vertices.Count];
             float area = 0;
             for (int i = 0; i < vertices.Count; i++)
@@ -125,7 +128,7 @@ namespace FarseerGames.FarseerPhysics.Collisions
         {
             Refresh();
             return point.X >= aabb.Min.X && point.X <= aabb.Max.X && point.Y >= aabb.Min.Y && point.Y <= aabb.Max.Y
-                && PolygonTest.Inside(worldVertices, point);
+                && PolygonTest.Inside(world, point);
         }
 
         // point is an offset from Position; the distance to the outline is negative inside.
@@ -134,7 +137,7 @@ namespace FarseerGames.FarseerPhysics.Collisions
             Refresh();
             point += Position;
             float d = NearestEdge(point, out _);
-            return PolygonTest.Inside(worldVertices, point) ? -d : d;
+            return PolygonTest.Inside(world, point) ? -d : d;
         }
 
         // Nearest edge to a world point.
@@ -157,14 +160,14 @@ namespace FarseerGames.FarseerPhysics.Collisions
             Vector2 min = new Vector2(float.MaxValue, float.MaxValue), max = -min;
             for (int i = 0; i < localVertices.Count; i++)
             {
-                Vector2 w = Body.GetWorldPosition(localVertices[i]);
+                Vector2 w = world[i] = Body.GetWorldPosition(localVertices[i]);
                 worldVertices[i] = w;
                 min = Vector2.Min(min, w);
                 max = Vector2.Max(max, w);
             }
             for (int i = 0; i < normals.Length; i++)
             {
-                Vector2 d = worldVertices[(i + 1) % normals.Length] - worldVertices[i];
+                Vector2 d = world[(i + 1) % normals.Length] - world[i];
                 float length = d.Length();
                 normals[i] = length > 0 ? Calc.Perp(d) * (winding / length) : Vector2.Zero;
             }
@@ -177,14 +180,15 @@ namespace FarseerGames.FarseerPhysics.Collisions
         {
             float best = float.MaxValue;
             edge = 0;
-            for (int i = 0; i < worldVertices.Count; i++)
+            for (int i = 0; i < world.Length; i++)
             {
-                Vector2 a = worldVertices[i], ab = worldVertices[(i + 1) % worldVertices.Count] - a;
-                float t = ab.LengthSquared() > 0 ? Math.Max(0, Math.Min(1, Vector2.Dot(point - a, ab) / ab.LengthSquared())) : 0;
-                float d = (a + ab * t - point).Length();
+                Vector2 a = world[i], b = world[(i + 1) % world.Length];
+                float ex = b.X - a.X, ey = b.Y - a.Y, qx = point.X - a.X, qy = point.Y - a.Y, length = ex * ex + ey * ey;
+                float t = length > 0 ? Math.Max(0, Math.Min(1, (qx * ex + qy * ey) / length)) : 0;
+                float dx = qx - ex * t, dy = qy - ey * t, d = dx * dx + dy * dy;
                 if (d < best) { best = d; edge = i; }
             }
-            return best;
+            return (float)Math.Sqrt(best);
         }
 
         // One contact for each of this geom's vertices inside other or less than Margin outside it,
@@ -193,11 +197,11 @@ namespace FarseerGames.FarseerPhysics.Collisions
         internal void AddContacts(Geom other, float sign, ContactList contacts)
         {
             AABB box = other.aabb;
-            foreach (Vector2 v in worldVertices)
+            foreach (Vector2 v in world)
             {
                 if (v.X < box.Min.X - Margin || v.X > box.Max.X + Margin || v.Y < box.Min.Y - Margin || v.Y > box.Max.Y + Margin) continue;
                 float depth = other.NearestEdge(v, out int edge);
-                if (!PolygonTest.Inside(other.worldVertices, v))
+                if (!PolygonTest.Inside(other.world, v))
                 {
                     if (depth > Margin) continue;
                     depth = -depth;
@@ -255,10 +259,10 @@ namespace FarseerGames.FarseerPhysics.Common.Decomposition
     internal static class PolygonTest
     {
         // Even-odd rule, so concave outlines work too.
-        internal static bool Inside(Collisions.Vertices v, Vector2 p)
+        internal static bool Inside(Vector2[] v, Vector2 p)
         {
             bool inside = false;
-            for (int i = 0, j = v.Count - 1; i < v.Count; j = i++)
+            for (int i = 0, j = v.Length - 1; i < v.Length; j = i++)
                 if ((v[i].Y > p.Y) != (v[j].Y > p.Y) && p.X < (v[j].X - v[i].X) * (p.Y - v[i].Y) / (v[j].Y - v[i].Y) + v[i].X)
                     inside = !inside;
             return inside;

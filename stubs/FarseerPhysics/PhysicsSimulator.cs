@@ -146,23 +146,22 @@ namespace FarseerGames.FarseerPhysics.Dynamics
             Body a = GeomA.Body, b = GeomB.Body;
             foreach (Contact c in Contacts)
             {
-                float vn = Vector2.Dot(b.VelocityAt(c.RB) - a.VelocityAt(c.RA), c.Normal);
-                float pn = Math.Max(c.Pn + c.MassNormal * (c.Bias - vn), 0);
-                Push(c, c.Normal * (pn - c.Pn));
+                Vector2 n = c.Normal, v = b.VelocityAt(c.RB) - a.VelocityAt(c.RA);
+                float pn = Math.Max(c.Pn + c.MassNormal * (c.Bias - (v.X * n.X + v.Y * n.Y)), 0), dn = pn - c.Pn;
+                Push(c, new Vector2(n.X * dn, n.Y * dn));
                 c.Pn = pn;
-                // Coulomb friction against the normal impulse so far; through the arms it turns a
-                // spun body into a rolling one.
-                Vector2 tangent = Calc.Perp(c.Normal);
-                float vt = Vector2.Dot(b.VelocityAt(c.RB) - a.VelocityAt(c.RA), tangent);
-                float limit = friction * c.Pn, pt = Math.Max(-limit, Math.Min(limit, c.Pt - c.MassTangent * vt));
-                Push(c, tangent * (pt - c.Pt));
+                // Coulomb friction along (n.Y, -n.X) against the normal impulse so far; through the
+                // arms it turns a spun body into a rolling one.
+                v = b.VelocityAt(c.RB) - a.VelocityAt(c.RA);
+                float limit = friction * c.Pn, pt = Math.Max(-limit, Math.Min(limit, c.Pt - c.MassTangent * (v.X * n.Y - v.Y * n.X))), dt = pt - c.Pt;
+                Push(c, new Vector2(n.Y * dt, -n.X * dt));
                 c.Pt = pt;
             }
         }
 
         void Push(Contact c, Vector2 impulse)
         {
-            GeomA.Body.Push(-impulse, c.RA);
+            GeomA.Body.Push(new Vector2(-impulse.X, -impulse.Y), c.RA);
             GeomB.Body.Push(impulse, c.RB);
         }
 
