@@ -11,7 +11,7 @@ Imports MathFramework
 Public Class OnlineTests
     Const Enter = 13, Escape = 27, Up = 38, Down = 40, NumDecimal = 110
 
-    Private Class TestKeyboard
+    Friend Class TestKeyboard
         Implements IKeyboardConnection
         Public Held As New List(Of Integer)
         Private Press As New UIKeyPressController(16)
@@ -36,7 +36,7 @@ Public Class OnlineTests
         End Sub
     End Class
 
-    Private Class TestMouse
+    Friend Class TestMouse
         Inherits Mouse.MouseConnection
         Public Pos As New Vector2(-1, -1), Left As Boolean
         Public Overrides Function Position() As Vector2

@@ -1,0 +1,131 @@
+Imports MathFramework
+Imports Grandshot2
+Imports Grandshot2.Gaming
+Imports Grandshot2.Gaming.Weapons
+Imports Grandshot2.Manager
+Imports Grandshot2.UI
+Imports Grandshot2.UI.Keyboard
+
+' Matches share the game's static counters (ragdoll IDs, collision groups), so no two run at once.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Matches built from the main menu's play items, stepped frame by frame through GameManager.
+''' </summary>
+Public Class MatchTests
+    Const KeyD As Integer = 68, Key1 As Integer = 49, KeyEnter As Integer = 13
+
+    Private Keys As New OnlineTests.TestKeyboard, Mouse As New OnlineTests.TestMouse
+
+    ''' <summary>
+    ''' Enter on the main menu item Name, as a player would pick it.
+    ''' </summary>
+    Private Function StartMatch(Name As String) As GameManager
+        Dim GM As New GameManager(New UIConnection(Keys, Mouse), New AITests.NullDrawer, Nothing)
+        GM.MainMenu.Menu.ActualMenu = AITests.FindItem(GM.MainMenu.Menu.ActualMenu, Name)
+        Keys.Held.Add(KeyEnter)
+        GM.Update()
+        Keys.Held.Clear()
+        Assert.Equal(GameState.Playing, GM.State)
+        Return GM
+    End Function
+
+    <Theory>
+    <InlineData("PlayHill2", 2, 2, 0, 0, "PositionGame")>
+    <InlineData("PlayHill3", 2, 3, 0, 0, "PositionGame")>
+    <InlineData("PlayHill4", 3, 4, 0, 0, "PositionGame")>
+    <InlineData("PlayKiller", 3, 4, 0, 0, "KillerGame")>
+    <InlineData("PlayTeamKiller", 3, 4, 4, 0, "KillerGame")>
+    <InlineData("PlayClasicTeamKiller", 3, 3, 0, 0, "KillerGame")>
+    <InlineData("PlaySerialKiller", 5, 8, 0, 0, "KillerGame")>
+    <InlineData("PlayLevel", 3, 6, 0, 1, "LevelGame")>
+    <InlineData("PlayHorde", 3, 6, 0, 1, "HordeGame")>
+    <InlineData("PlayDuel", 1, 1, 0, 0, "LevelGame")>
+    <InlineData("PlayPair", 2, 2, 0, 0, "KillerGame")>
+    <InlineData("TestLevel", 1, 1, 0, 0, "EmptySubGame")>
+    Public Sub PlayItemBuildsItsMatchAndPersonsLand(Item As String, Team1 As Integer, Team2 As Integer, Team3 As Integer, CarCount As Integer, SubGame As String)
+        Dim GM = StartMatch(Item)
+        Try
+            Dim Game = GM.Game
+            Assert.Equal({Team1, Team2, Team3}, {1, 2, 3}.Select(Function(T) Game.Persons.Where(Function(P) P.Team = T).Count))
+            Assert.Equal(ControlType.Keyboard, Game.MainPerson.ControlType)
+            Assert.Equal(1, Game.MainPerson.Team)
+            Assert.Equal(CarCount, Game.Cars.Count)
+            Assert.Equal(SubGame, Game.SubGame.GetType.Name)
+
+            ' Everyone starts at Y 200; the player, whom no AI moves, comes to rest on the ground.
+            AITests.RunUntil(GM, 150, Function() False)
+            Assert.True(Game.MainPerson.Pos.Y > 600 AndAlso Game.MainPerson.Velocity.Length < 1, $"player at {Game.MainPerson.Pos.Y}")
+            For Each P In Game.Persons
+                Assert.True(Game.Canvas.Contains(P.Pos), $"{P.Team}/{P.Index} left the canvas at {P.Pos.X}, {P.Pos.Y}")
+            Next
+            For Each C In Game.Cars
+                Assert.True(Game.Canvas.Contains(C.Geom.Position))
+            Next
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub KeyboardPersonWalksFiresAndHitsWhatItAimsAt()
+        Dim GM = StartMatch("TestLevel")
+        Try
+            Dim Game = GM.Game, Player = Game.MainPerson, Enem = Game.Persons.First(Function(P) P.Team = 2)
+            AITests.RunUntil(GM, 90, Function() False)
+            Dim X0 = Player.Pos.X
+            Keys.Held.Add(KeyD)
+            AITests.RunUntil(GM, 60, Function() False)
+            Keys.Held.Clear()
+            Assert.True(Player.Pos.X > X0 + 30, $"walked from {X0} to {Player.Pos.X}")
+
+            ' The enemy is brought 250 to 1200 units beside the player, where no block is between.
+            Dim Spot = Enumerable.Range(5, 20).SelectMany(Function(I) {I * 50, -I * 50}).Select(Function(X) Player.Pos + New Vector2(X, 0)).
+                First(Function(S) Game.Canvas.Contains(S) AndAlso GunManager.GetIntersections(Player.Pos, S, Game.GetStaticGeoms).Count = 0)
+            Enem.Revive(Spot)
+            AITests.RunUntil(GM, 20, Function() False)
+
+            Keys.Held.Add(Key1)
+            AITests.RunUntil(GM, 1, Function() False)
+            Keys.Held.Clear()
+            Dim Fired = Game.Guns.TotalBullets
+            Mouse.Left = True
+            Dim Hit = AITests.RunUntil(GM, 120, Function()
+                                                    Mouse.Pos = Game.Cam.ToViewCoordinates(Enem.Pos)
+                                                    Return Enem.AI.ShotQueue.Any(Function(B) B.RagdollID = Player.Ragdoll.RagdollID)
+                                                End Function)
+            Mouse.Left = False
+            Assert.Equal(Weapon.WeaponID.Machingun, Player.Weapon.ID)
+            Assert.True(Game.Guns.TotalBullets > Fired)
+            Assert.True(Hit)
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PairEndsAtFifteenPointsAndReturnsToTheMainMenu()
+        Dim GM = StartMatch("PlayPair")
+        Try
+            Dim Game = GM.Game, Player = Game.MainPerson, Enem = Game.Persons.First(Function(P) P.Team = 2)
+            For I = 1 To 14
+                Game.PlayerKill(Player.Ragdoll.RagdollID, Enem.Ragdoll.RagdollID)
+            Next
+            AITests.RunUntil(GM, 2, Function() False)
+            Assert.False(Game.SubGame.GameEnded)
+
+            Game.PlayerKill(Player.Ragdoll.RagdollID, Enem.Ragdoll.RagdollID)
+            Assert.True(AITests.RunUntil(GM, 10, Function() Game.SubGame.GameEnded))
+            ' Enter is taken only after a three-second countdown.
+            Dim Watch = Stopwatch.StartNew
+            Keys.Held.Add(KeyEnter)
+            Assert.True(AITests.RunUntil(GM, 600, Function() GM.State = GameState.MainMenu))
+            Assert.True(Watch.ElapsedMilliseconds > 2900)
+            Keys.Held.Clear()
+            Assert.False(Game.SubGame.ExitFlag)
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+End Class
