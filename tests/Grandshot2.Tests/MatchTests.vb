@@ -62,6 +62,7 @@ Public Class MatchTests
             For Each C In Game.Cars
                 Assert.True(Game.Canvas.Contains(C.Geom.Position))
             Next
+            GM.Draw()
         Finally
             GM.Close()
         End Try
