@@ -33,8 +33,8 @@ Namespace Gaming.Creators
 
         ''' <summary>
         ''' One obstacle per 400 units of width, 200 or more from the side walls: half are static
-        ''' blocks standing on the floor, no higher than 120, so no person or car starts
-        ''' inside one (cars stand at 0.8 of the height); the rest are loose boxes and balls dropped from above.
+        ''' blocks standing on the floor, no higher than 120, so no person or car (at 0.8 of the
+        ''' height) starts inside one; the rest are loose boxes and balls dropped from above.
         ''' </summary>
         Public Sub CreateRandom(ByVal CanvasSize As Vector2)
             For i As Integer = 1 To CInt(CanvasSize.X / 400)
