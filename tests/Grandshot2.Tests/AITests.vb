@@ -60,66 +60,18 @@ Public Class AITests
     End Class
 
     ''' <summary>
-    ''' Stands in for the keyboard: nothing is held, and the codes in Pressed were just pressed.
-    ''' </summary>
-    Private Class TestKeyboard
-        Implements IKeyboardConnection
-        Public Pressed As New HashSet(Of Integer)
-        Public Function IsKeyDown(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyDown
-            Return False
-        End Function
-        Public Function IsKeyUp(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyUp
-            Return True
-        End Function
-        Public Function IsKeyPress(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyPress
-            Return Pressed.Contains(Key)
-        End Function
-        Public Function GetPressedKeys() As Integer() Implements IKeyboardConnection.GetPressedKeys
-            Return Pressed.ToArray
-        End Function
-        Public Function GetControlsCombinations() As KeyboardControls() Implements IKeyboardConnection.GetControlsCombinations
-            Return {New KeyboardControls("WASD", 87, 83, 65, 68, 32, 88, 16, 13, 13, 49, 50, 51, 82),
-                    New KeyboardControls("Arrows", 38, 40, 37, 39, 32, 13, 27, 35, 13, 49, 50, 51, 82)}
-        End Function
-        Public Sub Update() Implements IKeyboardConnection.Update
-        End Sub
-    End Class
-
-    ''' <summary>
-    ''' Stands in for the mouse: still, at the corner, with no button down.
-    ''' </summary>
-    Private Class TestMouse
-        Inherits UI.Mouse.MouseConnection
-        Public Overrides Function Position() As Vector2
-            Return Vector2.Zero
-        End Function
-        Public Overrides Function LeftButton() As Boolean
-            Return False
-        End Function
-        Public Overrides Function MiddleButton() As Boolean
-            Return False
-        End Function
-        Public Overrides Function RightButton() As Boolean
-            Return False
-        End Function
-        Public Overrides Function ScrollWheel() As Integer
-            Return 0
-        End Function
-    End Class
-
-    ''' <summary>
     ''' Selects the menu item Name wherever it lies in the main menu and presses Enter on it.
     ''' </summary>
     Private Shared Function StartMatch(Name As String) As GameManager
         ' A fixed seed gives the same random blocks on every run.
         Rnd(-1)
         Randomize(8)
-        Dim Keys As New TestKeyboard
-        Dim GM As New GameManager(New UIConnection(Keys, New TestMouse), New NullDrawer, Nothing)
+        Dim Keys As New OnlineTests.TestKeyboard
+        Dim GM As New GameManager(New UIConnection(Keys, New OnlineTests.TestMouse), New NullDrawer, Nothing)
         GM.MainMenu.Menu.ActualMenu = FindItem(GM.MainMenu.Menu.ActualMenu, Name)
-        Keys.Pressed.Add(13)
+        Keys.Held.Add(13)
         GM.Update()
-        Keys.Pressed.Clear()
+        Keys.Held.Clear()
         Assert.Equal(GameState.Playing, GM.State)
         Return GM
     End Function

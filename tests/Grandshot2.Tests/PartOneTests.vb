@@ -39,24 +39,6 @@ Public Class PartOneTests
         End Sub
     End Class
 
-    Private Class MouseStandIn
-        Inherits UI.Mouse.MouseConnection
-        Public Overrides Function Position() As Vector2
-            Return Vector2.Zero
-        End Function
-        Public Overrides Function LeftButton() As Boolean
-            Return False
-        End Function
-        Public Overrides Function MiddleButton() As Boolean
-            Return False
-        End Function
-        Public Overrides Function RightButton() As Boolean
-            Return False
-        End Function
-        Public Overrides Function ScrollWheel() As Integer
-            Return 0
-        End Function
-    End Class
 #End Region
 
 #Region "Menus"
@@ -100,7 +82,7 @@ Public Class PartOneTests
     <Fact>
     Public Sub MenuResourcesHoldEveryHandledItemAndReachTheHandlers()
         Dim Keys As New KeyboardStandIn
-        Dim GM As New GameManager(New UIConnection(Keys, New MouseStandIn), New AITests.NullDrawer, Nothing)
+        Dim GM As New GameManager(New UIConnection(Keys, New OnlineTests.TestMouse), New AITests.NullDrawer, Nothing)
         Try
             Dim Handled = {"PlayHill2", "PlayHill3", "PlayHill4", "PlayKiller", "PlayTeamKiller", "PlayClasicTeamKiller",
                            "PlaySerialKiller", "PlayLevel", "PlayHorde", "PlayDuel", "PlayPair", "TestLevel", "Online",
