@@ -1,7 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Net;
 using System.Threading;
+using UDP.Data;
 using UDP.Networking;
 using Xunit;
 
@@ -31,14 +33,25 @@ public class HLComTests
     }
 
     [Fact]
-    public void ClientLogsInTakesAFreeNameAndChatsBothWays()
+    public void ClientRefusedWithNoServerLogsInOnceOneRunsTakesAFreeNameAndChats()
     {
         var server = new Recorder();
         var client = new Recorder();
         var other = new Recorder();
-        server.Com.InitServer("Host");
         try
         {
+            // The login goes to a port where nothing listens; the refusal comes back to the
+            // pending receive, and the socket goes on receiving.
+            client.Com.InitClient("127.0.0.1");
+            Thread.Sleep(500);
+            server.Com.InitServer("Host");
+            var line = new DataChunk(DataCommand.Chat);
+            line.Write("Host");
+            line.Write("hi");
+            server.Com.Net.SendData(line, new IPEndPoint(IPAddress.Loopback, ((IPEndPoint)client.Com.Net.Socket.Client.LocalEndPoint).Port));
+            client.WaitFor("Host - hi");
+
+            client.Com.Disconect();
             client.Com.InitClient("127.0.0.1");
             client.WaitFor("     Host");
             client.WaitFor("State: Connected");

@@ -98,9 +98,11 @@ namespace UDP.Networking
                 IPEndPoint EndPoint = new IPEndPoint(IPAddress.Any, Port);
                 byte[] tData;
                 // Disconnect closes the socket under a pending receive, which then fails here
-                // (Mono may call back before it clears Socket.Client).
+                // (Mono may call back before it clears Socket.Client). A "port unreachable" answer
+                // to a send fails the receive too: nothing came, and receiving goes on.
                 try { tData = Socket.EndReceive(Result, ref EndPoint); }
                 catch (Exception) when (State == NetManagerState.Disconnected) { return; }
+                catch (SocketException) { ReceiveData(); return; }
                 if (MessageReceived != null)
                 {
                     try
