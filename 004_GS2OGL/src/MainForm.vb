@@ -16,15 +16,24 @@ Public Class MainForm
         ClientSize = New Size(1024, 768)
         GL1.Dock = DockStyle.Fill
         Controls.Add(GL1)
+        ' The control makes its GL context in its window procedure, where a failure doesn't reach the
+        ' caller: until setup is done, it goes to the setup log.
+        AddHandler Application.ThreadException, AddressOf LogSetupError
+    End Sub
+
+    Private Sub LogSetupError(ByVal sender As Object, ByVal e As Threading.ThreadExceptionEventArgs)
+        GameImplementer.Log("Generic error: " & e.Exception.Message)
     End Sub
 
     ''' <summary>
-    ''' The game is created once the control's GL context is current; a failed setup shows its log.
+    ''' The control's GL context is current from its creation; a failed setup shows its log.
     ''' </summary>
     Private Sub MainForm_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
-        GL1.MakeCurrent()
         Implementer = New GameImplementer(Me, GL1)
+        RemoveHandler Application.ThreadException, AddressOf LogSetupError
         If Implementer.Game Is Nothing Then
+            ' A control with no GL context would try to make one again on every paint.
+            GL1.Dispose()
             Dim Dialog As New LogDialog
             Dialog.TextBox1.Text = GameImplementer.MemoryLog.ToString()
             Dialog.ShowDialog(Me)
