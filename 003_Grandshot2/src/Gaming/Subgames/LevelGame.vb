@@ -63,8 +63,8 @@ Public Class LevelGame
     End Sub
     Public Overrides ReadOnly Property GameEnded() As Boolean
         Get
-            ' A level counts as ended from the latched win or loss until the next one starts.
-            Return advaceAtNext
+            ' An endless mode: the break between levels leads to the next one, and the pause menu's Exit leaves it.
+            Return False
         End Get
     End Property
     Public Overrides Sub HUDDraw()
