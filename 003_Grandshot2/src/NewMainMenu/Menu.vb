@@ -15,7 +15,9 @@ Namespace NewMainMenu
         Public Event MenuItemClick(Name As String)
 
         Public ActualMenu As SubMenu
-        Dim LastMouse As MouseState
+        ' Shared by the main and pause menus, so that the click that leaves one is not a new click in
+        ' the other.
+        Shared LastMouse As MouseState
         Public TitleSelected As Boolean = False
         Private S As New Stopwatch
         Public Sub New(UI As UIConnection, Keys As KeyboardControls, Menu As SubMenu, GetMenuIndex As GetMenuIndexAtMousePos)
