@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 Partial Public Class WinFormsMouseConnection
     Private Sub FormMouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
         InternState.Position = New MathFramework.Vector2(e.X, e.Y)

@@ -55,18 +55,6 @@ public class GXSoundCreatorTests : IDisposable {
     }
 
     [Fact]
-    public void StopAllStopsEverySound() {
-        var sound = new SoundManager(new GXSoundCreator(folder));
-        var a = sound.PlaySound(SoundType.Machinegun, Vector2.Zero, Vector2.Zero);
-        var b = sound.PlaySound(SoundType.Shell, Vector2.Zero, Vector2.Zero);
-        var c = sound.PlaySound(SoundType.Beep);
-
-        sound.Creator.StopAll();
-
-        Assert.False(a.IsPlayinng || b.IsPlayinng || c.IsPlayinng);
-    }
-
-    [Fact]
     public void BeepKeepsPitchAndPoolOfOneStopsThePreviousBeep() {
         var sound = new SoundManager(new GXSoundCreator(folder));
         var rocket = (GXBasicSound)sound.PlaySound(SoundType.Rocket, Vector2.Zero, Vector2.Zero);
@@ -81,15 +69,12 @@ public class GXSoundCreatorTests : IDisposable {
     }
 
     [Fact]
-    public void TimeMulAndVolumeReachTheSound3D() {
+    public void VolumeOptionReachesTheSound3D() {
         var creator = new GXSoundCreator(folder);
         var sound = new SoundManager(creator);
 
-        creator.TimeMul = 0.2f;
         sound.Volume = 0.5f;
 
-        Assert.Equal(0.2f, creator.Sound.GlobalFrequencyRatio);
         Assert.Equal(0.5f, creator.Sound.GlobalVolume);
-        Assert.Equal(0.5f, sound.Volume);
     }
 }

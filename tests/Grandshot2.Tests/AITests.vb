@@ -9,65 +9,69 @@ Imports Grandshot2.UI
 Imports Grandshot2.UI.Keyboard
 
 ''' <summary>
-''' The fighting AI and the end of a level match, in matches started from the main menu.
+''' The fighting AI and the level mode's next level, in matches started from the main menu.
 ''' </summary>
 Public Class AITests
 
     ''' <summary>
-    ''' Stands in for the screen: draws nothing.
+    ''' Stands in for the screen: draws nothing and keeps the texts of a frame.
     ''' </summary>
     Friend Class NullDrawer
         Inherits Drawer
+        Public Texts As New List(Of String)
         Public Overrides Sub BeginScene()
+            Texts.Clear()
         End Sub
         Public Overrides Sub EndScene()
         End Sub
-        Public Overrides Sub FillPolygon(Polygon() As Vector2, Color As Vector4)
+        Public Overrides Sub FillPolygon(ByVal Polygon() As Vector2, ByVal Color As Vector4)
         End Sub
-        Public Overrides Sub FillRectangle(Rect As Math.Box, Color As Vector4)
+        Public Overrides Sub FillRectangle(ByVal Rect As Math.Box, ByVal Color As Vector4)
         End Sub
-        Public Overrides Sub FillCircle(Position As Vector2, Radius As Single, Color As Vector4, CenterColor As Vector4, Sides As Integer)
+        Public Overrides Sub FillCircle(ByVal Position As Vector2, ByVal Radius As Single, ByVal Color As Vector4, ByVal CenterColor As Vector4, ByVal Sides As Integer)
         End Sub
-        Public Overrides Sub FillGradientRectangle(Rect As Math.Box, Color1 As Vector4, Color2 As Vector4, IsVertical As Boolean)
+        Public Overrides Sub FillGradientRectangle(ByVal Rect As Math.Box, ByVal Color1 As Vector4, ByVal Color2 As Vector4, ByVal IsVertical As Boolean)
         End Sub
-        Public Overrides Sub FillDoubleRadiusCircle(Position As Vector2, MinRadius As Single, MaxRadius As Single, CenterColor As Vector4, OutterColor As Vector4, Sides As Integer)
+        Public Overrides Sub FillDoubleRadiusCircle(ByVal Position As Vector2, ByVal MinRadius As Single, ByVal MaxRadius As Single, ByVal CenterColor As Vector4, ByVal OutterColor As Vector4, ByVal Sides As Integer)
         End Sub
-        Public Overrides Sub FillCircle(Position As Vector2, Radius As Single, Color As Vector4, Sides As Integer)
+        Public Overrides Sub FillCircle(ByVal Position As Vector2, ByVal Radius As Single, ByVal Color As Vector4, ByVal Sides As Integer)
         End Sub
-        Public Overrides Sub FillCapsule(P1 As Vector2, P2 As Vector2, Color As Vector4, Width As Single)
+        Public Overrides Sub FillCapsule(ByVal P1 As Vector2, ByVal P2 As Vector2, ByVal Color As Vector4, ByVal Width As Single)
         End Sub
-        Public Overrides Sub FillCapsule(P1 As Vector2, P2 As Vector2, Color As Vector4, CenterColor As Vector4, Width As Single)
+        Public Overrides Sub FillCapsule(ByVal P1 As Vector2, ByVal P2 As Vector2, ByVal Color As Vector4, ByVal CenterColor As Vector4, ByVal Width As Single)
         End Sub
-        Public Overrides Sub DrawCircle(Position As Vector2, Radius As Single, Color As Vector4, Width As Single, Sides As Integer)
+        Public Overrides Sub DrawCircle(ByVal Position As Vector2, ByVal Radius As Single, ByVal Color As Vector4, ByVal Width As Single, ByVal Sides As Integer)
         End Sub
-        Public Overrides Sub DrawLine(P1 As Vector2, P2 As Vector2, Color As Vector4, Width As Single)
+        Public Overrides Sub DrawLine(ByVal P1 As Vector2, ByVal P2 As Vector2, ByVal Color As Vector4, ByVal Width As Single)
         End Sub
-        Public Overrides Sub DrawGradientLine(P1 As Vector2, P2 As Vector2, Color1 As Vector4, Color2 As Vector4, Width As Single)
+        Public Overrides Sub DrawGradientLine(ByVal P1 As Vector2, ByVal P2 As Vector2, ByVal Color1 As Vector4, ByVal Color2 As Vector4, ByVal Width As Single)
         End Sub
         Public Overrides Function GetScreenSize() As Vector2
             Return New Vector2(1024, 768)
         End Function
         Public Overrides Sub BeginDrawScreenSpace()
         End Sub
-        Public Overrides Function GetTextSize(Text As String, Type As TextType) As Vector2
+        Public Overrides Function GetTextSize(ByVal Text As String, ByVal Type As TextType) As Vector2
             Return New Vector2(Text.Length * 8, 16)
         End Function
-        Public Overrides Function GetTextHeight(Type As TextType) As Single
+        Public Overrides Function GetTextHeight(ByVal Type As TextType) As Single
             Return 16
         End Function
-        Public Overrides Sub DrawText(Text As String, Position As Vector2, Type As TextType, Color As Vector4)
+        Public Overrides Sub DrawText(ByVal Text As String, ByVal Position As Vector2, ByVal Type As TextType, ByVal Color As Vector4)
+            Texts.Add(Text)
         End Sub
     End Class
 
     ''' <summary>
-    ''' Selects the menu item Name wherever it lies in the main menu and presses Enter on it.
+    ''' Selects the menu item Name wherever it lies in the main menu and presses Enter on it. Seed
+    ''' fixes the random blocks.
     ''' </summary>
-    Private Shared Function StartMatch(Name As String) As GameManager
-        ' A fixed seed gives the same random blocks on every run.
+    Friend Shared Function StartMatch(ByVal Name As String, ByVal Seed As Integer, Optional ByVal Keys As OnlineTests.TestKeyboard = Nothing,
+                                      Optional ByVal Mouse As OnlineTests.TestMouse = Nothing) As GameManager
         Rnd(-1)
-        Randomize(8)
-        Dim Keys As New OnlineTests.TestKeyboard
-        Dim GM As New GameManager(New UIConnection(Keys, New OnlineTests.TestMouse), New NullDrawer, Nothing)
+        Randomize(Seed)
+        Keys = If(Keys, New OnlineTests.TestKeyboard)
+        Dim GM As New GameManager(New UIConnection(Keys, If(Mouse, New OnlineTests.TestMouse)), New NullDrawer, Nothing)
         GM.MainMenu.Menu.ActualMenu = FindItem(GM.MainMenu.Menu.ActualMenu, Name)
         Keys.Held.Add(13)
         GM.Update()
@@ -76,7 +80,7 @@ Public Class AITests
         Return GM
     End Function
 
-    Friend Shared Function FindItem(Menu As SubMenu, Name As String) As SubMenu
+    Friend Shared Function FindItem(ByVal Menu As SubMenu, ByVal Name As String) As SubMenu
         For I = 0 To Menu.Items.Count - 1
             If Menu.Items(I).Name = Name Then
                 Menu.Selected = I
@@ -94,7 +98,7 @@ Public Class AITests
     ''' Runs frames about 1/60 s apart until Done holds or the game time reaches Time (in 60 Hz
     ''' frames). Returns whether Done held.
     ''' </summary>
-    Friend Shared Function RunUntil(GM As GameManager, Time As Single, Done As Func(Of Boolean)) As Boolean
+    Friend Shared Function RunUntil(ByVal GM As GameManager, ByVal Time As Single, ByVal Done As Func(Of Boolean)) As Boolean
         Dim T As Single = 0
         While T < Time
             Threading.Thread.Sleep(15)
@@ -105,7 +109,7 @@ Public Class AITests
         Return False
     End Function
 
-    Private Shared Function Enemy(Game As Game) As Person
+    Private Shared Function Enemy(ByVal Game As Game) As Person
         Return Game.Persons.First(Function(P) P.Team = 2)
     End Function
 
@@ -113,7 +117,7 @@ Public Class AITests
     ''' Once both have landed, brings the enemy to the first spot 300 to 550 units right of the
     ''' player with no block in between.
     ''' </summary>
-    Private Shared Function EnemyInSight(GM As GameManager) As Person
+    Private Shared Function EnemyInSight(ByVal GM As GameManager) As Person
         Dim Game = GM.Game, Player = Game.MainPerson, Enem = Enemy(Game)
         RunUntil(GM, 60, Function() False)
         Dim Spot = Enumerable.Range(6, 6).Select(Function(I) Player.Pos + New Vector2(I * 50, 0)).
@@ -124,7 +128,7 @@ Public Class AITests
 
     <Fact>
     Public Sub EnemyInSightTurnsOnThePlayerAndFires()
-        Dim GM = StartMatch("PlayDuel")
+        Dim GM = StartMatch("PlayDuel", 8)
         Try
             Dim Game = GM.Game, Player = Game.MainPerson, Enem = EnemyInSight(GM)
             Assert.True(RunUntil(GM, 240, Function() Game.Guns.TotalBullets > 0UL))
@@ -137,7 +141,7 @@ Public Class AITests
 
     <Fact>
     Public Sub EnemyThatLosesSightSearchesWhereThePlayerWasSeen()
-        Dim GM = StartMatch("PlayDuel")
+        Dim GM = StartMatch("PlayDuel", 8)
         Try
             Dim Game = GM.Game, Player = Game.MainPerson, Enem = EnemyInSight(GM)
             Assert.True(RunUntil(GM, 120, Function() (Enem.AI.Objetive - Player.Pos).Length < 100))
@@ -154,7 +158,7 @@ Public Class AITests
 
     <Fact>
     Public Sub EnemyOutOfSightHoldsFire()
-        Dim GM = StartMatch("PlayDuel")
+        Dim GM = StartMatch("PlayDuel", 8)
         Try
             Dim Game = GM.Game, Player = Game.MainPerson, Enem = Enemy(Game)
             ' The duel starts them about 2200 units apart, beyond the 650 that an AI sees.
@@ -167,18 +171,22 @@ Public Class AITests
     End Sub
 
     <Fact>
-    Public Sub DuelEndsWhenItsEnemyIsDead()
-        Dim GM = StartMatch("PlayDuel")
+    Public Sub DuelGoesOnToLevelTwoWhileThePlayerKeepsClicking()
+        Dim Mouse As New OnlineTests.TestMouse
+        Dim GM = StartMatch("PlayDuel", 8, Mouse:=Mouse)
         Try
-            Dim Game = GM.Game
+            Dim Game = GM.Game, First = Enemy(Game)
             RunUntil(GM, 20, Function() False)
-            Assert.False(Game.SubGame.GameEnded)
-
-            Enemy(Game).IsLive = False
-            Assert.True(RunUntil(GM, 30, Function() Game.SubGame.GameEnded))
-            ' An ended match holds everyone's fire.
-            RunUntil(GM, 2, Function() False)
-            Assert.True(Game.MainPerson.SupressFire)
+            First.IsLive = False
+            ' The button is held, aimed straight up, through the 5-second break.
+            Mouse.Pos = Game.Cam.ToViewCoordinates(Game.MainPerson.Pos - New Vector2(0, 1000))
+            Mouse.Left = True
+            Assert.True(RunUntil(GM, 400, Function() Enemy(Game) IsNot First))
+            Assert.False(Game.SubGame.ExitFlag)
+            Assert.Equal(GameState.Playing, GM.State)
+            Assert.True(Enemy(Game).IsLive)
+            GM.Draw()
+            Assert.Contains("2", CType(GM.Drawer, NullDrawer).Texts)
         Finally
             GM.Close()
         End Try

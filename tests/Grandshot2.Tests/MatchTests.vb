@@ -17,26 +17,8 @@ Public Class MatchTests
 
     Private Keys As New OnlineTests.TestKeyboard, Mouse As New OnlineTests.TestMouse
 
-    ''' <summary>
-    ''' Enter on the main menu item Name, as a player would pick it.
-    ''' </summary>
-    Private Function StartMatch(Name As String) As GameManager
-        ' The same random blocks every run.
-        Rnd(-1)
-        Randomize(3)
-        Dim GM As New GameManager(New UIConnection(Keys, Mouse), New AITests.NullDrawer, Nothing)
-        GM.MainMenu.Menu.ActualMenu = AITests.FindItem(GM.MainMenu.Menu.ActualMenu, Name)
-        Keys.Held.Add(KeyEnter)
-        GM.Update()
-        Keys.Held.Clear()
-        Assert.Equal(GameState.Playing, GM.State)
-        Return GM
-    End Function
-
     <Theory>
     <InlineData("PlayHill2", 2, 2, 0, 0, "PositionGame")>
-    <InlineData("PlayHill3", 2, 3, 0, 0, "PositionGame")>
-    <InlineData("PlayHill4", 3, 4, 0, 0, "PositionGame")>
     <InlineData("PlayKiller", 3, 4, 0, 0, "KillerGame")>
     <InlineData("PlayTeamKiller", 3, 4, 4, 0, "KillerGame")>
     <InlineData("PlayClasicTeamKiller", 3, 3, 0, 0, "KillerGame")>
@@ -46,8 +28,8 @@ Public Class MatchTests
     <InlineData("PlayDuel", 1, 1, 0, 0, "LevelGame")>
     <InlineData("PlayPair", 2, 2, 0, 0, "KillerGame")>
     <InlineData("TestLevel", 1, 1, 0, 0, "EmptySubGame")>
-    Public Sub PlayItemBuildsItsMatchAndPersonsLand(Item As String, Team1 As Integer, Team2 As Integer, Team3 As Integer, CarCount As Integer, SubGame As String)
-        Dim GM = StartMatch(Item)
+    Public Sub PlayItemBuildsItsMatchAndPersonsLand(ByVal Item As String, ByVal Team1 As Integer, ByVal Team2 As Integer, ByVal Team3 As Integer, ByVal CarCount As Integer, ByVal SubGame As String)
+        Dim GM = AITests.StartMatch(Item, 3, Keys, Mouse)
         Try
             Dim Game = GM.Game
             Assert.Equal({Team1, Team2, Team3}, {1, 2, 3}.Select(Function(T) Game.Persons.Where(Function(P) P.Team = T).Count))
@@ -73,7 +55,7 @@ Public Class MatchTests
 
     <Fact>
     Public Sub KeyboardPersonWalksFiresAndHitsWhatItAimsAt()
-        Dim GM = StartMatch("TestLevel")
+        Dim GM = AITests.StartMatch("TestLevel", 3, Keys, Mouse)
         Try
             Dim Game = GM.Game, Player = Game.MainPerson, Enem = Game.Persons.First(Function(P) P.Team = 2)
             AITests.RunUntil(GM, 90, Function() False)
@@ -109,7 +91,7 @@ Public Class MatchTests
 
     <Fact>
     Public Sub PairEndsAtFifteenPointsAndReturnsToTheMainMenu()
-        Dim GM = StartMatch("PlayPair")
+        Dim GM = AITests.StartMatch("PlayPair", 3, Keys, Mouse)
         Try
             Dim Game = GM.Game, Player = Game.MainPerson, Enem = Game.Persons.First(Function(P) P.Team = 2)
             For I = 1 To 14

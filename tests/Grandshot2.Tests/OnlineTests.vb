@@ -56,56 +56,9 @@ Public Class OnlineTests
         End Function
     End Class
 
-    ''' <summary>An 800x600 screen that keeps the texts of a frame.</summary>
-    Private Class TextDrawer
-        Inherits Drawer
-        Public Texts As New List(Of String)
-        Public Overrides Sub BeginScene()
-            Texts.Clear()
-        End Sub
-        Public Overrides Sub DrawText(ByVal Text As String, ByVal Position As Vector2, ByVal Type As TextType, ByVal Color As Vector4)
-            Texts.Add(Text)
-        End Sub
-        Public Overrides Function GetScreenSize() As Vector2
-            Return New Vector2(800, 600)
-        End Function
-        Public Overrides Function GetTextSize(ByVal Text As String, ByVal Type As TextType) As Vector2
-            Return New Vector2(Text.Length * 8, 16)
-        End Function
-        Public Overrides Function GetTextHeight(ByVal Type As TextType) As Single
-            Return 16
-        End Function
-        Public Overrides Sub EndScene()
-        End Sub
-        Public Overrides Sub FillPolygon(ByVal Polygon() As Vector2, ByVal Color As Vector4)
-        End Sub
-        Public Overrides Sub FillRectangle(ByVal Rect As Math.Box, ByVal Color As Vector4)
-        End Sub
-        Public Overrides Sub FillCircle(ByVal Position As Vector2, ByVal Radius As Single, ByVal Color As Vector4, ByVal CenterColor As Vector4, ByVal Sides As Integer)
-        End Sub
-        Public Overrides Sub FillGradientRectangle(ByVal Rect As Math.Box, ByVal Color1 As Vector4, ByVal Color2 As Vector4, ByVal IsVertical As Boolean)
-        End Sub
-        Public Overrides Sub FillDoubleRadiusCircle(ByVal Position As Vector2, ByVal MinRadius As Single, ByVal MaxRadius As Single, ByVal CenterColor As Vector4, ByVal OutterColor As Vector4, ByVal Sides As Integer)
-        End Sub
-        Public Overrides Sub FillCircle(ByVal Position As Vector2, ByVal Radius As Single, ByVal Color As Vector4, ByVal Sides As Integer)
-        End Sub
-        Public Overrides Sub FillCapsule(ByVal P1 As Vector2, ByVal P2 As Vector2, ByVal Color As Vector4, ByVal Width As Single)
-        End Sub
-        Public Overrides Sub FillCapsule(ByVal P1 As Vector2, ByVal P2 As Vector2, ByVal Color As Vector4, ByVal CenterColor As Vector4, ByVal Width As Single)
-        End Sub
-        Public Overrides Sub DrawCircle(ByVal Position As Vector2, ByVal Radius As Single, ByVal Color As Vector4, ByVal Width As Single, ByVal Sides As Integer)
-        End Sub
-        Public Overrides Sub DrawLine(ByVal P1 As Vector2, ByVal P2 As Vector2, ByVal Color As Vector4, ByVal Width As Single)
-        End Sub
-        Public Overrides Sub DrawGradientLine(ByVal P1 As Vector2, ByVal P2 As Vector2, ByVal Color1 As Vector4, ByVal Color2 As Vector4, ByVal Width As Single)
-        End Sub
-        Public Overrides Sub BeginDrawScreenSpace()
-        End Sub
-    End Class
-
     ''' <summary>One game in its online menu.</summary>
     Private Class Side
-        Public Keyboard As New TestKeyboard, Mouse As New TestMouse, Screen As New TextDrawer
+        Public Keyboard As New TestKeyboard, Mouse As New TestMouse, Screen As New AITests.NullDrawer
         Public Game As GameManager
 
         Sub New()
@@ -215,8 +168,8 @@ Public Class OnlineTests
     <Fact>
     Public Sub ABadAddressIsToldAndEscapeGoesBack()
         Dim Guest As New Side
-        ' The Join button, clicked with the mouse.
-        Guest.Click(400, 300)
+        ' The Join button, clicked with the mouse in the middle of the screen.
+        Guest.Click(512, 384)
         Assert.Equal(OnlineStage.IP, Guest.Stage)
         Guest.Type("NOWHERE")
         Assert.Equal(OnlineStage.IP, Guest.Stage)

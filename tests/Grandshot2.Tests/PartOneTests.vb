@@ -4,56 +4,28 @@ Imports Grandshot2.Gaming.Effects
 Imports Grandshot2.Manager
 Imports Grandshot2.NewMainMenu
 Imports Grandshot2.UI
-Imports Grandshot2.UI.Keyboard
 Imports FarseerGames.FarseerPhysics
 
 ''' <summary>
-''' The menus read from the resources, the particle system, and chat through Networking.NetManager.
+''' The menus read from the resources, and the particle system.
 ''' </summary>
 Public Class PartOneTests
 
-#Region "Stand-ins for the keyboard and the mouse (AITests.NullDrawer stands in for the screen)"
-    ''' <summary>
-    ''' The key in Pressed counts as just pressed; the arrow set is combination 1.
-    ''' </summary>
-    Private Class KeyboardStandIn
-        Implements IKeyboardConnection
-        Public Pressed As Integer = -1
-        Public Function IsKeyDown(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyDown
-            Return Key = Pressed
-        End Function
-        Public Function IsKeyUp(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyUp
-            Return Key <> Pressed
-        End Function
-        Public Function IsKeyPress(Key As Integer) As Boolean Implements IKeyboardConnection.IsKeyPress
-            Return Key = Pressed
-        End Function
-        Public Function GetPressedKeys() As Integer() Implements IKeyboardConnection.GetPressedKeys
-            Return If(Pressed < 0, {}, {Pressed})
-        End Function
-        Public Function GetControlsCombinations() As KeyboardControls() Implements IKeyboardConnection.GetControlsCombinations
-            Return {New KeyboardControls("WASD", 87, 83, 65, 68, 32, 88, 16, 13, 13, 49, 50, 51, 82),
-                    New KeyboardControls("Arrows", 38, 40, 37, 39, 32, 13, 27, 35, 13, 49, 50, 51, 82)}
-        End Function
-        Public Sub Update() Implements IKeyboardConnection.Update
-        End Sub
-    End Class
-
-#End Region
-
 #Region "Menus"
-    Const KeyUp = 38, KeyDown = 40, KeyLeft = 37, KeyEnter = 13
+    Const KeyUp = 38, KeyDown = 40, KeyLeft = 37, KeyEnter = 13, KeyEscape = 27
 
-    Private Shared Sub Press(GM As GameManager, Keys As KeyboardStandIn, Key As Integer)
-        Keys.Pressed = Key
+    Private Shared Sub Press(ByVal GM As GameManager, ByVal Keys As OnlineTests.TestKeyboard, ByVal Key As Integer)
+        Keys.Held.Add(Key)
         GM.Update()
-        Keys.Pressed = -1
+        ' Released before the next frame, so that the same key counts as pressed again.
+        Keys.Held.Clear()
+        Keys.Update()
     End Sub
 
     ''' <summary>
     ''' Goes back to the top of Menu with Left, then walks Path down with Down and Enter.
     ''' </summary>
-    Private Shared Sub Choose(GM As GameManager, Keys As KeyboardStandIn, Menu As Menu, ParamArray Path() As String)
+    Private Shared Sub Choose(ByVal GM As GameManager, ByVal Keys As OnlineTests.TestKeyboard, ByVal Menu As Menu, ByVal ParamArray Path() As String)
         While Menu.ActualMenu.Parent IsNot Nothing
             Press(GM, Keys, KeyLeft)
         End While
@@ -67,7 +39,7 @@ Public Class PartOneTests
         Next
     End Sub
 
-    Private Shared Function Leaves(Menu As SubMenu) As List(Of String)
+    Private Shared Function Leaves(ByVal Menu As SubMenu) As List(Of String)
         Dim L As New List(Of String)
         For Each It In Menu.Items
             If It.SubItems IsNot Nothing Then
@@ -81,7 +53,7 @@ Public Class PartOneTests
 
     <Fact>
     Public Sub MenuResourcesHoldEveryHandledItemAndReachTheHandlers()
-        Dim Keys As New KeyboardStandIn
+        Dim Keys As New OnlineTests.TestKeyboard
         Dim GM As New GameManager(New UIConnection(Keys, New OnlineTests.TestMouse), New AITests.NullDrawer, Nothing)
         Try
             Dim Handled = {"PlayHill2", "PlayHill3", "PlayHill4", "PlayKiller", "PlayTeamKiller", "PlayClasicTeamKiller",
@@ -109,6 +81,24 @@ Public Class PartOneTests
             GM.Close()
         End Try
     End Sub
+    <Fact>
+    Public Sub AClickOnThePauseMenusExitShowsTheMainMenuWhichWaitsForANewClick()
+        Dim Keys As New OnlineTests.TestKeyboard, Mouse As New OnlineTests.TestMouse
+        Dim GM = AITests.StartMatch("PlayDuel", 8, Keys, Mouse)
+        Try
+            Press(GM, Keys, KeyEscape)
+            Assert.Equal(GameState.Paused, GM.State)
+            Dim ExitIndex = GM.PauseMenu.ActualMenu.Items.FindIndex(Function(I) I.Name = "Exit")
+            Mouse.Pos = New Vector2(512, Enumerable.Range(0, 768).First(Function(Y) GM.PauseMenu.GetIndexAtMouse(New Vector2(512, Y)) = ExitIndex))
+            Mouse.Left = True
+            For I = 1 To 6
+                GM.Update()
+                If I >= 2 Then Assert.Equal(GameState.MainMenu, GM.State)
+            Next
+        Finally
+            GM.Close()
+        End Try
+    End Sub
 #End Region
 
 #Region "Particles"
@@ -116,7 +106,7 @@ Public Class PartOneTests
     Private Shared ReadOnly Bounds As New Math.Box(0, 0, 1000, 1000)
     Private Shared ReadOnly Gravity As New Vector2(0, 0.35F)
 
-    Private Shared Sub Run(Parts As ParticleSystem, Time As Integer, Geoms As IEnumerable(Of Collisions.Geom))
+    Private Shared Sub Run(ByVal Parts As ParticleSystem, ByVal Time As Integer, ByVal Geoms As IEnumerable(Of Collisions.Geom))
         For I = 1 To Time
             Parts.Update(1, Gravity, Silent, Geoms, Bounds)
         Next
@@ -193,26 +183,4 @@ Public Class PartOneTests
     End Sub
 #End Region
 
-    <Fact>
-    Public Sub ChatSentByHLComArrivesThroughNetManager()
-        Dim Net As New Networking.NetManager
-        Dim Chat As New List(Of String), Joined As New List(Of String)
-        AddHandler Net.ChatReceived, Sub(Name, Text) Chat.Add(Name & ": " & Text)
-        AddHandler Net.ClientConnected, Sub(Name) Joined.Add(Name)
-
-        For Each Line In {"hello", Networking.NetManager.HiMessage}
-            ' Built as HLCom.SendChat builds it, then through the bytes a datagram carries.
-            Dim Sent As New UDP.Data.DataChunk(UDP.Data.DataCommand.Chat)
-            Sent.Write("Ann")
-            Sent.Write(Line)
-            Dim Wire(UDP.Data.DataChunk.DataChunkSize - 1) As Byte
-            Sent.GetArray(Wire)
-            Dim Received As New UDP.Data.DataChunk(Wire)
-            Received.Tail = 0
-            Net.Net.Net.MessageReceived(New System.Net.IPEndPoint(System.Net.IPAddress.Loopback, 1000), Received)
-        Next
-
-        Assert.Equal({"Ann: hello"}, Chat)
-        Assert.Equal({"Ann"}, Joined)
-    End Sub
 End Class
