@@ -106,6 +106,17 @@ Public Class PartOneTests
     Private Shared ReadOnly Bounds As New Math.Box(0, 0, 1000, 1000)
     Private Shared ReadOnly Gravity As New Vector2(0, 0.35F)
 
+    ''' <summary>
+    ''' Counts the lines drawn, as the blood streaks are.
+    ''' </summary>
+    Private Class LineCounter
+        Inherits AITests.NullDrawer
+        Public Lines As Integer
+        Public Overrides Sub DrawLine(ByVal P1 As Vector2, ByVal P2 As Vector2, ByVal Color As Vector4, ByVal Width As Single)
+            Lines += 1
+        End Sub
+    End Class
+
     Private Shared Sub Run(ByVal Parts As ParticleSystem, ByVal Time As Integer, ByVal Geoms As IEnumerable(Of Collisions.Geom))
         For I = 1 To Time
             Parts.Update(1, Gravity, Silent, Geoms, Bounds)
@@ -164,7 +175,12 @@ Public Class PartOneTests
         For I = 1 To 10
             Parts.AddBloodDrops(New Vector2(300, 590), New Vector2(0, 1))
         Next
-        Run(Parts, 30, {Floor, Crate})
+        Run(Parts, 1, {Floor, Crate})
+        ' Each drop in flight is drawn as a streak.
+        Dim Counter As New LineCounter
+        Parts.Draw(Counter, Bounds)
+        Assert.Equal(10, Counter.Lines)
+        Run(Parts, 29, {Floor, Crate})
         Assert.Empty(Parts.Particles)
         Dim Splat = Parts.StaticBlood.Splats.Single
         Assert.Equal(10, Splat.BloodCount)
@@ -174,7 +190,7 @@ Public Class PartOneTests
         Parts.AddBloodDrops(New Vector2(750, 280), New Vector2(0, 1))
         Run(Parts, 30, {Floor, Crate})
         Dim Mark = Parts.Particles.Single
-        Assert.Equal(ParticleType.BloodMark, Mark.Type)
+        Assert.Equal(ParticleType.Blood, Mark.Type)
         Assert.Same(Crate, Mark.Relative)
         Dim Before = Mark.OriginP
         Crate.Body.Position += New Vector2(50, 0)

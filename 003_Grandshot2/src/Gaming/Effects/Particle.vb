@@ -5,8 +5,9 @@ Imports Grandshot2.Physics
 Namespace Gaming.Effects
     ''' <summary>
     ''' One particle. Life is its age and grows to LifeTime, when it dies. OriginP and DrawP are the
-    ''' ends of the streak drawn for blood marks; a mark rides on Relative, at RelativeP1 and
-    ''' RelativeP2 in that body's own coordinates.
+    ''' ends of the streak drawn for a blood drop, from where it started to where it is; a drop that
+    ''' has landed on a moving body rides on Relative, at RelativeP1 and RelativeP2 in that body's
+    ''' own coordinates.
     ''' </summary>
     Public Class Particle
         Public Type As ParticleType

@@ -115,7 +115,8 @@ Namespace Gaming.Effects
             Dim Landed As Boolean, LandPos As Vector2
             For Each P In Particles
                 P.Life += dt
-                Select Case P.Type
+                ' A drop that has landed on a moving body (its Relative) rides on it as a mark.
+                Select Case If(P.Relative Is Nothing, P.Type, ParticleType.BloodMark)
                     Case ParticleType.Blood, ParticleType.BulletSpark, ParticleType.BulletRem, ParticleType.Ice, ParticleType.FireSpark
                         P.Verlet.Update(Gravity, dt)
                         ' A fresh drop starts on the body that bleeds, so it is let out first.
@@ -149,7 +150,7 @@ Namespace Gaming.Effects
                         P.Verlet.Update(Vector2.Zero, dt)
                         P.Verlet.OldPos = P.Verlet.Pos - (P.Verlet.Pos - P.Verlet.OldPos) * Math.Geo.Max(1 - 0.03F * dt, 0)
                 End Select
-                If P.Type <> ParticleType.BloodMark Then P.DrawP = P.Pos
+                If P.Relative Is Nothing Then P.DrawP = P.Pos
                 If Not Area.Contains(P.Pos) Then P.Life = P.LifeTime
             Next
             Particles.RemoveAll(Function(P) P.Life >= P.LifeTime)
@@ -174,7 +175,6 @@ Namespace Gaming.Effects
                 P.Life = P.LifeTime
             Else
                 Dim Streak As Vector2 = Direction(P.Vel) * 3 * P.Size
-                P.Type = ParticleType.BloodMark
                 P.Relative = G
                 P.RelativeP1 = Math.Geo.Rotate(P.Pos - G.Body.Position, -G.Body.Rotation)
                 P.RelativeP2 = Math.Geo.Rotate(P.Pos + Streak - G.Body.Position, -G.Body.Rotation)
