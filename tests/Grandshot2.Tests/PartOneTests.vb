@@ -197,6 +197,21 @@ Public Class PartOneTests
         Run(Parts, 1, {Floor, Crate})
         Assert.Equal(Before.X + 50, Mark.OriginP.X, 2)
     End Sub
+
+    <Fact>
+    Public Sub GroundFireSetsAlightWhoeverStandsInItForTheShooter()
+        Dim GM = AITests.StartMatch("PlayDuel", 8)
+        Try
+            Dim Game = GM.Game, Player = Game.MainPerson, Shooter = Game.Persons.First(Function(P) P IsNot Player)
+            AITests.RunUntil(GM, 60, Function() False)
+            Dim Ground = Gaming.Weapons.GunManager.GetIntersections(Player.Pos, Player.Pos + New Vector2(0, 200), Game.GetStaticGeoms).OrderBy(Function(I) I.Distance).First.Pos
+            Game.Parts.AddFlameThrowerFireEm(Ground, Shooter.Ragdoll.RagdollID)
+            Assert.True(AITests.RunUntil(GM, 5, Function() Player.Ragdoll.RotGeo.Parameters.OnFire > 0))
+            Assert.Equal(Shooter.Ragdoll.RagdollID, Player.OnFireByID)
+        Finally
+            GM.Close()
+        End Try
+    End Sub
 #End Region
 
 End Class

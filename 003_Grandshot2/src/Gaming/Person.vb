@@ -895,6 +895,14 @@ Namespace Gaming
             FlamethrowerSound.Update(dt, Pos, Velocity, Game.Sound)
             If Live.IsLive Then
                 Dim Dead As Boolean = False
+                ' A ground fire left by a flamethrower sets alight the feet that come within 5 of it,
+                ' where its flames start, on behalf of the shooter.
+                For Each F In Game.Parts.Particles
+                    If F.Type = Effects.ParticleType.SmallFireEmiter AndAlso Ragdoll.RotGeo.GetNearestDistance(F.Pos - Ragdoll.RotGeo.Position) < 5 Then
+                        Ragdoll.RotGeo.Parameters.OnFire = Min(Ragdoll.RotGeo.Parameters.OnFire + 5, 1000)
+                        OnFireByID = F.RagdollID
+                    End If
+                Next
                 ' Each burning geom costs 0.01 * dt, so both burning together cost 0.02 * dt. The
                 ' kill goes to whoever set the fire.
                 If Ragdoll.ColGeo.Parameters.OnFire > 0 Then

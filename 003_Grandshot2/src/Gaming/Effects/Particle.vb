@@ -22,6 +22,8 @@ Namespace Gaming.Effects
         Public RelativeP1, RelativeP2 As Vector2
         ' Emitters count down to their next flame.
         Public TimeToEmit As Single
+        ' A ground fire burns on behalf of the shooter with this RagdollID.
+        Public RagdollID As Integer
 
         Public Sub New(ByVal Type As ParticleType, ByVal Pos As Vector2, ByVal Vel As Vector2, ByVal LifeTime As Single)
             Me.Type = Type

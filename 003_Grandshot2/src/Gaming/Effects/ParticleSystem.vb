@@ -95,11 +95,11 @@ Namespace Gaming.Effects
         End Sub
 
         ''' <summary>
-        ''' A small fire left by the flamethrower on the static world. The flames only burn the
-        ''' eye: nothing here knows the persons, so RagdollID gets no credit.
+        ''' A small fire left by the flamethrower on the static world. Person.Update sets alight
+        ''' whoever walks into it, on behalf of RagdollID.
         ''' </summary>
         Public Sub AddFlameThrowerFireEm(ByVal Pos As Vector2, ByVal RagdollID As Integer)
-            Particles.Add(New Particle(ParticleType.SmallFireEmiter, Pos, Vector2.Zero, 60))
+            Particles.Add(New Particle(ParticleType.SmallFireEmiter, Pos, Vector2.Zero, 60) With {.RagdollID = RagdollID})
         End Sub
 
         Private Shared Function Direction(ByVal V As Vector2) As Vector2
