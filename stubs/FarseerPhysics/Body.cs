@@ -28,6 +28,8 @@ namespace FarseerGames.FarseerPhysics.Dynamics
         public float AngularVelocity { get { return angularVelocity; } set { angularVelocity = value; } }
         public bool IsStatic { get; set; }
         public bool Enabled { get; set; } = true;
+        // Left out of the simulator's gravity (the car adds its own).
+        public bool IgnoreGravity { get; set; }
         // The game keeps its own sleep; this flag is only stored.
         public bool IsAutoIdle { get; set; }
         // Sum of the collision impulses the body took in the last Update.
@@ -64,7 +66,7 @@ namespace FarseerGames.FarseerPhysics.Dynamics
 
         internal void IntegrateVelocity(Vector2 gravity, float dt)
         {
-            LinearVelocity += (gravity + (force - LinearVelocity * LinearDragCoefficient) / mass) * dt;
+            LinearVelocity += ((IgnoreGravity ? Vector2.Zero : gravity) + (force - LinearVelocity * LinearDragCoefficient) / mass) * dt;
             AngularVelocity += torque / inertia * dt;
         }
         internal void IntegratePosition(float dt)

@@ -81,6 +81,7 @@ Namespace Physics
                 Geom = Factory.CreatePolygon(Simulator, Vertices, Position, Props.CarMass)
             End If
             Geom.FrictionCoefficient = Props.CarFriction
+            Geom.Body.IgnoreGravity = True
             Dim Group As Integer = Factory.ActualCollisionGroup
             Factory.ActualCollisionGroup += 1
             Geom.CollisionGroup = Group
@@ -104,6 +105,7 @@ Namespace Physics
         Private Function AddWheel(ByVal Simulator As FarseerGames.FarseerPhysics.PhysicsSimulator, ByVal Position As Vector2, ByVal Axle As Vector2, ByVal Radius As Single, ByVal Mass As Single, ByVal Sides As Integer, ByVal Group As Integer) As Wheel
             Dim G As Geom = Factory.CreateCircle(Simulator, New Box(Position.X + Axle.X - Radius, Position.Y + Axle.Y - Radius, Radius * 2, Radius * 2), Vector2.Zero, Mass, Sides)
             G.FrictionCoefficient = 1
+            G.Body.IgnoreGravity = True
             G.CollisionGroup = Group
             G.Parameters.car = Index
             Dim Pin As PinJoint = FarseerGames.FarseerPhysics.Factories.JointFactory.Instance.CreatePinJoint(Simulator, Geom.Body, Axle, G.Body, Vector2.Zero)
