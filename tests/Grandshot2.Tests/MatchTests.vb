@@ -13,7 +13,7 @@ Imports Grandshot2.UI.Keyboard
 ''' Matches built from the main menu's play items, stepped frame by frame through GameManager.
 ''' </summary>
 Public Class MatchTests
-    Const KeyD As Integer = 68, Key1 As Integer = 49, KeyEnter As Integer = 13
+    Const KeyD As Integer = 68, KeyX As Integer = 88, Key1 As Integer = 49, KeyEnter As Integer = 13
 
     Private Keys As New OnlineTests.TestKeyboard, Mouse As New OnlineTests.TestMouse
 
@@ -84,6 +84,42 @@ Public Class MatchTests
             Assert.Equal(Weapon.WeaponID.Machingun, Player.Weapon.ID)
             Assert.True(Game.Guns.TotalBullets > Fired)
             Assert.True(Hit)
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub HordeCarStandsOnItsWheelsAndItsDriverTakesItRight()
+        Dim GM = StartMatch("PlayHorde")
+        Try
+            Dim Game = GM.Game, Player = Game.MainPerson, Car = Game.Cars(0)
+            Dim Upright = Function() System.Math.Abs(Car.Geom.Body.Rotation) < 0.3 AndAlso Car.Wheels.All(Function(W) W.WheelGeom.Position.Y > Car.Geom.Position.Y + 10)
+            AITests.RunUntil(GM, 120, Function() False)
+            Assert.True(Upright(), $"car turned {Car.Geom.Body.Rotation}")
+
+            Player.Revive(New Vector2(Car.AABB.Min.X - 15, Car.Geom.Position.Y - 30))
+            AITests.RunUntil(GM, 60, Function() False)
+            Keys.Held.Add(KeyX)
+            AITests.RunUntil(GM, 1, Function() False)
+            Keys.Held.Clear()
+            Assert.Same(Player, Car.Driver)
+            ' Entering and driving keep the car on the ground.
+            Dim X0 = Car.Geom.Position.X, Y0 = Car.Geom.Position.Y, Top = Y0
+            Keys.Held.Add(KeyD)
+            AITests.RunUntil(GM, 180, Function()
+                                          Top = System.Math.Min(Top, Car.Geom.Position.Y)
+                                          Return False
+                                      End Function)
+            Keys.Held.Clear()
+            Assert.True(Car.Geom.Position.X > X0 + 150, $"drove from {X0} to {Car.Geom.Position.X}")
+            Assert.True(Top > Y0 - 20, $"rose from {Y0} to {Top}")
+            Assert.True(Upright(), $"car turned {Car.Geom.Body.Rotation}")
+
+            Keys.Held.Add(KeyX)
+            AITests.RunUntil(GM, 1, Function() False)
+            Keys.Held.Clear()
+            Assert.Null(Car.Driver)
         Finally
             GM.Close()
         End Try

@@ -120,6 +120,10 @@ Public Class Ragdoll
         End Get
         Set(ByVal value As Boolean)
             PosingSimulation = value
+            ' The circle and box stop colliding at once, so a driver set inside the car does not
+            ' push it in the step before the next Update.
+            RotGeo.CollisionEnabled = IsPosing And value
+            ColGeo.CollisionEnabled = IsPosing And value
         End Set
     End Property
     Public Sub BreakJoints()
