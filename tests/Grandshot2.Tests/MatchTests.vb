@@ -91,7 +91,7 @@ Public Class MatchTests
 
     <Fact>
     Public Sub HordeCarStandsOnItsWheelsAndItsDriverTakesItRight()
-        Dim GM = StartMatch("PlayHorde")
+        Dim GM = AITests.StartMatch("PlayHorde", 3, Keys, Mouse)
         Try
             Dim Game = GM.Game, Player = Game.MainPerson, Car = Game.Cars(0)
             Dim Upright = Function() System.Math.Abs(Car.Geom.Body.Rotation) < 0.3 AndAlso Car.Wheels.All(Function(W) W.WheelGeom.Position.Y > Car.Geom.Position.Y + 10)
