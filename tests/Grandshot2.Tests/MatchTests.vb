@@ -98,8 +98,8 @@ Public Class MatchTests
             AITests.RunUntil(GM, 120, Function() False)
             Assert.True(Upright(), $"car turned {Car.Geom.Body.Rotation}")
 
+            ' Placed beside the car, the player enters it at once, before anything can push it away.
             Player.Revive(New Vector2(Car.AABB.Min.X - 15, Car.Geom.Position.Y - 30))
-            AITests.RunUntil(GM, 60, Function() False)
             Keys.Held.Add(KeyX)
             AITests.RunUntil(GM, 1, Function() False)
             Keys.Held.Clear()
