@@ -91,12 +91,23 @@ Public Class MatchTests
 
     <Fact>
     Public Sub HordeCarStandsOnItsWheelsAndItsDriverTakesItRight()
+        Dim Upright = Function(C As Physics.Car) System.Math.Abs(C.Geom.Body.Rotation) < 0.3 AndAlso C.Wheels.All(Function(W) W.WheelGeom.Position.Y > C.Geom.Position.Y + 10)
+        ' Seeds 6, 38 and 47 once had a block's edge under the car's drop point, which rolled the car onto its roof.
+        For Each Seed In {6, 38, 47}
+            Dim Other = AITests.StartMatch("PlayHorde", Seed)
+            Try
+                AITests.RunUntil(Other, 60, Function() False)
+                Assert.True(Upright(Other.Game.Cars(0)), $"seed {Seed}: car turned {Other.Game.Cars(0).Geom.Body.Rotation}")
+            Finally
+                Other.Close()
+            End Try
+        Next
+
         Dim GM = AITests.StartMatch("PlayHorde", 3, Keys, Mouse)
         Try
             Dim Game = GM.Game, Player = Game.MainPerson, Car = Game.Cars(0)
-            Dim Upright = Function() System.Math.Abs(Car.Geom.Body.Rotation) < 0.3 AndAlso Car.Wheels.All(Function(W) W.WheelGeom.Position.Y > Car.Geom.Position.Y + 10)
-            AITests.RunUntil(GM, 120, Function() False)
-            Assert.True(Upright(), $"car turned {Car.Geom.Body.Rotation}")
+            AITests.RunUntil(GM, 60, Function() False)
+            Assert.True(Upright(Car), $"car turned {Car.Geom.Body.Rotation}")
 
             ' Placed beside the car, the player enters it at once, before anything can push it away.
             Player.Revive(New Vector2(Car.AABB.Min.X - 15, Car.Geom.Position.Y - 30))
@@ -114,7 +125,7 @@ Public Class MatchTests
             Keys.Held.Clear()
             Assert.True(Car.Geom.Position.X > X0 + 150, $"drove from {X0} to {Car.Geom.Position.X}")
             Assert.True(Top > Y0 - 20, $"rose from {Y0} to {Top}")
-            Assert.True(Upright(), $"car turned {Car.Geom.Body.Rotation}")
+            Assert.True(Upright(Car), $"car turned {Car.Geom.Body.Rotation}")
 
             Keys.Held.Add(KeyX)
             AITests.RunUntil(GM, 1, Function() False)

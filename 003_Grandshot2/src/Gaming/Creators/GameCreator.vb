@@ -34,13 +34,16 @@ Namespace Gaming.Creators
         ''' <summary>
         ''' One obstacle per 400 units of width, 200 or more from the side walls: half are static
         ''' blocks standing on the floor, no higher than 120, so no person or car (at 0.8 of the
-        ''' height) starts inside one; the rest are loose boxes and balls dropped from above.
+        ''' height) starts inside one, and none within 100 of the car's drop point (0.8 of the
+        ''' width), whose edge would roll the landing car onto its roof; the rest are loose boxes
+        ''' and balls dropped from above.
         ''' </summary>
         Public Sub CreateRandom(ByVal CanvasSize As Vector2)
             For i As Integer = 1 To CInt(CanvasSize.X / 400)
                 Dim X As Single = 200 + Rnd() * (CanvasSize.X - 400)
                 Dim Size As New Vector2(60 + Rnd() * 240, 40 + Rnd() * 80)
                 If Rnd() < 0.5F Then
+                    If X < CanvasSize.X * 0.8F + 100 AndAlso X + Size.X > CanvasSize.X * 0.8F - 100 Then Continue For
                     Dim Block As New BoxGeomCreator(New Box(X, CanvasSize.Y - Size.Y, Size.X, Size.Y), 0)
                     Block.IsStatic = True
                     Add(Block)
