@@ -69,6 +69,8 @@ public class HLComTests
 
             client.Com.SendChat("hello");
             server.WaitFor("Ann - hello");
+            // The server hands a client's line on to the other clients.
+            other.WaitFor("Ann - hello");
 
             server.Com.SendChat("welcome");
             client.WaitFor("Host - welcome");

@@ -21,7 +21,7 @@ namespace UDP.Networking
         public void AddClient(Client C)
         {
             if(!IsServer) throw new ApplicationException("Only servers can add clients");
-            if(!this.Items.ContainsKey(C)) Items.Add(C,"");
+            lock (Items) if(!this.Items.ContainsKey(C)) Items.Add(C,"");
         }
 
         public void LoadNameList(DataChunk Data)
@@ -40,7 +40,7 @@ namespace UDP.Networking
         {
             if(!IsServer) throw new ApplicationException("Only servers can set client names");
             if(name == "") throw new ArgumentException("Name can't be empty");
-            Items[C] = name;
+            lock (Items) Items[C] = name;
         }
 
         public List<string> GetNameList()

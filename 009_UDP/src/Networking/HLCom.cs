@@ -115,6 +115,9 @@ namespace UDP.Networking
             {
                 case DataCommand.Chat:
                     EventDriver.MessageReceived("Name",new Client(Sender),Data);
+                    if (Net.IsServer) lock (Names.Items)
+                        foreach (var C in Names.Items.Keys)
+                            if (!C.Equals(new Client(Sender))) Net.SendData(Data, C.EndPoint);
                     break;
             }
         }
@@ -123,7 +126,7 @@ namespace UDP.Networking
         {
             if (Net.IsServer)
             {
-                foreach (var I in Names.Items)
+                lock (Names.Items) foreach (var I in Names.Items)
                 {
                     var C= I.Key;
                     Net.SendData(Data, C.EndPoint);
