@@ -199,6 +199,38 @@ Public Class PartOneTests
     End Sub
 
     <Fact>
+    Public Sub AKillingHitStartsTheKillWaves()
+        Dim Live As New Gaming.LiveManager(1, 1)
+        Assert.True(Live.Dammage(100))
+        Assert.NotEmpty(Live.KillWaves.Waves)
+    End Sub
+
+    ''' <summary>
+    ''' A big fire on camera adds one line to a frame, and every edge of every wall casts a shadow.
+    ''' </summary>
+    <Fact>
+    Public Sub AMatchDrawsABigFireOnceAndShadowsEveryWallEdge()
+        Dim GM = AITests.StartMatch("PlayDuel", 8)
+        Try
+            Dim Game = GM.Game, Counter As New LineCounter
+            AITests.RunUntil(GM, 5, Function() False)
+            Game.Drawer = Counter
+            Game.Parts.Particles.Clear()
+            Game.Draw()
+            Dim Plain = Counter.Lines
+            Counter.Lines = 0
+            Game.Parts.Particles.Add(New Particle(ParticleType.BigFire, Game.Cam.CameraRectangle.Center, New Vector2(0, -1), 40))
+            Game.Draw()
+            Assert.Equal(Plain + 1, Counter.Lines)
+
+            Dim Walls = Game.World.Where(Function(G) G.Body.IsStatic)
+            Assert.Equal(Walls.Sum(Function(G) G.WorldVertices.Count), Game.GetOclussionVisionPolygons(Game.MainPerson.Pos).Count)
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub GroundFireSetsAlightWhoeverStandsInItForTheShooter()
         Dim GM = AITests.StartMatch("PlayDuel", 8)
         Try

@@ -445,8 +445,9 @@ Partial Public Class Game
         Dim Vertices As FarseerGames.FarseerPhysics.Collisions.Vertices = Geom.WorldVertices
         Dim LastVertex As Vector2 = Vertices(0)
         Dim Polygons As New List(Of List(Of Vector2))
-        For X = 1 To Vertices.Count - 1
-            Dim Vertex As Vector2 = Vertices(X)
+        ' The last pass takes the closing edge, from the last vertex back to the first.
+        For X = 1 To Vertices.Count
+            Dim Vertex As Vector2 = Vertices(X Mod Vertices.Count)
             Dim Polygon As New List(Of Vector2)
             Polygon.Add(LastVertex)
             Polygon.Add(Vertex)
@@ -478,7 +479,7 @@ Partial Public Class Game
             Me.Parts.StaticBlood.DrawPolygons(Drawer, Cam.CameraRectangle)
             Drawer.StopDrawingBlood()
 
-            DrawParticles(From P In Parts.Particles Where Not (P.Type = ParticleType.Smoke OrElse P.Type = ParticleType.Fire))
+            DrawParticles(From P In Parts.Particles Where Not (P.Type = ParticleType.Smoke OrElse P.Type = ParticleType.Fire OrElse P.Type = ParticleType.BigFire))
             DrawParticles(From P In Parts.Particles Where P.Type = ParticleType.Smoke OrElse P.Type = ParticleType.Fire OrElse P.Type = ParticleType.BigFire)
             DrawGunFire()
         Else

@@ -76,6 +76,7 @@ Namespace Gaming
             ' fighter do not repeat them.
             If IsLiveBefore AndAlso Me.Live <= 0.0F Then
                 For i As Integer = 0 To 4
+                    KillWaves.AddWave()
                     KillWaves.Update(Rnd() * 0.2F)
                 Next
                 HasKilledFlag = True
