@@ -454,7 +454,7 @@ Namespace Gaming.AI
                             ' Pushes away from the rocket's static impact point when that point is
                             ' within 600 units.
                             Dim vec2 As Vector2 = Parent.Pos - Bullet.StaticIntersection.Pos
-                            If vec2.Length < 600 Then
+                            If Not IsNothing(Bullet.StaticIntersection.Geom) AndAlso vec2.Length < 600 Then
                                 Vec += Vector2.Normalize(Parent.Pos - Bullet.StaticIntersection.Pos) * 1.0F
                             End If
                         End If

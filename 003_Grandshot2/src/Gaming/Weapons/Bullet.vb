@@ -119,6 +119,7 @@ Namespace Gaming.Weapons
             End If
 
             L = GunManager.GetIntersections(Position, Position - (Velocity * 10000), StaticGeoms)
+            L.Sort(Function(X, Y) X.Distance.CompareTo(Y.Distance))
             If L.Count > 0 Then
                 PositionHint = L(0).Pos
             Else
@@ -129,7 +130,8 @@ Namespace Gaming.Weapons
 
         ''' <summary>
         ''' Dynamic geoms are tested over twice this step's travel. The static hit from
-        ''' ComputeStaticIntersection is added only when it is closer than that ray's end.
+        ''' ComputeStaticIntersection is added only when there is one and it is closer than that
+        ''' ray's end.
         ''' </summary>
         Public Function GetIntersections(ByVal DynamicGeoms As IEnumerable(Of FarseerGames.FarseerPhysics.Collisions.Geom), ByVal dt As Single) As List(Of Intersection)
             Dim aPos = Position
@@ -139,7 +141,7 @@ Namespace Gaming.Weapons
             Dim OtherDistance = (aPos - StaticIntersection.Pos)
             Dim MainDistance = (aPos - aBPos)
 
-            If OtherDistance.Length < MainDistance.Length Then
+            If Not IsNothing(StaticIntersection.Geom) AndAlso OtherDistance.Length < MainDistance.Length Then
                 Intersections.Add(StaticIntersection)
             End If
 
