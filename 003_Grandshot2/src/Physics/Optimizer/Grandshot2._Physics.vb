@@ -43,7 +43,7 @@ Namespace Physics.Optimizer
 
             Me.Canvas = Canvas
 
-            Grid = New List(Of T)(CInt(NumberOfCells.X), CInt(NumberOfCells.Y)) {}
+            Grid = New List(Of T)(CInt(NumberOfCells.X) - 1, CInt(NumberOfCells.Y) - 1) {}
 
             Initialize()
         End Sub
@@ -410,7 +410,7 @@ Math.Geo.Max(200.0F, Canvas.Width / 34), Canvas.Height)
 
             ColGrid = New DensityGrid(Of Geom)(CellSize, _
                                                New Box(Canvas.X - 500, Canvas.Y - 500, _
-                                               Canvas.Width + 500, Canvas.Height + 500))
+                                               Canvas.Width + 1000, Canvas.Height + 1000))
 
         End Sub
 
@@ -554,6 +554,10 @@ Math.Geo.Max(200.0F, Canvas.Width / 34), Canvas.Height)
 
                     InAccelerationFlag = True
 
+                    ' The stretch is undone, so the next geom's Visible test sees the camera box.
+                    .Min.Y += 1000
+                    .Max.Y -= 1000
+
                 End With
 
 
@@ -696,6 +700,8 @@ Math.Geo.Max(200.0F, Canvas.Width / 34), Canvas.Height)
                 .Max.Y += 1000
 
             End With
+            ' The stretched camera box, kept for the restore test below.
+            Dim CamBox As Box = CamRect
 
             ' Collect bodies that are not in the cache
             ' Move them to the cache
@@ -748,7 +754,7 @@ Math.Geo.Max(200.0F, Canvas.Width / 34), Canvas.Height)
 
                     Case GeomParameters.CacheDelteType.Cached
 
-                        If CamRect.IntersectsWith(Cache(I).AABB) = True Then
+                        If CamBox.IntersectsWith(Cache(I).AABB) = True Then
                             Index.Add(I)
                         End If
 
