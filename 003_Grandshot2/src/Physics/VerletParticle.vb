@@ -70,11 +70,11 @@ Public Structure VerletParticle
     End Sub
 
     Public Function Collide(ByVal Geom As FarseerGames.FarseerPhysics.Collisions.Geom) As Boolean
-        ' A point inside the bounding box returns True without changing its motion; only the exact
-        ' Geom test applies the bounce.
-        If Pos.X >= Geom.AABB.Min.X And Pos.X <= Geom.AABB.Max.X And _
-            Pos.Y >= Geom.AABB.Min.Y AndAlso Pos.Y <= Geom.AABB.Max.Y Then
-            Return True
+        ' A point outside the bounding box returns False at once; a point inside the Geom itself
+        ' bounces and returns True.
+        If Not (Pos.X >= Geom.AABB.Min.X And Pos.X <= Geom.AABB.Max.X And _
+            Pos.Y >= Geom.AABB.Min.Y AndAlso Pos.Y <= Geom.AABB.Max.Y) Then
+            Return False
         ElseIf Geom.Collide(Pos) Then
 
             Dim F As FarseerGames.FarseerPhysics.Collisions.Feature
@@ -85,8 +85,8 @@ Public Structure VerletParticle
             Dim Tang As Vector2 = New Vector2(-Normal.Y, Normal.X)
             ' The normal part is damped to 0.9 and reversed below; the tangential part keeps its
             ' full weight.
-            Dim VelN As Vector2 = ((Pos - OldPos) * Normal) * 0.9F
-            Dim VelT As Vector2 = ((Pos - OldPos) * Tang) * 1
+            Dim VelN As Vector2 = (Vector2.Dot(Pos - OldPos, Normal) * Normal) * 0.9F
+            Dim VelT As Vector2 = (Vector2.Dot(Pos - OldPos, Tang) * Tang) * 1
             Dim VelO As Vector2 = VelT - VelN
             ' Moving OldPos sets the outgoing velocity for the next Update.
             OldPos = Pos - VelO
@@ -121,6 +121,11 @@ Public Structure VerletParticle
         Dim d As Vector2 = (P2 - P1.Pos)
 
         Dim L As Single = d.Length
+        ' As above, a particle sitting on P2 is moved along X rather than divided by zero.
+        If L = 0 Then
+            d = Vector2.UnitX
+            L = 1
+        End If
         ' Only P1 moves, by half the error; P2 is read and never written.
         Dim diff As Single = (L - Distance) / (L * 2)
         P1.Pos += d * diff * 1

@@ -122,7 +122,7 @@ Namespace Gaming.Effects
                         ' A fresh drop starts on the body that bleeds, so it is let out first.
                         If P.Type <> ParticleType.Blood OrElse P.Life > 2 Then
                             For Each G In Geoms
-                                If P.Verlet.Collide(G) AndAlso G.Collide(P.Pos) Then
+                                If G.Collide(P.Pos) Then
                                     If P.Type = ParticleType.Blood Then
                                         Land(P, G)
                                         Landed = True : LandPos = P.Pos
@@ -197,8 +197,8 @@ Namespace Gaming.Effects
                 VerletParticle.ConstraintDistance(S.P1, S.P2, 4)
                 For Each G In Geoms
                     Dim Hit As Boolean
-                    If S.P1.Collide(G) AndAlso G.Collide(S.P1.Pos) Then S.P1.Pos = S.P1.OldPos : Hit = True
-                    If S.P2.Collide(G) AndAlso G.Collide(S.P2.Pos) Then S.P2.Pos = S.P2.OldPos : Hit = True
+                    If G.Collide(S.P1.Pos) Then S.P1.Pos = S.P1.OldPos : Hit = True
+                    If G.Collide(S.P2.Pos) Then S.P2.Pos = S.P2.OldPos : Hit = True
                     If Hit AndAlso Not S.HasHit Then
                         S.HasHit = True
                         PendingSounds(SoundType.Shell) = S.P1.Pos
