@@ -11,9 +11,9 @@ Public Class ColorFilter
     End Sub
 
     Private Shared Function ToGray(ByVal Color As Vector3) As Vector3
-        ' The weights sum to 1.09, so gray can be brighter than the input. FilterColor clamps the
+        ' The weights sum to 0.99, so gray keeps the input's brightness. FilterColor clamps the
         ' result.
-        Dim V As Single = Color.X * 0.21F + Color.Y * 0.71F + Color.Z * 0.17
+        Dim V As Single = Color.X * 0.21F + Color.Y * 0.71F + Color.Z * 0.07
         Return New Vector3(V, V, V)
     End Function
 

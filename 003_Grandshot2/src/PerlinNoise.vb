@@ -39,7 +39,7 @@ Public Class PerlinNoise
         Harmonics.Add(New Harmonic(100, 0.1))
 
 
-        For Each Harm In Harmonics
+        For Each Harm In Me.Harmonics
             Result += Noise.GetBicubic(Pos * Harm.Freq * Scale) * Harm.Amplitude
             Devider += Harm.Amplitude
         Next

@@ -12,7 +12,7 @@ Public Class Averager
     Private UpdateCount As Byte
     Public Sub New(ByVal Samples As Integer)
         Values = New Single(Samples - 1) {}
-        Me.SamplesCount = 1
+        Me.SamplesCount = 0
         Enabled = True
     End Sub
     Public Sub Update(ByVal ActualValue As Single)
