@@ -31,8 +31,9 @@ namespace GenGraphicEngine
                 EdgeParams( B.Vertex, C.Vertex, out NormalC, out TangentC );
 
                 // Offsets both segments by their normals and intersects them; the joint normal
-                // points from B to that crossing, so its length grows as the corner sharpens.
-                Vector2 NewB1 = A.Vertex + NormalA;
+                // points from B to that crossing, so its length grows as the corner sharpens. The
+                // offset ray starts beside B, so parallel segments keep the normal of the first.
+                Vector2 NewB1 = B.Vertex + NormalA;
                 Vector2 NewB2 = NewB1 + TangentA * RayRayInstersection( NewB1, NewB1 + TangentA, C.Vertex + NormalC, C.Vertex + NormalC + TangentC );
                 NormalB = NewB2 - B.Vertex;
             }
