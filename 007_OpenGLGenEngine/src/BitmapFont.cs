@@ -77,9 +77,12 @@ namespace OpenGLGenEngine
             G.SmoothingMode = SmoothingMode.AntiAlias;
             G.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias;
             this.InitChars(G, firstChar, lastChar, F, Size);
+            G.Dispose();
             if (oversampling != 1)
             {
+                Bitmap Oversampled = Result;
                 Result = Resample(Result, Result.Width / oversampling, Result.Height / oversampling);
+                Oversampled.Dispose();
             }
             this.Data = Result;
 
@@ -143,9 +146,8 @@ namespace OpenGLGenEngine
                     x += oversampling - (x % oversampling);
                 }
             }
-            // Halves the oversampled height no matter what the factor is, so this equals the true
-            // height only when the oversampling is 2.
-            this._height = Font.Height / 2;
+            // Divides the oversampled height by the factor, giving the true height.
+            this._height = Font.Height / oversampling;
         }
 
         public int MeausureString(string Text)
@@ -153,7 +155,8 @@ namespace OpenGLGenEngine
             int Result = 0;
             for (int i = 0; i < Text.Length; i++)
             {
-                Rectangle R = TextCoords[(int)Text[i]];
+                // Codes past the array measure as code 0, which is never rendered.
+                Rectangle R = TextCoords[Text[i] < TextCoords.Length ? Text[i] : 0];
                 Result += R.Width - 2 * border;
             }
             return Result;

@@ -80,9 +80,9 @@ namespace OpenGLGenEngine
             foreach (char c in Text)
             {
                 // This uses the same advance as Draw (width minus one), so measured width matches
-                // drawn width. Characters are used directly as indices, so any char past the array
-                // length throws.
-                Result += IntCoords[c].Width - 1;
+                // drawn width. Characters past the array length measure as code 0, as DrawChar
+                // draws them.
+                Result += IntCoords[c < IntCoords.Length ? c : 0].Width - 1;
             }
             return Result;
         }
@@ -93,7 +93,7 @@ namespace OpenGLGenEngine
         /// </summary>
         public float DrawChar(char c, float x, float y)
         {
-            int index = (int)c;
+            int index = c < Coords.Length ? c : 0;
             RectangleF Coord = Coords[index];
             Rectangle IntCoord = IntCoords[index];
             GL.TexCoord2(Coord.X, Coord.Y); GL.Vertex2(x, y);
