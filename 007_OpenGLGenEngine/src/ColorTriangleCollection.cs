@@ -58,8 +58,8 @@ namespace OpenGLGenEngine
                 *this.WritePointer = value;
                 this.WritePointer++;
 
-                //Checks for overflowing and sets overflow flag
-                if (WritePointer > maxPointer)
+                //Checks for overflowing and sets overflow flag once the buffer is full
+                if (WritePointer >= maxPointer)
                 {
                     OverflowFlag = true;
                 }

@@ -68,10 +68,11 @@ namespace OpenGLGenEngine {
 
         public unsafe void Resize(int maxTriangleCount)
         {
-            // The old memory is freed and the contents are lost; the write position is reset
-            // below.
+            // The old memory is freed and the contents are lost; the write position and count are
+            // reset below.
             data.Resize(maxTriangleCount * 3 * vertexSize);
             this.WritePointer = data.data;
+            Count = 0;
             this.maxPointer = data.data + MaxTriangleCount;
 
         }
@@ -89,6 +90,11 @@ namespace OpenGLGenEngine {
             this.maxPointer = data.data + MaxTriangleCount;
         }
 
+        ~VertexArrayBatch ()
+        {
+            data.Free ();
+        }
+
         /// <summary>
         /// Specifies an array of triangles to be drawn if DrawArrays is called
         /// </summary>
@@ -100,7 +106,7 @@ namespace OpenGLGenEngine {
             foreach ( ColorTriangle T in Triangles ) {
                 *( ptr ) = T;
                 ptr++;
-                if ( ptr > maxPointer ) {
+                if ( ptr >= maxPointer ) {
                     break;
                 }
             }

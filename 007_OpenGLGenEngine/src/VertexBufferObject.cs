@@ -85,12 +85,12 @@ namespace OpenGLGenEngine
             for ( int i = 0; i < count; i++ ) {
                 GenGraphicEngine.ColorTriangle T = Triangles[i];
                 VC.Add ( T );
-                // The triangle that set the flag has already been written but is not counted in
-                // the return value.
+                Written++;
+                // The triangle that set the flag filled the buffer and is counted; later ones
+                // would not fit.
                 if ( VC.OverflowFlag ) {
                     break;
                 }
-                Written++;
             }
 
             this.Unmap ();
