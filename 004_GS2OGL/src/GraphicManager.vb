@@ -25,7 +25,7 @@ Public Class GraphicManager
     Sub InitAll()
         Init(Control)
 
-        SetQual(True)
+        If G IsNot Nothing Then SetQual(True)
     End Sub
     Sub Init(ByVal GraphObj As Control)
         ' Zero-area controls, such as a minimized window, are skipped, so G, DG and Buffer keep
@@ -33,6 +33,8 @@ Public Class GraphicManager
         If GraphObj.Width * GraphObj.Height > 0 Then
 
         
+            ' The previous buffer and both Graphics objects are released before new ones are made.
+            If G IsNot Nothing Then G.Dispose() : Buffer.Dispose() : DG.Dispose()
             DG = GraphObj.CreateGraphics
             DG.InterpolationMode = InterpolationMode.NearestNeighbor
             DG.CompositingQuality = CompositingQuality.HighSpeed
