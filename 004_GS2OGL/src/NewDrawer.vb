@@ -29,7 +29,7 @@ Public Class NewDrawer
     Public Sub New(ByVal Panel1 As Tao.Platform.Windows.SimpleOpenGlControl)
         Control = Panel1
         Gl.glClearColor(0, 0, 0, 1)
-        Gl.glPolygonMode(Gl.GL_FRONT_AND_BACK, Gl.GL_POLYGON)
+        Gl.glPolygonMode(Gl.GL_FRONT_AND_BACK, Gl.GL_FILL)
         Gl.glViewport(0, 0, Panel1.Width, Panel1.Height)
 
         Gl.glMatrixMode(Gl.GL_PROJECTION)
@@ -354,6 +354,7 @@ Partial Public Class SpriteFont
         Height = Font.Height
         ' The range is inclusive, 32 to 161, which is 130 characters.
         InitCharacters(GetCharRange(32, 161), Font, G, Bmp)
+        G.Dispose()
         Bitmap = Bmp
         TexIndex = CreateGLTexture(Bmp)
     End Sub

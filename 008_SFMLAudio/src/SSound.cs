@@ -29,7 +29,7 @@ namespace SFMLAudio
 				base.Position = value;
 				if (Sound != null)
 				{
-					Sound.Position = new SFML.Audio.Vector3(0.9f, 0, 0);
+					Sound.Position = new SFML.Audio.Vector3(value.X, value.Y, 0);
 				}
 			}
 		}
