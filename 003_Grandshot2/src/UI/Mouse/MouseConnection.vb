@@ -47,10 +47,10 @@ Namespace UI.Mouse
 
             NState.FromMouseConnection(Me)
 
-            ' The event receives the previous position. State is updated only after handlers run,
-            ' so they still see the old values.
+            ' The event receives the movement since the last update. State is updated only after
+            ' handlers run, so they still see the old values.
             If State.Position <> NState.Position Then
-                RaiseEvent MouseMove(State.Position)
+                RaiseEvent MouseMove(NState.Position - State.Position)
                 State.Position = NState.Position
             End If
 
