@@ -14,8 +14,8 @@ Namespace UI.Controls
         Public Overrides Sub KeyPress(ByVal Key As Integer)
             MyBase.KeyPress(Key)
 
-            ' Windows virtual-key codes for the arrow keys. Both fall inside Space..Z, so they
-            ' must be tested before that range.
+            ' Windows virtual-key codes for the arrow keys. Like the page, Home, End, Insert and
+            ' Delete keys, they lie between Space and 0, where no key types a character.
             Const Left = 37
             Const Right = 39
 
@@ -26,29 +26,29 @@ Namespace UI.Controls
             If Key = System.Windows.Forms.Keys.Enter Then
                 MyBase.RaiseClick()
             ElseIf Key >= System.Windows.Forms.Keys.NumPad0 And Key <= System.Windows.Forms.Keys.NumPad9 Then
-                ' NumPad0 is 96, so this appends the digits 0-9.
-                Text = Text & (Key - 96)
+                ' NumPad0 is 96, so this inserts the digits 0-9.
+                Text = Text.Insert(SelectionStart, CStr(Key - 96))
                 SelectionStart += 1
             ElseIf Key = System.Windows.Forms.Keys.Decimal Then
-                Text = Text & "."
+                Text = Text.Insert(SelectionStart, ".")
                 SelectionStart += 1
             ElseIf Key = System.Windows.Forms.Keys.Subtract Then
-                Text = Text & "-"
+                Text = Text.Insert(SelectionStart, "-")
                 SelectionStart += 1
             ElseIf Key = System.Windows.Forms.Keys.Multiply Then
-                Text = Text & "*"
+                Text = Text.Insert(SelectionStart, "*")
                 SelectionStart += 1
             ElseIf Key = System.Windows.Forms.Keys.Divide Then
-                Text = Text & "/"
+                Text = Text.Insert(SelectionStart, "/")
                 SelectionStart += 1
             ElseIf Key = Left Then
                 SelectionStart = Math.Geo.Max(SelectionStart - 1, 0)
             ElseIf Key = Right Then
                 SelectionStart = Math.Geo.Min(SelectionStart + 1, Text.Length)
-            ElseIf Key >= System.Windows.Forms.Keys.Space And Key <= System.Windows.Forms.Keys.Z Then
+            ElseIf Key = System.Windows.Forms.Keys.Space Or (Key >= System.Windows.Forms.Keys.D0 And Key <= System.Windows.Forms.Keys.Z) Then
                 ' For Space, digits and letters, the key code equals the character code, so
                 ' letters arrive upper case.
-                Text = Text & Chr(Key)
+                Text = Text.Insert(SelectionStart, Chr(Key))
                 SelectionStart += 1
             ElseIf Key = System.Windows.Forms.Keys.Back Then
                 If SelectionStart > 0 Then
