@@ -352,6 +352,7 @@ Namespace Gaming
                                 Dim L As Single = Min(c.Distance(Pos), c.Distance(Ragdoll.RotGeo.Position))
                                 If (L < Dis) Then
                                     Dis = L
+                                    If Not IsNothing(Car) Then Car.Driver = Nothing
                                     Car = c
                                     Car.Driver = Me
                                     HasGrabbed = True
@@ -375,6 +376,7 @@ Namespace Gaming
                                             ' taken in the same press.
                                             SetWeapon(2)
                                             k.HasGrabbed = True
+                                            HasGrabbed = True
                                             Dim G As Weapon = Game.GetWeaponByID(k.Weapon)
                                             If G.ID <> Weapon.ID Then
                                                 SetWeapon(G, ActualWeaponIndex)
