@@ -73,9 +73,9 @@ Namespace NewMainMenu
                         MouseSelected = -1
                     End If
                 End If
-                ' A value equal to Count is not caught here; the clamp on the next line brings it
-                ' to Count-1.
-                If MouseSelected > ActualMenu.Items.Count Then MouseSelected = -1
+                ' The rows below the last item select nothing; the clamp on the next line keeps
+                ' the value within -1..Count-1.
+                If MouseSelected >= ActualMenu.Items.Count Then MouseSelected = -1
                 MouseSelected = Math.Geo.Min(Math.Geo.Max(MouseSelected, -1), ActualMenu.Items.Count - 1)
 
                 ' The click sound plays only when the selection actually changes.
