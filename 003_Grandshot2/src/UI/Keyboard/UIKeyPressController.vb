@@ -26,6 +26,7 @@ Namespace UI.Keyboard
             ' ReDim gives MaxCount+1 slots. More keys held at once than that throws in Update.
             ReDim State(MaxCount)
             ReDim LastState(MaxCount)
+            lastStateTail = -1
 
             Pressed = New List(Of Integer)
             Unpressed = New List(Of Integer)
