@@ -146,6 +146,7 @@ Public Class GameManager
                 Drawer.PostDraw()
             Case GameState.MainMenu
                 Drawer.FirePow = 2
+                UI.Keyboard.Update()
                 Drawer.EffectsOnScreenSpace = True
                 MainMenu.Draw(Drawer)
                 DrawNetState()
