@@ -9,10 +9,11 @@ Namespace Gaming.Subgames
 Public Class LevelGame
     Inherits SubGame
     Dim ActualLevel As Integer = 1 : Public EnemCount As Integer = 1
-    Dim OriginalDificulty As Single
+    Dim OriginalDificulty, OriginalAISpeed As Single
     Public Sub New(ByVal Game As Game)
         MyBase.New(Game)
         OriginalDificulty = Game.Difficulty
+        OriginalAISpeed = Game.AISpeed
     End Sub
     Private Sub AdvanceLevel()
         ' Steeper than the wave mode: after 5 wins difficulty is 1.2^5 ≈ 2.49 times the start and
@@ -101,9 +102,11 @@ Public Class LevelGame
         End If
     End Sub
     ''' <summary>
-    ''' The enemy count becomes the number of persons not friendly to the main team.
+    ''' The enemy count becomes the number of persons not friendly to the main team, and the game
+    ''' goes back to level 1 at the difficulty and AI speed it started with.
     ''' </summary>
     Public Overrides Sub Reset()
+        ActualLevel = 1 : Game.Difficulty = OriginalDificulty : Game.AISpeed = OriginalAISpeed
         EnemCount = 0
         For Each P As Person In Game.Persons
             If Not P.IsFriend(Game.MainPerson.Team) Then EnemCount += 1
