@@ -40,9 +40,9 @@ Namespace Gaming.Subgames
 
             If Ended Then
                 WinningAlpha = Geo.Lerp(WinningAlpha, 1.0F, 0.1F * dt)
-                ' exitWatch is restarted at the end of every ended update, so ElapsedMilliseconds
-                ' is the time since the previous update. That makes timeToExit a wall-clock
-                ' countdown from 3 seconds.
+                ' exitWatch is restarted at the end of every ended update and stopped at zero while
+                ' the game is not ended, so ElapsedMilliseconds is the time since the previous ended
+                ' update. That makes timeToExit a wall-clock countdown from 3 seconds.
                 timeToExit -= (exitWatch.ElapsedMilliseconds / 1000.0F)
                 If timeToExit <= 0.0F Then
                     timeToExit = 0
@@ -55,6 +55,7 @@ Namespace Gaming.Subgames
                 exitWatch.Start()
             Else : timeToExit = 3
                 WinningAlpha = 0.0F
+                exitWatch.Reset()
             End If
         End Sub
 
