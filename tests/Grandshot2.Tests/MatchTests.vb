@@ -161,4 +161,51 @@ Public Class MatchTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PairResetAfterItsEndCountsDownAgainAtItsNextEnd()
+        Dim GM = AITests.StartMatch("PlayPair", 3, Keys, Mouse)
+        Try
+            Dim Game = GM.Game, Watch As New Stopwatch
+            For Round = 1 To 2
+                Dim Player = Game.MainPerson, Enem = Game.Persons.First(Function(P) P.Team = 2)
+                For I = 1 To 15
+                    Game.PlayerKill(Player.Ragdoll.RagdollID, Enem.Ragdoll.RagdollID)
+                Next
+                Assert.True(AITests.RunUntil(GM, 10, Function() Game.SubGame.GameEnded))
+                Watch.Restart()
+                If Round = 1 Then
+                    ' The first end is left to count down, then the match is played again for four seconds.
+                    AITests.RunUntil(GM, 10000, Function() Watch.ElapsedMilliseconds > 4000)
+                    Game.Reset()
+                    AITests.RunUntil(GM, 10000, Function() Watch.ElapsedMilliseconds > 8000)
+                    Assert.False(Game.SubGame.GameEnded)
+                End If
+            Next
+            Keys.Held.Add(KeyEnter)
+            Assert.True(AITests.RunUntil(GM, 600, Function() GM.State = GameState.MainMenu))
+            Assert.True(Watch.ElapsedMilliseconds > 2900, $"left after {Watch.ElapsedMilliseconds} ms")
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DuelLostAfterAWinStartsAgainAtLevelOne()
+        Dim GM = AITests.StartMatch("PlayDuel", 8, Keys, Mouse)
+        Try
+            Dim Game = GM.Game, First = Game.Persons.First(Function(P) P.Team = 2), Player = Game.MainPerson
+            Dim Start = {Game.Difficulty, Game.AISpeed}
+            AITests.RunUntil(GM, 20, Function() False)
+            First.IsLive = False
+            Assert.True(AITests.RunUntil(GM, 400, Function() Not Game.Persons.Contains(First)))
+            Player.IsLive = False
+            Assert.True(AITests.RunUntil(GM, 400, Function() Game.MainPerson IsNot Player))
+            Assert.Equal(Start, {Game.Difficulty, Game.AISpeed})
+            GM.Draw()
+            Assert.Equal({"1"}, CType(GM.Drawer, AITests.NullDrawer).Texts.Where(Function(T) T.All(AddressOf Char.IsDigit)))
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
 End Class
