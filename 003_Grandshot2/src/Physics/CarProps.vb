@@ -121,6 +121,7 @@ Namespace Physics
                 .WriteElementString("Vel", Vel)
                 .WriteElementString("Jump", Jump)
                 .WriteElementString("Fly", Fly)
+                .WriteElementString("MaxVel", MaxVel)
 
                 ' Only True is written. A missing element leaves the field as it was before
                 ' loading.
@@ -166,7 +167,7 @@ Namespace Physics
                                         ' otherwise overwrite it. The same holds for
                                         ' LastWheelRadius and LineSoftness below.
                                         LastWheelMass = Car.LastWheelMass
-                                        Center = Car.LastCenter
+                                        Center = Car.Center
                                         LastCenter = Car.LastCenter
                                         CarMass = Car.CarMass
                                         CarSize = Car.CarSize
@@ -179,6 +180,9 @@ Namespace Physics
                                         LineSoftness = Car.LineSoftness
                                         CarFriction = Car.CarFriction
                                         Vel = Car.Vel
+                                        Jump = Car.Jump
+                                        Fly = Car.Fly
+                                        MaxVel = Car.MaxVel
                                         Inverse = Car.Inverse
                                         ' The list is copied, so adding wheels later does not
                                         ' change the pool entry. The AutoWheelProps items
@@ -269,8 +273,14 @@ Namespace Physics
                                     .Read()
                                     Fly = Single.Parse(.Value)
                                     .Read()
+                                Case "MaxVel"
+                                    .Read()
+                                    MaxVel = Single.Parse(.Value)
+                                    .Read()
                                 Case "Inverse"
+                                    .Read()
                                     Inverse = Boolean.Parse(.Value)
+                                    .Read()
                             End Select
                         Case Xml.XmlNodeType.EndElement
                             If .Name = "CarProps" Then
