@@ -14,17 +14,23 @@ Public Class ConcurrentHeap(Of T)
         End SyncLock
     End Sub
     Public Sub Add(ByVal Item As T) 'Aade un Item
-        If Count >= Items.Length Then GrowInternal()
-        Items(Count) = Item
-        Count += 1
+        SyncLock LockObject
+            If Count >= Items.Length Then GrowInternal()
+            Items(Count) = Item
+            Count += 1
+        End SyncLock
     End Sub
     Public Sub Remove(ByVal Index As Integer) 'Elimina un item
-        Items(Index) = Items(Count - 1)
-        Count -= 1
+        SyncLock LockObject
+            Items(Index) = Items(Count - 1)
+            Count -= 1
+        End SyncLock
     End Sub
     Public Sub Clear() 'Limpia
         ' Only Count is reset; old references stay in Items.
-        Count = 0
+        SyncLock LockObject
+            Count = 0
+        End SyncLock
     End Sub
 End Class
 End Namespace

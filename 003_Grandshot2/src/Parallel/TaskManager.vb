@@ -6,8 +6,8 @@ Namespace Parallel
 ''' </summary>
 Public MustInherit Class TaskManager
     Public Tasks As New Queue(Of BaseTask) 'Cola de procesos
-    Private SyncObject As New Object
-    Public TaskManagerErrors As Integer 'Errores que se pueden producir al encolar (Por ejemplo, si la cola se esta vaciando)
+    Protected SyncObject As New Object 'Guarda la cola y el contador de errores
+    Public TaskManagerErrors As Integer 'Errores que se pueden producir al encolar
 
     Protected Sub New()
     End Sub
@@ -15,7 +15,9 @@ Public MustInherit Class TaskManager
         ' Restarts the task's stopwatch so its time counts from enqueuing.
         Task.Enqueued()
         Try
-            Tasks.Enqueue(Task)
+            SyncLock SyncObject
+                Tasks.Enqueue(Task)
+            End SyncLock
         Catch ex As Exception
             SyncLock SyncObject
                 TaskManagerErrors += 1
@@ -57,7 +59,10 @@ Public Class SingleTaskManager
     Private Sub ThreadLoop() 'Rutina de procesamiento
         While True
             While Tasks.Count
-                Dim Task As BaseTask = Tasks.Dequeue
+                Dim Task As BaseTask
+                SyncLock SyncObject
+                    Task = Tasks.Dequeue
+                End SyncLock
                 If IsNothing(Task) = False Then Task.DoWork()
                 ' Close is checked after each task, so tasks still queued after Close are left
                 ' unrun.
