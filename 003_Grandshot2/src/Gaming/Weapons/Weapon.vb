@@ -56,6 +56,7 @@ Public Class Weapon
         Me.Bullet = BulletProps
         Me.ID = ID
         Me.ClickerGun = ClickerGun
+        Me.ReloadChargers = ReloadChargers
 
         TimeToAuto = TimePerBullet
         BulletsInCharger = BulletsPerCharge
@@ -308,11 +309,12 @@ Public Class Weapon
         End If
     End Sub
 
+    Private ReloadChargers As Integer
     Public Sub Reset()
         TimeToAuto = TimePerBullet
         TimeToReload = 0
         BulletsInCharger = BulletsPerCharge
-        TotalBullets = BulletsPerCharge * 2
+        TotalBullets = BulletsPerCharge * ReloadChargers
     End Sub
 
     Public ReadOnly Property Reloading() As Boolean
