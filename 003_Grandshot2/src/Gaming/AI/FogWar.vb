@@ -24,10 +24,10 @@ Public Class FogWar
         Init(CInt(temp.X), CInt(temp.Y), Function(V As Vector2) New Point(CInt(V.X / CellSize.X), CInt(V.Y / CellSize.Y)), Function(P As Point) New Vector2(P.X + 0.5F, P.Y + 0.5F) * CellSize)
     End Sub
     Public Sub Init(ByVal Width As Integer, ByVal Height As Integer, ByVal PointMapper As Func(Of Vector2, Point), ByVal GridMapper As Func(Of Point, Vector2))
-        ' ReDim takes upper bounds, so each array is (Width+1) by (Height+1). The extra row and
-        ' column have centres half a cell past the canvas.
-        ReDim Grid(Width, Height)
-        ReDim Unreachable(Width, Height)
+        ' ReDim takes upper bounds, so each array is Width by Height and every cell centre lies on
+        ' the canvas.
+        ReDim Grid(Width - 1, Height - 1)
+        ReDim Unreachable(Width - 1, Height - 1)
         Me.PointMapper = PointMapper
         Me.GridMapper = GridMapper
         UnreachableInited = False
