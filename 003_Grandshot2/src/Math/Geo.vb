@@ -286,8 +286,9 @@ Public Module Geo
         ' from the midpoint.
         Nor = NN * 2000
         Dim Cent As Vector2 = (A + B) / 2
-        ' The midpoint counts as inside only when both halves cross an edge.
-        Return (IntersectLinePoly(Cent, Cent + Nor, Poly, 0) AndAlso IntersectLinePoly(Cent, Cent - Nor, Poly, 0))
+        ' The midpoint counts as inside only when the even-odd test puts it inside and both halves
+        ' cross an edge.
+        Return PointInPolygon(Cent, Poly.ToArray) AndAlso (IntersectLinePoly(Cent, Cent + Nor, Poly, 0) AndAlso IntersectLinePoly(Cent, Cent - Nor, Poly, 0))
     End Function
     Public Function IntersectLinePoly(ByVal A As Vector2, ByVal B As Vector2, ByVal Poly As List(Of Vector2), ByVal ToCen As Single) As Boolean
         Dim Cent As Vector2 = (A + B) / 2
@@ -450,11 +451,13 @@ Public Module Geo
                 End If
             Loop
         Loop
-        ' The last four vertices are split into (0,1,2) and (0,2,3) without a diagonal check;
-        ' three or fewer are returned as one piece.
+        ' The last four vertices are split along diagonal 0-2 into (0,1,2) and (0,2,3), or along
+        ' 1-3 into (1,2,3) and (0,1,3) when 0-2 lies outside; three or fewer are returned as one
+        ' piece.
         If Polygon.Count = 4 Then
-            Result.Add(New Vector2() {Polygon(0), Polygon(1), Polygon(2)})
-            Polygon.RemoveAt(1)
+            Dim S As Integer = If(IsDiagonal(Polygon(0), Polygon(2), Polygon), 0, 1)
+            Result.Add(New Vector2() {Polygon(S), Polygon(S + 1), Polygon(S + 2)})
+            Polygon.RemoveAt(S + 1)
         End If
         Result.Add(Polygon.ToArray)
         Return Result
