@@ -192,6 +192,38 @@ Public Class AITests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub EnemiesFireRocketsOnlyAtPoints600UnitsOff()
+        Dim GM = StartMatch("PlayPair", 8)
+        Try
+            Dim Game = GM.Game, Enems = Game.Persons.Where(Function(P) P.Team = 2).ToList
+            For Each Enem In Enems
+                Dim Rocket = Game.Guns.RocketLauncher
+                Rocket.ColGroup = Enem.Ragdoll.Parts.CollisionGroup
+                Rocket.RagdollID = Enem.Ragdoll.RagdollID
+                For K = 0 To Enem.Weapons.Count - 1
+                    Enem.SetWeapon(Rocket, K)
+                Next
+            Next
+            ' The player and his friend stand together, more than the enemies near the point aimed
+            ' at; 590 leaves the shooter a frame's step.
+            If RunUntil(GM, 300, Function() Enems.Any(Function(E) E.Weapon.TotalBullets < 4)) Then
+                Dim Shooter = Enems.First(Function(E) E.Weapon.TotalBullets < 4)
+                Assert.True((Shooter.PointingLaser - Shooter.Pos).Length > 590)
+            End If
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WeighingAReadyGunLeavesItReady()
+        Dim Rocket = New GunManager(Nothing).RocketLauncher, Target As New Math.Box(New Vector2(290, -20), New Vector2(310, 20))
+        ' One rocket kills, and a ready gun fires it at once.
+        Assert.Equal(0F, Rocket.EvaluateWeapon(Vector2.Zero, Vector2.UnitX, Target, 1, 0))
+        Assert.True(Rocket.ReadyToFire)
+    End Sub
+
     ''' <summary>
     ''' One wall cell in the middle row of a 7 x 3 grid: its open neighbours are the cover points,
     ''' and from each side only the one straight behind the wall is hidden.

@@ -702,7 +702,8 @@ Namespace Gaming
                                     If e.IsFriend(Me.Team) = False Then
                                         D = (PointingLaser - e.Pos).Length
                                         ' The AI fires rockets only when more enemies are within
-                                        ' 300 units of the aimed point than friends within 450.
+                                        ' 300 units of the aimed point than friends within 450, and
+                                        ' a point under 600 units away stays vetoed.
                                         ' For a nonzero team, this fighter counts among the
                                         ' friends.
                                         If D < 300 Then
@@ -718,7 +719,7 @@ Namespace Gaming
                                         End If
                                     End If
                                 Next
-                                Weapon.Shotting = X > Y
+                                Weapon.Shotting = Weapon.Shotting AndAlso X > Y
                             End If
                         End If
                     End If

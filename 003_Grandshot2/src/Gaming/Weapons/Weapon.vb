@@ -223,14 +223,15 @@ Public Class Weapon
         ' E.g. life 100 and 30 damage per shot need 4 shots.
         Dim NumShots As Integer = System.Math.Ceiling(ObjetiveLife / ShotDammage)
 
-        If TimeToAuto >= TimePerBullet - 0.01F Then TimeToAuto = 0
+        ' A gun that is ready, or within 0.01 of it, has no wait for its first shot.
+        Dim FirstWait As Single = If(TimeToAuto >= TimePerBullet - 0.01F, 0, TimePerBullet - TimeToAuto)
         Dim WaitTime As Single = 0
 
         If ClickerGun Then WaitTime += ClickerTime
 
         ' Wait for the first shot, then one interval plus click time per further shot. E.g.
         ' interval 6, TimeToAuto 2 and 4 shots give 4 + 18 = 22.
-        Dim TT As Single = (TimePerBullet - TimeToAuto) + (NumShots - 1) * (TimePerBullet + WaitTime)
+        Dim TT As Single = FirstWait + (NumShots - 1) * (TimePerBullet + WaitTime)
         Return TT + TimeToReload
     End Function
     ''' <summary>

@@ -28,9 +28,10 @@ Public Class FightAI
     End Sub
     Private Sub ProcessShotQueue(ByVal Enem As Person, ByVal Team As IEnumerable(Of Person))
         If Not IsNothing(Enem) Then
-            ' The count is read before the loop drains the queue, because K is divided by it
-            ' afterwards.
-            Dim c As Integer = Me.ShotQueue.Count
+            ' Only enemy shots are counted, because K sums their hints alone and is divided by c
+            ' afterwards. A queue of friendly shots alone is dropped.
+            Dim c As Integer = Me.ShotQueue.Where(Function(S) Not Me.Parent.IsFriend(S.Team)).Count
+            If c = 0 Then ShotQueue.Clear()
             If c > 0 Then
                 Dim shot As Bullet
                 Dim K As Vector2
@@ -194,8 +195,7 @@ Public Class FightAI
         Dim Team As List(Of Person) = (From P In Enviroment.Persons Where P.IsLive AndAlso (P.Index = Parent.Index OrElse P.IsFriend(Parent.Team))).ToList
         Dim Enems As List(Of Person) = (From P In Enviroment.Persons Where P.IsLive AndAlso P.Index <> Parent.Index AndAlso Not P.IsFriend(Parent.Team)).ToList
         Dim Enem As Person = GetClosest(From P In Enems Where CanSee(P))
-        ' A gun is chosen on engaging, and again while it reloads, runs dry or ammo is wanted,
-        ' because EvaluateWeapon restarts the TimeToAuto of every charged weapon.
+        ' A gun is chosen on engaging, and again while it reloads, runs dry or ammo is wanted.
         Dim Engage As Boolean = State <> AIState.Attack OrElse Not Enem Is LastEnem
         ' With nobody in sight, the enemy with the freshest news is the one searched for and the
         ' one taken as the shooter.
