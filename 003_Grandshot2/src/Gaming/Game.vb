@@ -335,7 +335,7 @@ Partial Public Class Game
             End If
 
         Next
-        AimVectors.Sort(Function(X, Y) X.Z - Y.Z)
+        AimVectors.Sort(Function(X, Y) X.Z.CompareTo(Y.Z))
         ' If no ray qualifies, every member is sent to the objective itself.
         If AimVectors.Count = 0 Then
             AimVectors.Add(New Vector3(Objetive, 0))

@@ -529,8 +529,9 @@ Namespace Gaming.AI
             Dim Vec As Vector2
             For Each G In Geoms
                 If Not G.Body.IsStatic Then
-                    Dim w As Single = (G.Body.AngularVelocity + G.Body.LinearVelocity.Length) * G.Body.Mass
-                    ' Only moving geoms with (angular + linear speed) × mass above 10 are dodged.
+                    Dim w As Single = (System.Math.Abs(G.Body.AngularVelocity) + G.Body.LinearVelocity.Length) * G.Body.Mass
+                    ' Only moving geoms with (angular + linear speed) × mass above 10 are dodged,
+                    ' whichever way they spin.
                     ' E.g. mass 2 at speed 4 gives 8 and is ignored.
                     If w > 10 Then
                         Vec += GetEvasiveVector(G)
