@@ -193,24 +193,24 @@ Public Class AITests
     End Sub
 
     <Fact>
-    Public Sub EnemiesFireRocketsOnlyAtPoints600UnitsOff()
+    Public Sub EnemyHoldsARocketAimedUnder600UnitsAway()
         Dim GM = StartMatch("PlayPair", 8)
         Try
-            Dim Game = GM.Game, Enems = Game.Persons.Where(Function(P) P.Team = 2).ToList
-            For Each Enem In Enems
-                Dim Rocket = Game.Guns.RocketLauncher
-                Rocket.ColGroup = Enem.Ragdoll.Parts.CollisionGroup
-                Rocket.RagdollID = Enem.Ragdoll.RagdollID
-                For K = 0 To Enem.Weapons.Count - 1
-                    Enem.SetWeapon(Rocket, K)
-                Next
+            Dim Game = GM.Game, Enem = Enemy(Game), Rocket = Game.Guns.RocketLauncher
+            ' The player's friend and the other enemy, at the far right, stand still: this enemy
+            ' finds the player and his friend together, more foes than friends near its aim.
+            Game.Persons.First(Function(P) P.Team = 1 AndAlso P IsNot Game.MainPerson).AI = New EmptyAI
+            Dim Other = Game.Persons.Last(Function(P) P.Team = 2)
+            Other.AI = New EmptyAI
+            Other.Revive(New Vector2(Game.Canvas.Max.X - 50, 100))
+            Rocket.ColGroup = Enem.Ragdoll.Parts.CollisionGroup
+            Rocket.RagdollID = Enem.Ragdoll.RagdollID
+            For K = 0 To Enem.Weapons.Count - 1
+                Enem.SetWeapon(Rocket, K)
             Next
-            ' The player and his friend stand together, more than the enemies near the point aimed
-            ' at; 590 leaves the shooter a frame's step.
-            If RunUntil(GM, 300, Function() Enems.Any(Function(E) E.Weapon.TotalBullets < 4)) Then
-                Dim Shooter = Enems.First(Function(E) E.Weapon.TotalBullets < 4)
-                Assert.True((Shooter.PointingLaser - Shooter.Pos).Length > 590)
-            End If
+            Assert.True(RunUntil(GM, 300, Function() Enem.Shoting AndAlso (Enem.PointingLaser - Enem.Pos).Length < 590))
+            RunUntil(GM, 60, Function() False)
+            Assert.Equal(4, Rocket.TotalBullets)
         Finally
             GM.Close()
         End Try
