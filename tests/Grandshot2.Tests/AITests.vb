@@ -114,13 +114,13 @@ Public Class AITests
     End Function
 
     ''' <summary>
-    ''' Once both have landed, brings the enemy to the first spot 300 to 550 units right of the
-    ''' player with no block in between.
+    ''' Once both have landed, brings the enemy to the first spot 300 (or Nearest * 50) to 550 units
+    ''' right of the player with no block in between.
     ''' </summary>
-    Private Shared Function EnemyInSight(ByVal GM As GameManager) As Person
+    Private Shared Function EnemyInSight(ByVal GM As GameManager, Optional ByVal Nearest As Integer = 6) As Person
         Dim Game = GM.Game, Player = Game.MainPerson, Enem = Enemy(Game)
         RunUntil(GM, 60, Function() False)
-        Dim Spot = Enumerable.Range(6, 6).Select(Function(I) Player.Pos + New Vector2(I * 50, 0)).
+        Dim Spot = Enumerable.Range(Nearest, 12 - Nearest).Select(Function(I) Player.Pos + New Vector2(I * 50, 0)).
             First(Function(S) GunManager.GetIntersections(Player.Pos, S, Game.GetStaticGeoms).Count = 0)
         Enem.Revive(Spot)
         Return Enem
@@ -203,14 +203,23 @@ Public Class AITests
             Dim Other = Game.Persons.Last(Function(P) P.Team = 2)
             Other.AI = New EmptyAI
             Other.Revive(New Vector2(Game.Canvas.Max.X - 50, 100))
+            EnemyInSight(GM, 8)
             Rocket.ColGroup = Enem.Ragdoll.Parts.CollisionGroup
             Rocket.RagdollID = Enem.Ragdoll.RagdollID
             For K = 0 To Enem.Weapons.Count - 1
                 Enem.SetWeapon(Rocket, K)
             Next
-            Assert.True(RunUntil(GM, 300, Function() Enem.Shoting AndAlso (Enem.PointingLaser - Enem.Pos).Length < 590))
-            RunUntil(GM, 60, Function() False)
-            Assert.Equal(4, Rocket.TotalBullets)
+            ' The run ends if a rocket leaves while the aim lies under 600 units away (590 leaves the
+            ' enemy a frame's step).
+            Dim Left = Rocket.TotalBullets, Aimed = False
+            Assert.False(RunUntil(GM, 360, Function()
+                                               Dim Close = (Enem.PointingLaser - Enem.Pos).Length < 590
+                                               Aimed = Aimed OrElse (Close AndAlso Enem.Shoting)
+                                               Dim Fired = Rocket.TotalBullets < Left
+                                               Left = Rocket.TotalBullets
+                                               Return Fired AndAlso Close
+                                           End Function))
+            Assert.True(Aimed)
         Finally
             GM.Close()
         End Try
