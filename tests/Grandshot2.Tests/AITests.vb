@@ -114,13 +114,13 @@ Public Class AITests
     End Function
 
     ''' <summary>
-    ''' Once both have landed, brings the enemy to the first spot 300 to 550 units right of the
-    ''' player with no block in between.
+    ''' Once both have landed, brings the enemy to the first spot 300 (or Nearest * 50) to 550 units
+    ''' right of the player with no block in between.
     ''' </summary>
-    Private Shared Function EnemyInSight(ByVal GM As GameManager) As Person
+    Private Shared Function EnemyInSight(ByVal GM As GameManager, Optional ByVal Nearest As Integer = 6) As Person
         Dim Game = GM.Game, Player = Game.MainPerson, Enem = Enemy(Game)
         RunUntil(GM, 60, Function() False)
-        Dim Spot = Enumerable.Range(6, 6).Select(Function(I) Player.Pos + New Vector2(I * 50, 0)).
+        Dim Spot = Enumerable.Range(Nearest, 12 - Nearest).Select(Function(I) Player.Pos + New Vector2(I * 50, 0)).
             First(Function(S) GunManager.GetIntersections(Player.Pos, S, Game.GetStaticGeoms).Count = 0)
         Enem.Revive(Spot)
         Return Enem
@@ -190,6 +190,47 @@ Public Class AITests
         Finally
             GM.Close()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub EnemyHoldsARocketAimedUnder600UnitsAway()
+        Dim GM = StartMatch("PlayPair", 8)
+        Try
+            Dim Game = GM.Game, Enem = Enemy(Game), Rocket = Game.Guns.RocketLauncher
+            ' The player's friend and the other enemy, at the far right, stand still: this enemy
+            ' finds the player and his friend together, more foes than friends near its aim.
+            Game.Persons.First(Function(P) P.Team = 1 AndAlso P IsNot Game.MainPerson).AI = New EmptyAI
+            Dim Other = Game.Persons.Last(Function(P) P.Team = 2)
+            Other.AI = New EmptyAI
+            Other.Revive(New Vector2(Game.Canvas.Max.X - 50, 100))
+            EnemyInSight(GM, 8)
+            Rocket.ColGroup = Enem.Ragdoll.Parts.CollisionGroup
+            Rocket.RagdollID = Enem.Ragdoll.RagdollID
+            For K = 0 To Enem.Weapons.Count - 1
+                Enem.SetWeapon(Rocket, K)
+            Next
+            ' The run ends if a rocket leaves while the aim lies under 600 units away (590 leaves the
+            ' enemy a frame's step).
+            Dim Left = Rocket.TotalBullets, Aimed = False
+            Assert.False(RunUntil(GM, 360, Function()
+                                               Dim Close = (Enem.PointingLaser - Enem.Pos).Length < 590
+                                               Aimed = Aimed OrElse (Close AndAlso Enem.Shoting)
+                                               Dim Fired = Rocket.TotalBullets < Left
+                                               Left = Rocket.TotalBullets
+                                               Return Fired AndAlso Close
+                                           End Function))
+            Assert.True(Aimed)
+        Finally
+            GM.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WeighingAReadyGunLeavesItReady()
+        Dim Rocket = New GunManager(Nothing).RocketLauncher, Target As New Math.Box(New Vector2(290, -20), New Vector2(310, 20))
+        ' One rocket kills, and a ready gun fires it at once.
+        Assert.Equal(0F, Rocket.EvaluateWeapon(Vector2.Zero, Vector2.UnitX, Target, 1, 0))
+        Assert.True(Rocket.ReadyToFire)
     End Sub
 
     ''' <summary>
