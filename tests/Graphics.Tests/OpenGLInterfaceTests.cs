@@ -19,16 +19,23 @@ public class OpenGLInterfaceTests
         return new[] { pixels[i], pixels[i + 1], pixels[i + 2] };
     }
 
+    // a shown form holding a GL control whose context is current; disposing it disposes both
+    static Form Window()
+    {
+        var form = new Form { ClientSize = new System.Drawing.Size(W, H) };
+        var control = new GLControl(new GraphicsMode(32, 24, 0, 0)) { Dock = DockStyle.Fill };
+        form.Controls.Add(control);
+        form.Show();
+        Application.DoEvents();
+        control.MakeCurrent();
+        return form;
+    }
+
     [Fact]
     public void DrawsShapesAndTextOnARealContext()
     {
-        using (var form = new Form { ClientSize = new System.Drawing.Size(W, H) })
-        using (var control = new GLControl(new GraphicsMode(32, 24, 0, 0)) { Dock = DockStyle.Fill })
+        using (Window())
         {
-            form.Controls.Add(control);
-            form.Show();
-            Application.DoEvents();
-            control.MakeCurrent();
 
             GraphicsInterface G = new OpenGLInterface();
             G.Resize(W, H);
@@ -68,13 +75,8 @@ public class OpenGLInterfaceTests
     [Fact]
     public void ImmediateModeGrowsItsBufferAndATextureTakesItsParameters()
     {
-        using (var form = new Form { ClientSize = new System.Drawing.Size(W, H) })
-        using (var control = new GLControl(new GraphicsMode(32, 24, 0, 0)) { Dock = DockStyle.Fill })
+        using (Window())
         {
-            form.Controls.Add(control);
-            form.Show();
-            Application.DoEvents();
-            control.MakeCurrent();
 
             var G = new OpenGLInterface { DrawingMode = OpenGlMode.Immediate };
             G.Resize(W, H);
