@@ -209,17 +209,20 @@ Public Class AITests
             For K = 0 To Enem.Weapons.Count - 1
                 Enem.SetWeapon(Rocket, K)
             Next
-            ' The run ends if a rocket leaves while the aim lies under 600 units away (590 leaves the
-            ' enemy a frame's step).
-            Dim Left = Rocket.TotalBullets, Aimed = False
-            Assert.False(RunUntil(GM, 360, Function()
-                                               Dim Close = (Enem.PointingLaser - Enem.Pos).Length < 590
-                                               Aimed = Aimed OrElse (Close AndAlso Enem.Shoting)
-                                               Dim Fired = Rocket.TotalBullets < Left
-                                               Left = Rocket.TotalBullets
-                                               Return Fired AndAlso Close
-                                           End Function))
-            Assert.True(Aimed)
+            ' The run ends when a rocket leaves while the aim lies under 600 units away (590 leaves the
+            ' enemy a frame's step), or once the enemy has pulled the trigger there for ten frames with
+            ' the player and his friend both near its aim.
+            Dim Foes = Game.Persons.Where(Function(P) P.Team = 1).ToList
+            Dim Left = Rocket.TotalBullets, AimedTime As Single = 0, FiredClose = False
+            RunUntil(GM, 900, Function()
+                                  Dim Close = (Enem.PointingLaser - Enem.Pos).Length < 590
+                                  If Close AndAlso Enem.Shoting AndAlso Foes.All(Function(P) (Enem.PointingLaser - P.Pos).Length < 300) Then AimedTime += Game.dT
+                                  FiredClose = FiredClose OrElse (Close AndAlso Rocket.TotalBullets < Left)
+                                  Left = Rocket.TotalBullets
+                                  Return FiredClose OrElse AimedTime > 10
+                              End Function)
+            Assert.False(FiredClose)
+            Assert.True(AimedTime > 10)
         Finally
             GM.Close()
         End Try
