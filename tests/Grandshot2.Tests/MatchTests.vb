@@ -198,8 +198,9 @@ Public Class MatchTests
             AITests.RunUntil(GM, 20, Function() False)
             First.IsLive = False
             Assert.True(AITests.RunUntil(GM, 400, Function() Not Game.Persons.Contains(First)))
+            ' A new enemy that lands dead (it spawns anywhere) wins one more level before the loss.
             Player.IsLive = False
-            Assert.True(AITests.RunUntil(GM, 400, Function() Game.MainPerson IsNot Player))
+            Assert.True(AITests.RunUntil(GM, 700, Function() Game.MainPerson IsNot Player))
             Assert.Equal(Start, {Game.Difficulty, Game.AISpeed})
             GM.Draw()
             Assert.Equal({"1"}, CType(GM.Drawer, AITests.NullDrawer).Texts.Where(Function(T) T.All(AddressOf Char.IsDigit)))
