@@ -199,19 +199,22 @@ Public Class AITests
             Dim Game = GM.Game, Enem = Enemy(Game), Rocket = Game.Guns.RocketLauncher
             ' The player's friend and the other enemy, at the far right, stand still: this enemy
             ' finds the player and his friend together, more foes than friends near its aim.
-            Game.Persons.First(Function(P) P.Team = 1 AndAlso P IsNot Game.MainPerson).AI = New EmptyAI
+            Dim Mate = Game.Persons.First(Function(P) P.Team = 1 AndAlso P IsNot Game.MainPerson)
+            Mate.AI = New EmptyAI
             Dim Other = Game.Persons.Last(Function(P) P.Team = 2)
             Other.AI = New EmptyAI
             Other.Revive(New Vector2(Game.Canvas.Max.X - 50, 100))
             EnemyInSight(GM, 8)
+            ' The friend stands beside the player, on the clear side toward the enemy.
+            Mate.Revive(Game.MainPerson.Pos + New Vector2(40, 0))
             Rocket.ColGroup = Enem.Ragdoll.Parts.CollisionGroup
             Rocket.RagdollID = Enem.Ragdoll.RagdollID
             For K = 0 To Enem.Weapons.Count - 1
                 Enem.SetWeapon(Rocket, K)
             Next
             ' The run ends when a rocket leaves while the aim lies under 600 units away (590 leaves the
-            ' enemy a frame's step), or once the enemy has pulled the trigger there for ten frames with
-            ' the player and his friend both near its aim.
+            ' enemy a frame's step), or once the enemy has pulled the trigger there for half a second
+            ' with the player and his friend both near its aim.
             Dim Foes = Game.Persons.Where(Function(P) P.Team = 1).ToList
             Dim Left = Rocket.TotalBullets, AimedTime As Single = 0, FiredClose = False
             RunUntil(GM, 900, Function()
@@ -219,10 +222,10 @@ Public Class AITests
                                   If Close AndAlso Enem.Shoting AndAlso Foes.All(Function(P) (Enem.PointingLaser - P.Pos).Length < 300) Then AimedTime += Game.dT
                                   FiredClose = FiredClose OrElse (Close AndAlso Rocket.TotalBullets < Left)
                                   Left = Rocket.TotalBullets
-                                  Return FiredClose OrElse AimedTime > 10
+                                  Return FiredClose OrElse AimedTime > 30
                               End Function)
             Assert.False(FiredClose)
-            Assert.True(AimedTime > 10)
+            Assert.True(AimedTime > 30)
         Finally
             GM.Close()
         End Try
