@@ -3,7 +3,6 @@ Public Class SoundWrapper
     ''' Always returns Nothing; callers must cope with having no sound creator.
     ''' </summary>
     Public Shared Function GetSoundCreator() As Object
-        Dim c As Object
-        Return c
+        Return Nothing
     End Function
 End Class
