@@ -40,7 +40,7 @@ Public Class NewDrawer
 
         Gl.glMatrixMode(Gl.GL_MODELVIEW)
         Gl.glEnable(Gl.GL_BLEND)
-        Gl.glBlendFunc(770, 771)
+        Gl.glBlendFunc(Gl.GL_SRC_ALPHA, Gl.GL_ONE_MINUS_SRC_ALPHA)
         SmallTextFont = New SpriteFont(New Drawing.Font("OCR A Extended", 10))
         MenuItemFont = New SpriteFont(New Drawing.Font("OCR A Extended", 12))
         TitleFont = New SpriteFont(New Drawing.Font("Niagara Solid", 72))
@@ -313,20 +313,20 @@ Public Class NewDrawer
     Public Overrides Sub StartDrawingFire()
         ' Additive blending while fire is drawn. StopDrawingFire restores the constructor's
         ' factors, so calls must be paired.
-        Gl.glBlendFunc(770, 1)
+        Gl.glBlendFunc(Gl.GL_SRC_ALPHA, Gl.GL_ONE)
     End Sub
 
     Public Overrides Sub StartDrawingSmoke()
-        Gl.glBlendFunc(770, 1)
+        Gl.glBlendFunc(Gl.GL_SRC_ALPHA, Gl.GL_ONE)
     End Sub
 
     Public Overrides Sub StopDrawingFire()
         ' Same blend factors as set in the constructor.
-        Gl.glBlendFunc(770, 771)
+        Gl.glBlendFunc(Gl.GL_SRC_ALPHA, Gl.GL_ONE_MINUS_SRC_ALPHA)
     End Sub
 
     Public Overrides Sub StopDrawingSmoke()
-        Gl.glBlendFunc(770, 771)
+        Gl.glBlendFunc(Gl.GL_SRC_ALPHA, Gl.GL_ONE_MINUS_SRC_ALPHA)
     End Sub
 
     Public Overrides Sub BeginScene()
