@@ -364,8 +364,7 @@ Partial Public Class SpriteFont
         For I = Start To En
             S(I - Start) = Chr(I)
         Next
-        Dim St = New String(S)
-        Return St
+        Return New String(S)
     End Function
 
     Private Shared Function CreateGLTexture(ByVal B As Bitmap) As Integer
