@@ -434,7 +434,7 @@ Partial Public Class SpriteFont
         Gl.glVertex2f(Pos.X, Pos.Y + h)
         ' Advance is 80% of the glyph width minus Border. A 20-pixel glyph with Height 14 advances
         ' 16 - 2 = 14.
-        Return CSng(w * CharSpacing) - Border
+        Return w * CharSpacing - Border
     End Function
 
     Private Sub DrawTestQuad()
