@@ -49,8 +49,6 @@ namespace GXSound {
 
         private readonly string BaseFolder;
 
-        public delegate void Action<T0, T1>(T0 arg0, T1 arg1);
-
         private void AddSound(SoundType Type, string relativeFile) {
             AddSound(Type, relativeFile, 4, 1, 1, 1);
         }
