@@ -36,7 +36,7 @@ namespace GXSound {
         private Dictionary<SoundType, SoundPool> soundPools = new Dictionary<SoundType, SoundPool>();
 
         private void InitializeSimplePool(SoundType Type, int count) {
-            var pool = new SoundPool(count, () => { return SoundCreator(Type); });
+            var pool = new SoundPool(count, () => { return SimpleSoundCreator(Type); });
 
             soundPools.Add(Type, pool);
         }
@@ -94,7 +94,7 @@ namespace GXSound {
             InitializeMultiPool(Type, poolCount, count);
         }
 
-        private BasicSound SoundCreator(SoundType SoundType) {
+        private BasicSound SimpleSoundCreator(SoundType SoundType) {
             // Pools are built only after the ref is stored, so this lookup succeeds for
             // pool-created sounds.
             if (soundrefs.TryGetValue(SoundType, out SoundRef r)) {
