@@ -40,7 +40,7 @@ Public Class NewDrawer
 
         Gl.glMatrixMode(Gl.GL_MODELVIEW)
         Gl.glEnable(Gl.GL_BLEND)
-        Gl.glBlendFunc(770, 771)
+        Gl.glBlendFunc(Gl.GL_SRC_ALPHA, Gl.GL_ONE_MINUS_SRC_ALPHA)
         SmallTextFont = New SpriteFont(New Drawing.Font("OCR A Extended", 10))
         MenuItemFont = New SpriteFont(New Drawing.Font("OCR A Extended", 12))
         TitleFont = New SpriteFont(New Drawing.Font("Niagara Solid", 72))
@@ -313,20 +313,20 @@ Public Class NewDrawer
     Public Overrides Sub StartDrawingFire()
         ' Additive blending while fire is drawn. StopDrawingFire restores the constructor's
         ' factors, so calls must be paired.
-        Gl.glBlendFunc(770, 1)
+        Gl.glBlendFunc(Gl.GL_SRC_ALPHA, Gl.GL_ONE)
     End Sub
 
     Public Overrides Sub StartDrawingSmoke()
-        Gl.glBlendFunc(770, 1)
+        Gl.glBlendFunc(Gl.GL_SRC_ALPHA, Gl.GL_ONE)
     End Sub
 
     Public Overrides Sub StopDrawingFire()
         ' Same blend factors as set in the constructor.
-        Gl.glBlendFunc(770, 771)
+        Gl.glBlendFunc(Gl.GL_SRC_ALPHA, Gl.GL_ONE_MINUS_SRC_ALPHA)
     End Sub
 
     Public Overrides Sub StopDrawingSmoke()
-        Gl.glBlendFunc(770, 771)
+        Gl.glBlendFunc(Gl.GL_SRC_ALPHA, Gl.GL_ONE_MINUS_SRC_ALPHA)
     End Sub
 
     Public Overrides Sub BeginScene()
@@ -364,8 +364,7 @@ Partial Public Class SpriteFont
         For I = Start To En
             S(I - Start) = Chr(I)
         Next
-        Dim St = New String(S)
-        Return St
+        Return New String(S)
     End Function
 
     Private Shared Function CreateGLTexture(ByVal B As Bitmap) As Integer
@@ -435,7 +434,7 @@ Partial Public Class SpriteFont
         Gl.glVertex2f(Pos.X, Pos.Y + h)
         ' Advance is 80% of the glyph width minus Border. A 20-pixel glyph with Height 14 advances
         ' 16 - 2 = 14.
-        Return CSng(w * CharSpacing) - Border
+        Return w * CharSpacing - Border
     End Function
 
     Private Sub DrawTestQuad()
