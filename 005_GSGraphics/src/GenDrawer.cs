@@ -75,32 +75,32 @@ namespace GSGraphics {
         public override void FillCapsule(Vector2 P1, Vector2 P2, Vector4 Color, Vector4 CenterColor, float Width) {
             // Radius of the end caps and half the body's thickness; a Width of 8 gives 4 units on
             // each side of the centre line.
-            float num = Width / 2f;
-            Vector2 vector = P2 - P1;
+            float halfWidth = Width / 2f;
+            Vector2 direction = P2 - P1;
             // If P1 equals P2 the direction has zero length, and the result of normalizing it
             // comes from MathFramework.
-            vector.Normalize();
+            direction.Normalize();
             // Perpendicular to the segment, scaled to half the width. The body is two quads, one
             // per side, so the colour fades from CenterColor on the centre line to Color at the
             // outer edge.
-            Vector2 vector2 = new Vector2(-vector.Y, vector.X) * num;
-            TriangleFactory.Quad(new VertexColor(P1 + vector2, Color),
+            Vector2 side = new Vector2(-direction.Y, direction.X) * halfWidth;
+            TriangleFactory.Quad(new VertexColor(P1 + side, Color),
                                  new VertexColor(P1, CenterColor),
                                  new VertexColor(P2, CenterColor),
-                                 new VertexColor(P2 + vector2, Color),
+                                 new VertexColor(P2 + side, Color),
                                   this.G.Triangles);
-            TriangleFactory.Quad(new VertexColor(P1 - vector2, Color),
+            TriangleFactory.Quad(new VertexColor(P1 - side, Color),
                                  new VertexColor(P1, CenterColor),
                                  new VertexColor(P2, CenterColor),
-                                 new VertexColor(P2 - vector2, Color),
+                                 new VertexColor(P2 - side, Color),
                                   this.G.Triangles);
             // The caps start at the side normal: P1's half-disc spans angle+90° to angle+270°,
             // facing away from P2, and P2's spans angle+270° to angle+450°, facing away from P1.
-            // For P1=(0,0), P2=(10,0): num2 is π/2, so P1's cap covers π/2..3π/2 (the -X side) and
-            // P2's covers 3π/2..5π/2 (the +X side).
-            float num2 = (float)System.Math.Atan2(vector.Y, vector.X) + 1.5707964f;
-            TriangleFactory.Pie(P1, num, num2, num2 + 3.1415927f, CenterColor, Color, this.G.Triangles);
-            TriangleFactory.Pie(P2, num, num2 + 3.1415927f, num2 + 6.2831855f, CenterColor, Color, this.G.Triangles);
+            // For P1=(0,0), P2=(10,0): capStartAngle is π/2, so P1's cap covers π/2..3π/2 (the -X
+            // side) and P2's covers 3π/2..5π/2 (the +X side).
+            float capStartAngle = (float)System.Math.Atan2(direction.Y, direction.X) + 1.5707964f;
+            TriangleFactory.Pie(P1, halfWidth, capStartAngle, capStartAngle + 3.1415927f, CenterColor, Color, this.G.Triangles);
+            TriangleFactory.Pie(P2, halfWidth, capStartAngle + 3.1415927f, capStartAngle + 6.2831855f, CenterColor, Color, this.G.Triangles);
         }
 
         public override void FillCapsule(Vector2 P1, Vector2 P2, Vector4 Color, float Width) {
@@ -119,23 +119,23 @@ namespace GSGraphics {
             Vector2 min = Rect.Min;
             // Corners go in the order min, (maxX,minY), max, (minX,maxY), so each quad edge
             // follows the rectangle outline.
-            Vector2 vector = new Vector2(Rect.Max.X, Rect.Min.Y);
+            Vector2 maxXMinY = new Vector2(Rect.Max.X, Rect.Min.Y);
             Vector2 max = Rect.Max;
-            Vector2 vector2 = new Vector2(Rect.Min.X, Rect.Max.Y);
+            Vector2 minXMaxY = new Vector2(Rect.Min.X, Rect.Max.Y);
             // Vertical: Color1 along the Min.Y edge, Color2 along the Max.Y edge. Horizontal:
             // Color1 along the Min.X edge.
             if (IsVertical) {
                 TriangleFactory.Quad(new VertexColor(min, Color1),
-                                     new VertexColor(vector, Color1),
+                                     new VertexColor(maxXMinY, Color1),
                                      new VertexColor(max, Color2),
-                                     new VertexColor(vector2, Color2),
+                                     new VertexColor(minXMaxY, Color2),
                                       this.G.Triangles);
                 return;
             }
             TriangleFactory.Quad(new VertexColor(min, Color1),
-                                 new VertexColor(vector, Color2),
+                                 new VertexColor(maxXMinY, Color2),
                                  new VertexColor(max, Color2),
-                                 new VertexColor(vector2, Color1),
+                                 new VertexColor(minXMaxY, Color1),
                                   this.G.Triangles);
         }
 
