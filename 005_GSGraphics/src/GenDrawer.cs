@@ -98,9 +98,9 @@ namespace GSGraphics {
             // facing away from P2, and P2's spans angle+270° to angle+450°, facing away from P1.
             // For P1=(0,0), P2=(10,0): capStartAngle is π/2, so P1's cap covers π/2..3π/2 (the -X
             // side) and P2's covers 3π/2..5π/2 (the +X side).
-            float capStartAngle = (float)System.Math.Atan2(direction.Y, direction.X) + 1.5707964f;
-            TriangleFactory.Pie(P1, halfWidth, capStartAngle, capStartAngle + 3.1415927f, CenterColor, Color, this.G.Triangles);
-            TriangleFactory.Pie(P2, halfWidth, capStartAngle + 3.1415927f, capStartAngle + 6.2831855f, CenterColor, Color, this.G.Triangles);
+            float capStartAngle = (float)System.Math.Atan2(direction.Y, direction.X) + Grandshot2.Math.Geo.PiOverTwo;
+            TriangleFactory.Pie(P1, halfWidth, capStartAngle, capStartAngle + Grandshot2.Math.Geo.Pi, CenterColor, Color, this.G.Triangles);
+            TriangleFactory.Pie(P2, halfWidth, capStartAngle + Grandshot2.Math.Geo.Pi, capStartAngle + Grandshot2.Math.Geo.TwoPi, CenterColor, Color, this.G.Triangles);
         }
 
         public override void FillCapsule(Vector2 P1, Vector2 P2, Vector4 Color, float Width) {
