@@ -99,16 +99,10 @@ namespace GenGraphicEngine
         /// </summary>
         public static float TriangleSignedArea( Vector2 A, Vector2 B, Vector2 C )
         {
-            var a = A;
-            var b = B;
-            var c = C;
+            var ab = B - A;
+            var ac = C - A;
 
-            var ab = b - a;
-            var ac = c - a;
-
-            var f = Vector2.Cross( ab, ac );
-            
-            return 0.5f * f;
+            return 0.5f * Vector2.Cross( ab, ac );
         }
 
         /// <summary>
@@ -179,7 +173,7 @@ namespace GenGraphicEngine
             float pdx = b1.X;
             float pdy = b1.Y;
 
-            float deltab1, deltab2, s, Delta;
+            float deltab1, deltab2, Delta;
             Delta = ( pdy - pcy ) * ( pbx - pax ) - ( pdx - pcx ) * ( pby - pay );
             deltab1 = ( pdx - pcx ) * ( pay - pcy ) - ( pdy - pcy ) * ( pax - pcx );
             deltab2 = ( pbx - pax ) * ( pay - pcy ) - ( pby - pay ) * ( pax - pcx );
@@ -187,8 +181,7 @@ namespace GenGraphicEngine
 
             deltab1 /= Delta;
             deltab2 /= Delta;
-            s = deltab1;
-            return s;
+            return deltab1;
         }
 
         public static void Polyline( Vector2[ ] Points, float Width, Vector4 Color, bool Closed, IAppendList<ColorTriangle> Ret )
