@@ -158,20 +158,20 @@ namespace GenGraphicEngine
         }
 
         /// <summary>
-        /// Returns the parameter along a0-a1 where it meets line b0-b1, or 0 if they share an
-        /// endpoint or are near parallel.
+        /// Returns the parameter along RayFrom-RayTo where it meets line LineFrom-LineTo, or 0 if they
+        /// share an endpoint or are near parallel.
         /// </summary>
-        public static float RayRayInstersection( Vector2 a0, Vector2 a1, Vector2 b0, Vector2 b1 )
+        public static float RayRayInstersection( Vector2 RayFrom, Vector2 RayTo, Vector2 LineFrom, Vector2 LineTo )
         {
-            if ( a0 == b0 || a0 == b1 || a1 == b0 || a1 == b1 ) return 0;
-            float pax = a0.X;
-            float pay = a0.Y;
-            float pbx = a1.X;
-            float pby = a1.Y;
-            float pcx = b0.X;
-            float pcy = b0.Y;
-            float pdx = b1.X;
-            float pdy = b1.Y;
+            if ( RayFrom == LineFrom || RayFrom == LineTo || RayTo == LineFrom || RayTo == LineTo ) return 0;
+            float pax = RayFrom.X;
+            float pay = RayFrom.Y;
+            float pbx = RayTo.X;
+            float pby = RayTo.Y;
+            float pcx = LineFrom.X;
+            float pcy = LineFrom.Y;
+            float pdx = LineTo.X;
+            float pdy = LineTo.Y;
 
             float deltab1, deltab2, Delta;
             Delta = ( pdy - pcy ) * ( pbx - pax ) - ( pdx - pcx ) * ( pby - pay );
