@@ -112,40 +112,40 @@ namespace GenGraphicEngine
         public static LineAnchor[ ] GetAnchors( VertexColor[ ] Polyline, bool Closed )
         {
             int L = Polyline.Length;
-            VertexColor Ov;
-            VertexColor ov = new VertexColor();
-            VertexColor v;
-            VertexColor vn;
+            VertexColor Midpoint;
+            VertexColor PreviousMidpoint = new VertexColor();
+            VertexColor Corner;
+            VertexColor Next;
 
             LineAnchor[ ] Output = new LineAnchor[ L - ( Closed ? 1 : 2 ) ];
 
             for ( int i = 1; i < Polyline.Length; i++ )
             {
-                v = Polyline[ i - 1 ];
-                vn = Polyline[ i ];
+                Corner = Polyline[ i - 1 ];
+                Next = Polyline[ i ];
                 // Midpoint of the current segment, colour included.
-                Ov = ( vn + v ) * 0.5f;
+                Midpoint = ( Next + Corner ) * 0.5f;
 
                 if ( i > 1 )
                 {
                     // Orders the midpoints so every anchor turns the same way, keeping the normals
                     // on a consistent side.
-                    if ( TriangleSignedArea( ov.Vertex, v.Vertex, Ov.Vertex ) > 0.0f )
-                        Output[ i - 2 ] = new LineAnchor( ov, v, Ov );
-                    else Output[ i - 2 ] = new LineAnchor( Ov, v, ov );
+                    if ( TriangleSignedArea( PreviousMidpoint.Vertex, Corner.Vertex, Midpoint.Vertex ) > 0.0f )
+                        Output[ i - 2 ] = new LineAnchor( PreviousMidpoint, Corner, Midpoint );
+                    else Output[ i - 2 ] = new LineAnchor( Midpoint, Corner, PreviousMidpoint );
                 }
-                ov = Ov;
+                PreviousMidpoint = Midpoint;
             }
 
             // Adds the corner at the last point, joining the last segment to the closing one.
             if ( Closed )
             {
-                v = Polyline[ L - 1 ];
-                vn = Polyline[ 0 ];
-                Ov = ( vn + v ) * 0.5f;
-                if ( TriangleSignedArea( ov.Vertex, v.Vertex, Ov.Vertex ) > 0.0f )
-                    Output[ Output.Length - 1 ] = new LineAnchor( ov, v, Ov );
-                else Output[ Output.Length - 1 ] = new LineAnchor( Ov, v, ov );
+                Corner = Polyline[ L - 1 ];
+                Next = Polyline[ 0 ];
+                Midpoint = ( Next + Corner ) * 0.5f;
+                if ( TriangleSignedArea( PreviousMidpoint.Vertex, Corner.Vertex, Midpoint.Vertex ) > 0.0f )
+                    Output[ Output.Length - 1 ] = new LineAnchor( PreviousMidpoint, Corner, Midpoint );
+                else Output[ Output.Length - 1 ] = new LineAnchor( Midpoint, Corner, PreviousMidpoint );
             }
             return Output;
         }
