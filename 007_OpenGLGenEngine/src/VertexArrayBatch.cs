@@ -125,9 +125,9 @@ namespace OpenGLGenEngine {
             GL.EnableClientState ( ArrayCap.ColorArray );
             // Stride 24 with positions at offset 0 and colors at byte offset 8; this assumes
             // ColorTriangle is laid out as position then color for each vertex.
-            GL.VertexPointer ( 2, VertexPointerType.Float, 24, new IntPtr(data.data) );
+            GL.VertexPointer ( 2, VertexPointerType.Float, vertexSize, new IntPtr(data.data) );
             IntPtr Ptr = new IntPtr ( (byte*)data.data + 8 );
-            GL.ColorPointer ( 4, ColorPointerType.Float, 24, Ptr );
+            GL.ColorPointer ( 4, ColorPointerType.Float, vertexSize, Ptr );
             GL.DrawArrays ( OpenTK.Graphics.OpenGL.BeginMode.Triangles, 0, triangleCount * 3 );
             GL.DisableClientState ( ArrayCap.ColorArray );
             GL.DisableClientState ( ArrayCap.VertexArray );
