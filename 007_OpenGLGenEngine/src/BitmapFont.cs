@@ -95,7 +95,7 @@ namespace OpenGLGenEngine
             for (int i = start; i < end; i++)
             {
                 char c = (char)i;
-                double w = TextRenderer.MeasureText(((char)c).ToString(), Font).Width;
+                double w = TextRenderer.MeasureText(c.ToString(), Font).Width;
                 double h = Font.Height + spacing;
                 Result += w * h;
             }
@@ -111,7 +111,7 @@ namespace OpenGLGenEngine
             {
                 char c = (char)i;
                 Size nSize = new Size();
-                int w = TextRenderer.MeasureText(G, ((char)c).ToString(), Font, nSize, TextFormatFlags.NoPadding).Width;
+                int w = TextRenderer.MeasureText(G, c.ToString(), Font, nSize, TextFormatFlags.NoPadding).Width;
                 // Wraps to a new row when the glyph plus right spacing would cross the bitmap
                 // edge.
                 if (x + w + spacing > Size)
@@ -129,7 +129,7 @@ namespace OpenGLGenEngine
                     y += oversampling - (y % oversampling);
                 }
 
-                TextRenderer.DrawText(G, ((char)c).ToString(), Font, new Point(x, y), Color.White, TextFormatFlags.NoPadding);
+                TextRenderer.DrawText(G, c.ToString(), Font, new Point(x, y), Color.White, TextFormatFlags.NoPadding);
                 // Coordinates are stored in downsampled space, matching the Data bitmap after
                 // Resample.
                 Rectangle R = new Rectangle(x / oversampling, y / oversampling, w / oversampling, Font.Height / oversampling);
@@ -137,7 +137,7 @@ namespace OpenGLGenEngine
                 // minus-one advance both account for it.
                 R.X -= border; R.Y -= border; R.Width += 2 * border; R.Height += 2 * border;
 
-                TextCoords[(int)c] = R;
+                TextCoords[c] = R;
                 x += w + spacing;
 
                 //Make sure x is aligned with the oversampling rate
