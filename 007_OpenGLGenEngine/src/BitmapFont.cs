@@ -110,8 +110,7 @@ namespace OpenGLGenEngine
             for (int i = start; i < end; i++)
             {
                 char c = (char)i;
-                Size nSize = new Size();
-                int w = TextRenderer.MeasureText(G, c.ToString(), Font, nSize, TextFormatFlags.NoPadding).Width;
+                int w = TextRenderer.MeasureText(G, c.ToString(), Font, new Size(), TextFormatFlags.NoPadding).Width;
                 // Wraps to a new row when the glyph plus right spacing would cross the bitmap
                 // edge.
                 if (x + w + spacing > Size)
