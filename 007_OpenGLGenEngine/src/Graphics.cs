@@ -12,11 +12,7 @@ namespace OpenGLGenEngine
         //SIZE
         private Vector2 _size;
 
-        /// <summary>
-        /// 'new' hides the base member, so a call made through a GraphicsInterface reference does
-        /// not reach this method.
-        /// </summary>
-        public new void Resize(int w, int h)
+        public void Resize(int w, int h)
         {
             //sets the size, redefines the viewport, and reloads a new orthographic projection for the size
             _size = new Vector2(w, h);
