@@ -1,8 +1,0 @@
-using OpenTK.Graphics.OpenGL;
-using GenGraphicEngine;
-
-using MathFramework;
-
-namespace OpenGLGenEngine
-{
-}
