@@ -83,8 +83,7 @@ namespace OpenGLGenEngine
 
             int Written = 0;
             for ( int i = 0; i < count; i++ ) {
-                GenGraphicEngine.ColorTriangle T = Triangles[i];
-                VC.Add ( T );
+                VC.Add ( Triangles[i] );
                 Written++;
                 // The triangle that set the flag filled the buffer and is counted; later ones
                 // would not fit.
