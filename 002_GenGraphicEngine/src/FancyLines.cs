@@ -99,16 +99,10 @@ namespace GenGraphicEngine
         /// </summary>
         public static float TriangleSignedArea( Vector2 A, Vector2 B, Vector2 C )
         {
-            var a = A;
-            var b = B;
-            var c = C;
+            var ab = B - A;
+            var ac = C - A;
 
-            var ab = b - a;
-            var ac = c - a;
-
-            var f = Vector2.Cross( ab, ac );
-            
-            return 0.5f * f;
+            return 0.5f * Vector2.Cross( ab, ac );
         }
 
         /// <summary>
@@ -118,40 +112,40 @@ namespace GenGraphicEngine
         public static LineAnchor[ ] GetAnchors( VertexColor[ ] Polyline, bool Closed )
         {
             int L = Polyline.Length;
-            VertexColor Ov;
-            VertexColor ov = new VertexColor();
-            VertexColor v;
-            VertexColor vn;
+            VertexColor Midpoint;
+            VertexColor PreviousMidpoint = new VertexColor();
+            VertexColor Corner;
+            VertexColor Next;
 
             LineAnchor[ ] Output = new LineAnchor[ L - ( Closed ? 1 : 2 ) ];
 
             for ( int i = 1; i < Polyline.Length; i++ )
             {
-                v = Polyline[ i - 1 ];
-                vn = Polyline[ i ];
+                Corner = Polyline[ i - 1 ];
+                Next = Polyline[ i ];
                 // Midpoint of the current segment, colour included.
-                Ov = ( vn + v ) * 0.5f;
+                Midpoint = ( Next + Corner ) * 0.5f;
 
                 if ( i > 1 )
                 {
                     // Orders the midpoints so every anchor turns the same way, keeping the normals
                     // on a consistent side.
-                    if ( TriangleSignedArea( ov.Vertex, v.Vertex, Ov.Vertex ) > 0.0f )
-                        Output[ i - 2 ] = new LineAnchor( ov, v, Ov );
-                    else Output[ i - 2 ] = new LineAnchor( Ov, v, ov );
+                    if ( TriangleSignedArea( PreviousMidpoint.Vertex, Corner.Vertex, Midpoint.Vertex ) > 0.0f )
+                        Output[ i - 2 ] = new LineAnchor( PreviousMidpoint, Corner, Midpoint );
+                    else Output[ i - 2 ] = new LineAnchor( Midpoint, Corner, PreviousMidpoint );
                 }
-                ov = Ov;
+                PreviousMidpoint = Midpoint;
             }
 
             // Adds the corner at the last point, joining the last segment to the closing one.
             if ( Closed )
             {
-                v = Polyline[ L - 1 ];
-                vn = Polyline[ 0 ];
-                Ov = ( vn + v ) * 0.5f;
-                if ( TriangleSignedArea( ov.Vertex, v.Vertex, Ov.Vertex ) > 0.0f )
-                    Output[ Output.Length - 1 ] = new LineAnchor( ov, v, Ov );
-                else Output[ Output.Length - 1 ] = new LineAnchor( Ov, v, ov );
+                Corner = Polyline[ L - 1 ];
+                Next = Polyline[ 0 ];
+                Midpoint = ( Next + Corner ) * 0.5f;
+                if ( TriangleSignedArea( PreviousMidpoint.Vertex, Corner.Vertex, Midpoint.Vertex ) > 0.0f )
+                    Output[ Output.Length - 1 ] = new LineAnchor( PreviousMidpoint, Corner, Midpoint );
+                else Output[ Output.Length - 1 ] = new LineAnchor( Midpoint, Corner, PreviousMidpoint );
             }
             return Output;
         }
@@ -164,22 +158,22 @@ namespace GenGraphicEngine
         }
 
         /// <summary>
-        /// Returns the parameter along a0-a1 where it meets line b0-b1, or 0 if they share an
-        /// endpoint or are near parallel.
+        /// Returns the parameter along RayFrom-RayTo where it meets line LineFrom-LineTo, or 0 if they
+        /// share an endpoint or are near parallel.
         /// </summary>
-        public static float RayRayInstersection( Vector2 a0, Vector2 a1, Vector2 b0, Vector2 b1 )
+        public static float RayRayInstersection( Vector2 RayFrom, Vector2 RayTo, Vector2 LineFrom, Vector2 LineTo )
         {
-            if ( a0 == b0 || a0 == b1 || a1 == b0 || a1 == b1 ) return 0;
-            float pax = a0.X;
-            float pay = a0.Y;
-            float pbx = a1.X;
-            float pby = a1.Y;
-            float pcx = b0.X;
-            float pcy = b0.Y;
-            float pdx = b1.X;
-            float pdy = b1.Y;
+            if ( RayFrom == LineFrom || RayFrom == LineTo || RayTo == LineFrom || RayTo == LineTo ) return 0;
+            float pax = RayFrom.X;
+            float pay = RayFrom.Y;
+            float pbx = RayTo.X;
+            float pby = RayTo.Y;
+            float pcx = LineFrom.X;
+            float pcy = LineFrom.Y;
+            float pdx = LineTo.X;
+            float pdy = LineTo.Y;
 
-            float deltab1, deltab2, s, Delta;
+            float deltab1, deltab2, Delta;
             Delta = ( pdy - pcy ) * ( pbx - pax ) - ( pdx - pcx ) * ( pby - pay );
             deltab1 = ( pdx - pcx ) * ( pay - pcy ) - ( pdy - pcy ) * ( pax - pcx );
             deltab2 = ( pbx - pax ) * ( pay - pcy ) - ( pby - pay ) * ( pax - pcx );
@@ -187,8 +181,7 @@ namespace GenGraphicEngine
 
             deltab1 /= Delta;
             deltab2 /= Delta;
-            s = deltab1;
-            return s;
+            return deltab1;
         }
 
         public static void Polyline( Vector2[ ] Points, float Width, Vector4 Color, bool Closed, IAppendList<ColorTriangle> Ret )

@@ -1,44 +1,57 @@
-using BufferType = System.Collections.Generic.IList<GenGraphicEngine.ColorTriangle>;
-using System.Drawing;
-using System.Collections.Generic;
-
+using ExtensionEngine;
 using MathFramework;
 
-// Monitor' s Defs
-using BufferStack = System.Collections.Generic.Stack<System.Collections.Generic.IList<GenGraphicEngine.ColorTriangle>>;
-using MonitorThread = System.Threading.Thread;
-using ControlThread = System.Threading.Thread;
-using System.Drawing.Text;
-using ExtensionEngine;
-
 namespace GenGraphicEngine
-{	
+{
     /// <summary>
-    /// Name and Size key fonts; Name must not be null or hashing throws.
+    /// Represents a generic graphics interface
     /// </summary>
-    public struct FontInfo
+    public interface GraphicsInterface
     {
-        public string Name;
-        public float Size;
-
-        public FontInfo( string Name, float Size )
+        /// <summary>
+        /// Triangles appended here form the pending geometry for the current scene; only appending
+        /// is exposed, not replacement of the collection.
+        /// </summary>
+        IAppendList<ColorTriangle> Triangles
         {
-            this.Name = Name;
-            this.Size = Size;
+            get;
         }
-        public override int GetHashCode()
-        {
-            return Name.GetHashCode() ^ Size.GetHashCode();
-        }
-    }
 
-    /// <summary>
-    /// How drawn colours combine with what is already drawn.
-    /// </summary>
-    public enum BlendingMode
-    {
-        Opaque,
-        AlphaBlending,
-        Additive,
+        Matrix Transform
+        {
+            get;
+            set;
+        }
+
+        GraphicsState GraphicsState
+        {
+            get;
+            set;
+        }
+
+        Texture2D CreateTexture(int Width, int Height);
+        /// <summary>
+        /// True between BeginScene and EndScene.
+        /// </summary>
+        bool InsideBegin { get; }
+
+        /// <summary>
+        /// Must be paired with EndScene using the same intern flag.
+        /// </summary>
+        void BeginScene(bool intern);
+
+        void EndScene(bool intern);
+
+        void Resize(int w, int h);
+
+        void LoadFont(FontInfo font);
+
+        void DrawString(string Text, FontInfo Font, Vector2 Pos, Vector4 Color);
+
+        Vector2 MeasureString(string Text, FontInfo Font);
+
+        float GetFontHeight(FontInfo Font);
+
+        Vector2 Size { get; }
     }
 }
