@@ -209,10 +209,10 @@ Public Module Geo
         Return New Vector2(V.Y, -V.X)
     End Function
     Public Function GetAngle(ByVal Pos1 As Vector2, ByVal Pos2 As Vector2) As Single
-        Dim X1 As Single = CSng(Pos1.X)
-        Dim Y1 As Single = CSng(Pos1.Y)
-        Dim X2 As Single = CSng(Pos2.X)
-        Dim Y2 As Single = CSng(Pos2.Y)
+        Dim X1 As Single = Pos1.X
+        Dim Y1 As Single = Pos1.Y
+        Dim X2 As Single = Pos2.X
+        Dim Y2 As Single = Pos2.Y
         Dim Ang As Double
         If X2 <> X1 Then
             Ang = System.Math.Abs(System.Math.Atan((Y2 - Y1) / (X2 - X1)) * PiToDeg)

@@ -45,8 +45,8 @@ Namespace UI.Keyboard
             Me.Name = Name
 
             ' Both arrays are indexed by ControlsItem value.
-            Me.Controls = CType(New Int32(ControlsItem._ENUM_COUNT - 1) {}, Int32())
-            Me.LastState = CType(New Boolean(ControlsItem._ENUM_COUNT - 1) {}, Boolean())
+            Me.Controls = New Int32(ControlsItem._ENUM_COUNT - 1) {}
+            Me.LastState = New Boolean(ControlsItem._ENUM_COUNT - 1) {}
 
             Me.Controls(ControlsItem.Up) = UpKey
             Me.Controls(ControlsItem.Down) = DownKey
