@@ -30,8 +30,7 @@ Public Module Geo
     End Function
     Public Function Triangulate(ByVal Points As Vector2()) As List(Of Vector2())
         ' The list copy keeps the caller's array intact, since clipping removes vertices from it.
-        Dim Result As List(Of Vector2()) = InternEarTriangulate(New List(Of Vector2)(Points), 2)
-        Return Result
+        Return InternEarTriangulate(New List(Of Vector2)(Points), 2)
     End Function
     ''' <summary>
     ''' Corrigie o angulo(Somente entre 0 e 2Pi)
@@ -59,11 +58,9 @@ Public Module Geo
         ' Turns the shorter way by at most Res; ties go clockwise. The result is not wrapped, so
         ' it can leave [0, 2Pi].
         If Clocwise <= Anti Then
-            Dim Cl As Single = Clocwise
-            Return A + Min(Res, Cl)
+            Return A + Min(Res, Clocwise)
         Else
-            Dim Ant As Single = Anti
-            Return A - Min(Res, Ant)
+            Return A - Min(Res, Anti)
         End If
     End Function
     Public Function AngleDif(ByVal A As Single, ByVal ToN As Single) As Single

@@ -27,9 +27,7 @@ Namespace NewMainMenu
 
 
             ' The extra -1 skips one row above the first item.
-            Dim s = Math.Geo.Floor(Y / H) - 1
-
-            Return CInt(s)
+            Return CInt(Math.Geo.Floor(Y / H) - 1)
 
         End Function
 

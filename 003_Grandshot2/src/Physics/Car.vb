@@ -121,7 +121,6 @@ Namespace Physics
             ' Wheels must not be empty. Torque is scaled by the first wheel's radius over each
             ' wheel's radius. With a first radius of 1, a wheel of radius 2 gets half the input.
             Dim MinRad As Single = Wheels(0).Radius
-            Dim Flag As Boolean = False
             For Each Wheel As Wheel In Wheels
                 Wheel.Aceletate(Aceleration * 2 * VelMul * (MinRad / Wheel.Radius), FlyForce)
             Next

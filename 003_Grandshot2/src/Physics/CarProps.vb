@@ -298,7 +298,6 @@ Namespace Physics
         ''' </summary>
         Public Sub Save(ByRef CarDictionary As Dictionary(Of String, CarProps), ByVal Writer As System.Xml.XmlTextWriter)
             If CarDictionary.ContainsKey(Name) Then
-                Dim Car As CarProps = CarDictionary(Name)
                 With Writer
                     .WriteElementString("Reference", Name)
                 End With

@@ -23,8 +23,7 @@ Public Class Diagnostics
     Public Sub EndSomething(ByVal Variable As Math.Averager)
         st.Stop()
         ' Stopwatch ticks divided by Frequency give seconds.
-        Dim a As Single = CSng(st.ElapsedTicks / Stopwatch.Frequency)
-        Variable.Update(a)
+        Variable.Update(CSng(st.ElapsedTicks / Stopwatch.Frequency))
     End Sub
     Private TotalStopwatch As New Stopwatch
 

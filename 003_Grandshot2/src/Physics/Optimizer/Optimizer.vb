@@ -706,20 +706,18 @@ Math.Geo.Max(200.0F, Canvas.Width / 34), Canvas.Height)
             ' Collect bodies that are not in the cache
             ' Move them to the cache
             Dim G As Geom
-            Dim C As Geom
 
             For Each G In Sim.GeomList
 
                 If G.Parameters.MustDelete = True Then
                     ' Insert it into cache
-                    C = G
                     ' Deleted entries come back only after something clears MustDelete.
-                    C.Parameters.CacheType = GeomParameters.CacheDelteType.Deleted
-                    Cache.Add(C)
+                    G.Parameters.CacheType = GeomParameters.CacheDelteType.Deleted
+                    Cache.Add(G)
 
                     ' Remove it from the en
-                    Sim.Remove(C)
-                    Sim.Remove(C.Body)
+                    Sim.Remove(G)
+                    Sim.Remove(G.Body)
 
                 ElseIf G.Parameters.Cache = True Then
 
@@ -732,13 +730,12 @@ Math.Geo.Max(200.0F, Canvas.Width / 34), Canvas.Height)
                     End With
 
                     If CamRect.IntersectsWith(G.AABB) = False Then
-                        C = G
                         G.Parameters.CacheType = GeomParameters.CacheDelteType.Cached
-                        Cache.Add(C)
+                        Cache.Add(G)
 
                         ' Remove it from the en
-                        Sim.Remove(C)
-                        Sim.Remove(C.Body)
+                        Sim.Remove(G)
+                        Sim.Remove(G.Body)
                     End If
                 End If
             Next
