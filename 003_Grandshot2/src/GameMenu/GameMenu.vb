@@ -95,7 +95,7 @@ Namespace GameMenu
         Public Sub UpdateParticles()
             ' Converts elapsed time into 60-per-second units scaled by 0.2, e.g. 16.7 ms gives
             ' about 0.2. The first call gives 0 because the watch has not started.
-            dt = watch.ElapsedMilliseconds / 1000.0F * 59.999996F * 0.2F
+            dt = watch.ElapsedMilliseconds / 1000.0F * Timing.InverseTimeUnit * 0.2F
             watch.Reset()
             watch.Start()
             Time += dt

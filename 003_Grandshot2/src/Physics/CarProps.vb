@@ -325,7 +325,7 @@ Namespace Physics
                 ' mass is 380 × 100 = 38000.
                 Dim Scale As Single = 100
                 Dim Name As String = "TruckWormCompact"
-                Dim Shape As Integer = 0
+                Dim Shape As CarVertices.CarShape = CarVertices.CarShape.Square
                 Dim WhMass As Single = 80 * Scale
                 Dim ChMass As Single = 80 * Scale
                 Dim Mass As Single = 380 * Scale
@@ -341,7 +341,7 @@ Namespace Physics
                 ' The wheel mass is 80 × 500 = 40000 and the car mass is 380 × 500 = 190000.
                 Dim Scale As Single = 500
                 Dim Name As String = "Blender"
-                Dim Shape As Integer = 3
+                Dim Shape As CarVertices.CarShape = CarVertices.CarShape.Shield
                 Dim WhMass As Single = 80 * Scale
                 Dim ChMass As Single = 80 * Scale
                 Dim Mass As Single = 380 * Scale
@@ -357,7 +357,7 @@ Namespace Physics
         Public Shared ReadOnly Property Worm() As CarProps
             Get
                 Dim Name As String = "Worm"
-                Dim Shape As Integer = 0
+                Dim Shape As CarVertices.CarShape = CarVertices.CarShape.Square
                 Dim WhMass As Single = 40
                 Dim ChMass As Single = 40
                 Dim Mass As Single = 0.02
@@ -372,7 +372,7 @@ Namespace Physics
         Public Shared ReadOnly Property Ball() As CarProps
             Get
                 Dim Name As String = "Ball"
-                Dim Shape As Integer = 0
+                Dim Shape As CarVertices.CarShape = CarVertices.CarShape.Square
                 Dim WhMass As Single = 60
                 Dim ChMass As Single = 60
                 Dim Mass As Single = 64

@@ -52,7 +52,7 @@ Public MustInherit Class BasicSound
 
     Public Shared Function ConvertTo3D(ByVal Vector As Vector2) As Vector3
         ' Scales by a fixed factor and sets Z to 0, so (100, 0) becomes about (1.957, 0, 0).
-        ConvertTo3D = New Vector3(Vector * 0.0195652174F, 0)
+        ConvertTo3D = New Vector3(Vector * Math.Geo.MettersPerPU, 0)
     End Function
     Public Shared Function ConvertTo3D(ByVal Position As Vector2, ByVal Velocity As Vector2, ByVal ZOffset As Single) As Euler3
         ConvertTo3D.Position = ConvertTo3D(Position)

@@ -40,9 +40,9 @@ Public Class Diagnostics
         dT = Time * 1 * InverseTimeUnit
 
         ' Share of a 1/60-second frame, so an average of 0.008 s gives 0.48.
-        PhysicsPer = PhysicsTime.Average / 0.0166666672F
-        DrawPer = DrawTime.Average / 0.0166666672F
-        GamePer = GameTime.Average / 0.0166666672F
+        PhysicsPer = PhysicsTime.Average / TimeUnit
+        DrawPer = DrawTime.Average / TimeUnit
+        GamePer = GameTime.Average / TimeUnit
     End Sub
 
 End Class

@@ -23,7 +23,7 @@ Namespace UI.Controls
                     Dim Person As String = Lines(I).A, Text As String = Lines(I).B
                     ' The marker text "@_HITHERE" is shown as the name followed by " is
                     ' connected", with no colon.
-                    If Text = "@_HITHERE" Then
+                    If Text = Networking.NetManager.HiMessage Then
                         Text = " is connected"
                     Else
                         Person = Person & ": "

@@ -16,8 +16,8 @@ Namespace UI.Controls
 
             ' Windows virtual-key codes for the arrow keys. Like the page, Home, End, Insert and
             ' Delete keys, they lie between Space and 0, where no key types a character.
-            Const Left = 37
-            Const Right = 39
+            Const Left = System.Windows.Forms.Keys.Left
+            Const Right = System.Windows.Forms.Keys.Right
 
             ' Restarting the blink shows the cursor right after a key, since it is drawn only
             ' while the timer is above 0.5.
@@ -27,7 +27,7 @@ Namespace UI.Controls
                 MyBase.RaiseClick()
             ElseIf Key >= System.Windows.Forms.Keys.NumPad0 And Key <= System.Windows.Forms.Keys.NumPad9 Then
                 ' NumPad0 is 96, so this inserts the digits 0-9.
-                Text = Text.Insert(SelectionStart, CStr(Key - 96))
+                Text = Text.Insert(SelectionStart, CStr(Key - System.Windows.Forms.Keys.NumPad0))
                 SelectionStart += 1
             ElseIf Key = System.Windows.Forms.Keys.Decimal Then
                 Text = Text.Insert(SelectionStart, ".")
