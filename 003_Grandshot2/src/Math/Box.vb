@@ -127,15 +127,15 @@ Public Structure Box
     ''' (5,1) gives 3 and point (5,6) gives 5, measured from corner (2,2).
     ''' </summary>
     Public Function Distance(ByVal Point As Vector2) As Single
-        Dim BMin As Vector2 = Me.Center
-        Dim BMax As Vector2 = (Me.Size) * 0.5F
-        Dim D As Vector2 = Point - BMin
+        Dim BoxCenter As Vector2 = Me.Center
+        Dim HalfSize As Vector2 = (Me.Size) * 0.5F
+        Dim D As Vector2 = Point - BoxCenter
         Dim Orient As New Vector2
-        If System.Math.Abs(D.Y) <= BMax.Y Then
+        If System.Math.Abs(D.Y) <= HalfSize.Y Then
             If Point.X < Min.X Then Return Min.X - Point.X
             If Point.X > Max.X Then Return Point.X - Max.X
             Return 0.0F
-        ElseIf System.Math.Abs(D.X) <= BMax.X Then
+        ElseIf System.Math.Abs(D.X) <= HalfSize.X Then
             If Point.Y < Min.Y Then Return Min.Y - Point.Y
             If Point.Y > Max.Y Then Return Point.Y - Max.Y
             Return 0.0F
