@@ -314,7 +314,6 @@ Partial Public Class Game
             Dim Angle As Single = DifAngle * X
             Dim Aim As New Vector2(System.Math.Cos(Angle), System.Math.Sin(Angle))
             Aim = Aim * 100000.0F
-            Dim P As Vector2 = Objetive + Aim
             Dim Intersections As List(Of Weapons.Intersection) = GunManager.GetIntersections(Objetive, Aim, GetStaticGeoms)
             ' Rays that hit no static geometry give no candidate.
             If Intersections.Count > 0 Then
@@ -750,8 +749,6 @@ Partial Public Class Game
         End If
         CameraTargetPerson = P
 
-        Dim ViewingFrustrum As Vector2 = Drawer.GetScreenSize
-        ViewingFrustrum = Vector2.Max(ViewingFrustrum, Vector2.One)
         ' TimeDead is scaled by 60, the frames per unit used for FPS.
         Cam.DeadTime = CameraTargetPerson.TimeDead * 59.999996F
         ' Leading by one step of velocity keeps the camera ahead of motion.
@@ -870,7 +867,7 @@ Partial Public Class Game
         Dim Pos As Vector2 = Geom.Position
         Dim Velocity As Vector2 = Geom.Body.LinearVelocity
         If TimeToNext < 0 Then
-            Dim Beep As Grandshot2.Sound.BasicSound = Sound.PlaySound(Grandshot2.Sound.SoundType.Beep, Pos, Velocity)
+            Sound.PlaySound(Grandshot2.Sound.SoundType.Beep, Pos, Velocity)
             TimeToNext = 1
         Else
             TimeToNext -= ElapsedTime

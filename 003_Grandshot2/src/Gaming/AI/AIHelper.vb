@@ -205,7 +205,6 @@ Namespace Gaming.AI
         Protected Function InFront(ByVal Person As Person) As Boolean
             Dim Origin As Vector2 = Parent.GunOrigin
             Dim Dest As Vector2 = Origin + Parent.GunDirection * 10000
-            Dim Geoms As IEnumerable(Of Geom) = Person.GetGameGeoms
             ' Only this person's geoms are tested along a 10000-unit ray, so anything standing in
             ' between is not considered.
             Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Dest, Person.GetGameGeoms)
@@ -213,7 +212,6 @@ Namespace Gaming.AI
         End Function
 
         Protected Function IsFriendInFront() As Boolean
-            Dim VisiblePersons As IEnumerable(Of Person) = (From P As Person In Enviroment.Persons Where P.IsFriend(Parent.Team) AndAlso P.IsLive)
             ' Ragdoll -1 marks a geom that is not part of a person.
             If Not IsNothing(Parent.PointingGeom) AndAlso Parent.PointingGeom.Parameters.ragdoll <> -1 Then
                 Dim Person As Person = Enviroment.GetPersonByRagdollID(Parent.PointingGeom.Parameters.ragdoll)
@@ -233,8 +231,7 @@ Namespace Gaming.AI
 
         Public Function GetTo(ByVal Pos As Vector2, ByVal MinDis As Single) As Boolean
             Pos = ClampToWorld(Pos)
-            Dim HaveReached As Boolean
-            Dim ImmediateStep As Boolean = CalcPath(Pos)
+            CalcPath(Pos)
             ' Path(0) needs CalcPath to leave at least one point. If no waypoint is reachable, j
             ' stays 0 and the bot heads for Path(0).
             Dim GoPos As Vector2 = Path(0)
@@ -246,7 +243,6 @@ Namespace Gaming.AI
                 If IsVisible(P, Enviroment.GetStaticGeoms) Then
                     GoPos = P
                     j = i
-                    HaveReached = True
                 End If
             Next
             ' MinDis applies only at the final point. Intermediate waypoints are approached with 0
@@ -485,7 +481,6 @@ Namespace Gaming.AI
                     Evasive = -Evasive
                 End If
 
-                Dim Pr As Vector2 = Vector2.Normalize((Parent.Pos - Bullet.Position))
                 Return Evasive * 2 + Vec
             End If
             Return Vec

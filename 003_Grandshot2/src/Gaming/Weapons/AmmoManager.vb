@@ -144,8 +144,6 @@ Namespace Gaming.Weapons
         End Sub
 
         Private Sub DrawGenericAmmo(ByVal Drawer As Drawer)
-            Dim M = Geom.Matrix
-
             For Each Wave In waves.Waves
                 Drawer.FillCircle(Geom.Position, Wave.Value * 50, Drawer.SetAlpha(Drawer.Cyan, Wave.Alpha), 20)
             Next
@@ -154,8 +152,6 @@ Namespace Gaming.Weapons
         End Sub
 
         Private Sub DrawSpecialAmmo(ByVal Drawer As Drawer)
-            Dim M = Geom.Matrix
-
             Drawer.FillBody(Geom, Drawer.White)
             Dim Col = Gaming.Weapons.Weapon.WeaponColors(Weapon)
 

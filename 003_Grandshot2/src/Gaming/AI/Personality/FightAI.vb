@@ -68,7 +68,6 @@ Public Class FightAI
                 Count = Count + 1
             End If
         Next
-        Dim r As Vector2 = t
         If Count > 0 Then Me.Velocity += t / Count
     End Sub
 
