@@ -256,7 +256,7 @@ Namespace Gaming
                     ' toward the slot.
                     Dim b0 As Single = CSng((Delt * (PI * 2)) + Add)
                     a += Add
-                    a = CSng(b0 + (a - b0) * 0.5F)
+                    a = b0 + (a - b0) * 0.5F
                     v = New Vector2(CSng(System.Math.Cos(a)), CSng(System.Math.Sin(a)))
                     ' Smooth the drawn pointer by moving it half way toward the new direction on
                     ' each call.

@@ -525,7 +525,7 @@ Public Class GunManager
         If Geo.LineCircle_Intersection(Geom.center + Geom.Position, Geom.radius, P1, P2) Then
 
 
-            Dim V As Vertices = CType(Geom.WorldVertices, Vertices)
+            Dim V As Vertices = Geom.WorldVertices
 
             Dim V1 As Vector2
             Dim V2 As Vector2
@@ -533,7 +533,7 @@ Public Class GunManager
             Dim RR As Single
             Dim i As Integer
             Dim I0 As Integer
-            For i = 0 To CInt(V.Count - 1)
+            For i = 0 To V.Count - 1
 
                 If i = 0 Then
                     ' At i = 0 the closing edge is taken, from the last vertex back to the first.
