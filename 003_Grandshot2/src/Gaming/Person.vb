@@ -330,8 +330,8 @@ Namespace Gaming
                 UpdateWeaponKeyboard(dt)
                 ' The keyboard Action acts once per press, because it compares against the pressed
                 ' state stored from the previous frame.
-                AG = IsPressed(KeyboardControls.ControlsItem.Action) AndAlso (KeyboardControls.LastState(5) = False)
-                KeyboardControls.LastState(5) = IsPressed(KeyboardControls.ControlsItem.Action)
+                AG = IsPressed(KeyboardControls.ControlsItem.Action) AndAlso (KeyboardControls.LastState(KeyboardControls.ControlsItem.Action) = False)
+                KeyboardControls.LastState(KeyboardControls.ControlsItem.Action) = IsPressed(KeyboardControls.ControlsItem.Action)
             Else
                 AG = Grab
             End If
