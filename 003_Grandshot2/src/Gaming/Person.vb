@@ -254,9 +254,9 @@ Namespace Gaming
                     ' Convert the snapped slice back to radians. The shown pointer angle then sits
                     ' halfway between the raw mouse angle and the slot centre, which pulls it
                     ' toward the slot.
-                    Dim b0 As Single = CSng((Delt * (PI * 2)) + Add)
+                    Dim SlotAngle As Single = CSng((Delt * (PI * 2)) + Add)
                     a += Add
-                    a = b0 + (a - b0) * 0.5F
+                    a = SlotAngle + (a - SlotAngle) * 0.5F
                     v = New Vector2(CSng(System.Math.Cos(a)), CSng(System.Math.Sin(a)))
                     ' Smooth the drawn pointer by moving it half way toward the new direction on
                     ' each call.
