@@ -15,13 +15,13 @@ Public Class FogWar
     Private UnreachableInited As Boolean = False
     Public Sub New(ByVal CellSize As Vector2, ByVal CanvasSize As Vector2)
 
-        Dim temp = CanvasSize / CellSize
-        temp.X = System.Math.Round(temp.X)
-        temp.Y = System.Math.Round(temp.Y)
+        Dim CellCount = CanvasSize / CellSize
+        CellCount.X = System.Math.Round(CellCount.X)
+        CellCount.Y = System.Math.Round(CellCount.Y)
         ' Rounds the cell count, then stretches the cells to tile the canvas. For example, a
         ' canvas of 1000 with cells of 300 gives 3 cells of 333.3.
-        CellSize = CanvasSize / temp
-        Init(CInt(temp.X), CInt(temp.Y), Function(V As Vector2) New Point(CInt(V.X / CellSize.X), CInt(V.Y / CellSize.Y)), Function(P As Point) New Vector2(P.X + 0.5F, P.Y + 0.5F) * CellSize)
+        CellSize = CanvasSize / CellCount
+        Init(CInt(CellCount.X), CInt(CellCount.Y), Function(V As Vector2) New Point(CInt(V.X / CellSize.X), CInt(V.Y / CellSize.Y)), Function(P As Point) New Vector2(P.X + 0.5F, P.Y + 0.5F) * CellSize)
     End Sub
     Public Sub Init(ByVal Width As Integer, ByVal Height As Integer, ByVal PointMapper As Func(Of Vector2, Point), ByVal GridMapper As Func(Of Point, Vector2))
         ' ReDim takes upper bounds, so each array is Width by Height and every cell centre lies on
