@@ -134,12 +134,12 @@ Namespace Gaming.Weapons
         ''' ray's end.
         ''' </summary>
         Public Function GetIntersections(ByVal DynamicGeoms As IEnumerable(Of FarseerGames.FarseerPhysics.Collisions.Geom), ByVal dt As Single) As List(Of Intersection)
-            Dim aPos = Position
-            Dim aBPos = Position + (Velocity * 2 * dt)
+            Dim StartPos = Position
+            Dim EndPos = Position + (Velocity * 2 * dt)
 
-            Dim Intersections = GunManager.GetIntersections(aPos, aBPos, DynamicGeoms, RagdollID)
-            Dim OtherDistance = (aPos - StaticIntersection.Pos)
-            Dim MainDistance = (aPos - aBPos)
+            Dim Intersections = GunManager.GetIntersections(StartPos, EndPos, DynamicGeoms, RagdollID)
+            Dim OtherDistance = (StartPos - StaticIntersection.Pos)
+            Dim MainDistance = (StartPos - EndPos)
 
             If Not IsNothing(StaticIntersection.Geom) AndAlso OtherDistance.Length < MainDistance.Length Then
                 Intersections.Add(StaticIntersection)
