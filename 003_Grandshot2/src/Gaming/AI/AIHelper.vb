@@ -320,24 +320,20 @@ Namespace Gaming.AI
 
         Public Function IsVisible(ByVal Point As Vector2) As Boolean
             Dim Origin As Vector2 = Parent.Pos
-            Dim Dest As Vector2 = Point
-            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Dest, Enviroment.GetStaticGeoms)
+            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Point, Enviroment.GetStaticGeoms)
             Return Intersections.Count = 0
         End Function
 
         Public Function IsVisible(ByVal Point As Vector2, ByVal Geoms As IEnumerable(Of Geom)) As Boolean
             Dim Origin As Vector2 = Parent.Pos
-            Dim Dest As Vector2 = Point
-            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Dest, Geoms)
+            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Point, Geoms)
             ' A point counts as reachable only if the lines from both Parent.Pos and the feet are
             ' clear, so an obstacle that blocks just one of those lines rejects it.
-            Dim Visible As Boolean = Intersections.Count = 0 AndAlso GunManager.GetIntersections(Parent.FeetPos, Dest, Geoms).Count = 0
-            Return Visible
+            Return Intersections.Count = 0 AndAlso GunManager.GetIntersections(Parent.FeetPos, Point, Geoms).Count = 0
         End Function
 
         Public Function IsVisible(ByVal Origin As Vector2, ByVal Point As Vector2, ByVal Geoms As IEnumerable(Of Geom)) As Boolean
-            Dim Dest As Vector2 = Point
-            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Dest, Geoms)
+            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Point, Geoms)
             Return Intersections.Count = 0
         End Function
 

@@ -431,9 +431,7 @@ Public Class GunManager
     Public StaticGeoms As IEnumerable(Of Geom)
 
     Public Function GetIntersections(ByVal BulletIndex As Integer, ByVal dt As Single, ByVal Geoms As IEnumerable(Of Geom)) As List(Of Intersection)
-        Dim Inters As New List(Of Intersection)
-        Inters = Bullets(BulletIndex).GetIntersections(Geoms, dt)
-        Return (Inters)
+        Return Bullets(BulletIndex).GetIntersections(Geoms, dt)
     End Function
 
     Public Function GetIntersections(ByVal RagdollID As Integer, ByVal P1 As Vector2, ByVal P2 As Vector2, ByVal Geoms As IEnumerable(Of Geom)) As List(Of Intersection)
