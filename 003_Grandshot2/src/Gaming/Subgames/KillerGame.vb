@@ -50,13 +50,13 @@ Public Class KillerGame
         Dim WH = Drawer.GetScreenSize
         ' Two 80-wide cells with a 1-unit gap, starting 170 from the right edge. Rows are 20 tall
         ' from y 100.
-        Dim LeftTop As New Vector2(WH.X - 160 - 10, 100), Height As Single = 20, o As Single = 0.3
+        Dim LeftTop As New Vector2(WH.X - 160 - 10, 100), Height As Single = 20, Alpha As Single = 0.3
         Dim RectLeft = New Box(LeftTop.X, LeftTop.Y + 1, 80, Height - 2)
         Dim RectRight = New Box(LeftTop.X + RectLeft.Width + 1, RectLeft.Y, 80, RectLeft.Height)
         For Each Team As Pair(Of Integer) In TeamPoinsList
-            Dim C As New Vector4(Game.GetTeamColor(Team.A), o), Text As String = "Enem's"
-            If Game.MainPerson.IsFriend(Team.A) Then C = New Vector4(Game.FriendColor, o) : Text = "Friend's"
-            C.W = o
+            Dim C As New Vector4(Game.GetTeamColor(Team.A), Alpha), Text As String = "Enem's"
+            If Game.MainPerson.IsFriend(Team.A) Then C = New Vector4(Game.FriendColor, Alpha) : Text = "Friend's"
+            C.W = Alpha
             Drawer.FillRectangle(Box.Union(RectLeft, RectRight), C)
             Drawer.DrawCenteredText(Text, RectLeft, TextType.SmallText, White)
             Dim StrP As String = Team.B
