@@ -50,19 +50,19 @@ Namespace Gaming.Subgames
             Color.W = 0.0F
             White.W = 0.2F
 
-            Dim By As Integer = 52
+            Dim Sides As Integer = 52
             For I = 5 To 20 Step 5
                 Dim Col As Vector4 = White
                 Col = Vector4.Lerp(Drawer.White, Col, (I / 20))
-                Drawer.DrawCircle(ObjetivePosition, ObjetiveRadius, Col, I * 3, By)
+                Drawer.DrawCircle(ObjetivePosition, ObjetiveRadius, Col, I * 3, Sides)
             Next
 
             White.W = 0.05F
-            Drawer.DrawCircle(ObjetivePosition, ObjetiveRadius, White, 130, By)
+            Drawer.DrawCircle(ObjetivePosition, ObjetiveRadius, White, 130, Sides)
 
             If CircleAni < 1 Then
                 White.W = 1 - CircleAni
-                Drawer.DrawCircle(ObjetivePosition, ObjetiveRadius, White, CircleAni * 130, By)
+                Drawer.DrawCircle(ObjetivePosition, ObjetiveRadius, White, CircleAni * 130, Sides)
                 White.W *= 0.5F
             End If
 
