@@ -254,9 +254,9 @@ Namespace Gaming
                     ' Convert the snapped slice back to radians. The shown pointer angle then sits
                     ' halfway between the raw mouse angle and the slot centre, which pulls it
                     ' toward the slot.
-                    Dim b0 As Single = CSng((Delt * (PI * 2)) + Add)
+                    Dim SlotAngle As Single = CSng((Delt * (PI * 2)) + Add)
                     a += Add
-                    a = CSng(b0 + (a - b0) * 0.5F)
+                    a = SlotAngle + (a - SlotAngle) * 0.5F
                     v = New Vector2(CSng(System.Math.Cos(a)), CSng(System.Math.Sin(a)))
                     ' Smooth the drawn pointer by moving it half way toward the new direction on
                     ' each call.
@@ -330,8 +330,8 @@ Namespace Gaming
                 UpdateWeaponKeyboard(dt)
                 ' The keyboard Action acts once per press, because it compares against the pressed
                 ' state stored from the previous frame.
-                AG = IsPressed(KeyboardControls.ControlsItem.Action) AndAlso (KeyboardControls.LastState(5) = False)
-                KeyboardControls.LastState(5) = IsPressed(KeyboardControls.ControlsItem.Action)
+                AG = IsPressed(KeyboardControls.ControlsItem.Action) AndAlso (KeyboardControls.LastState(KeyboardControls.ControlsItem.Action) = False)
+                KeyboardControls.LastState(KeyboardControls.ControlsItem.Action) = IsPressed(KeyboardControls.ControlsItem.Action)
             Else
                 AG = Grab
             End If

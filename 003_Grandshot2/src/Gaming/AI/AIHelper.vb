@@ -205,7 +205,6 @@ Namespace Gaming.AI
         Protected Function InFront(ByVal Person As Person) As Boolean
             Dim Origin As Vector2 = Parent.GunOrigin
             Dim Dest As Vector2 = Origin + Parent.GunDirection * 10000
-            Dim Geoms As IEnumerable(Of Geom) = Person.GetGameGeoms
             ' Only this person's geoms are tested along a 10000-unit ray, so anything standing in
             ' between is not considered.
             Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Dest, Person.GetGameGeoms)
@@ -213,7 +212,6 @@ Namespace Gaming.AI
         End Function
 
         Protected Function IsFriendInFront() As Boolean
-            Dim VisiblePersons As IEnumerable(Of Person) = (From P As Person In Enviroment.Persons Where P.IsFriend(Parent.Team) AndAlso P.IsLive)
             ' Ragdoll -1 marks a geom that is not part of a person.
             If Not IsNothing(Parent.PointingGeom) AndAlso Parent.PointingGeom.Parameters.ragdoll <> -1 Then
                 Dim Person As Person = Enviroment.GetPersonByRagdollID(Parent.PointingGeom.Parameters.ragdoll)
@@ -233,8 +231,7 @@ Namespace Gaming.AI
 
         Public Function GetTo(ByVal Pos As Vector2, ByVal MinDis As Single) As Boolean
             Pos = ClampToWorld(Pos)
-            Dim HaveReached As Boolean
-            Dim ImmediateStep As Boolean = CalcPath(Pos)
+            CalcPath(Pos)
             ' Path(0) needs CalcPath to leave at least one point. If no waypoint is reachable, j
             ' stays 0 and the bot heads for Path(0).
             Dim GoPos As Vector2 = Path(0)
@@ -246,7 +243,6 @@ Namespace Gaming.AI
                 If IsVisible(P, Enviroment.GetStaticGeoms) Then
                     GoPos = P
                     j = i
-                    HaveReached = True
                 End If
             Next
             ' MinDis applies only at the final point. Intermediate waypoints are approached with 0
@@ -324,24 +320,20 @@ Namespace Gaming.AI
 
         Public Function IsVisible(ByVal Point As Vector2) As Boolean
             Dim Origin As Vector2 = Parent.Pos
-            Dim Dest As Vector2 = Point
-            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Dest, Enviroment.GetStaticGeoms)
+            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Point, Enviroment.GetStaticGeoms)
             Return Intersections.Count = 0
         End Function
 
         Public Function IsVisible(ByVal Point As Vector2, ByVal Geoms As IEnumerable(Of Geom)) As Boolean
             Dim Origin As Vector2 = Parent.Pos
-            Dim Dest As Vector2 = Point
-            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Dest, Geoms)
+            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Point, Geoms)
             ' A point counts as reachable only if the lines from both Parent.Pos and the feet are
             ' clear, so an obstacle that blocks just one of those lines rejects it.
-            Dim Visible As Boolean = Intersections.Count = 0 AndAlso GunManager.GetIntersections(Parent.FeetPos, Dest, Geoms).Count = 0
-            Return Visible
+            Return Intersections.Count = 0 AndAlso GunManager.GetIntersections(Parent.FeetPos, Point, Geoms).Count = 0
         End Function
 
         Public Function IsVisible(ByVal Origin As Vector2, ByVal Point As Vector2, ByVal Geoms As IEnumerable(Of Geom)) As Boolean
-            Dim Dest As Vector2 = Point
-            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Dest, Geoms)
+            Dim Intersections As List(Of Intersection) = GunManager.GetIntersections(Origin, Point, Geoms)
             Return Intersections.Count = 0
         End Function
 
@@ -485,7 +477,6 @@ Namespace Gaming.AI
                     Evasive = -Evasive
                 End If
 
-                Dim Pr As Vector2 = Vector2.Normalize((Parent.Pos - Bullet.Position))
                 Return Evasive * 2 + Vec
             End If
             Return Vec
