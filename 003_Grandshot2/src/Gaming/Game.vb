@@ -601,7 +601,7 @@ Partial Public Class Game
 
         OrigialCamZoom = Cam.Zoom
         ' Diag.dT is floored at 0.1, so the shown FPS tops out at 600.
-        FPS = 59.999996F / Math.Geo.Max(Diag.dT, 0.1)
+        FPS = Timing.InverseTimeUnit / Math.Geo.Max(Diag.dT, 0.1)
 
         ' dT is in 60 Hz frame units (1 = one frame) and already includes TimeScale and slow
         ' motion. It is clamped to [0, 2] so a long stall cannot make physics jump.
@@ -750,7 +750,7 @@ Partial Public Class Game
         CameraTargetPerson = P
 
         ' TimeDead is scaled by 60, the frames per unit used for FPS.
-        Cam.DeadTime = CameraTargetPerson.TimeDead * 59.999996F
+        Cam.DeadTime = CameraTargetPerson.TimeDead * Timing.InverseTimeUnit
         ' Leading by one step of velocity keeps the camera ahead of motion.
         Return P.Pos + P.Velocity
     End Function

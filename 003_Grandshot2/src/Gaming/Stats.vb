@@ -7,7 +7,7 @@ Namespace Gaming
 
         Public Const ShieldAddRate As Single = (1.0F / 180.0F)
         Public Const LiveAddRate As Single = (1.0F / 7200.0F)
-        Public Const LiveRegenerationWait As Single = 59.999996F
+        Public Const LiveRegenerationWait As Single = Timing.InverseTimeUnit
         Public Shared GlobalLiveDamageMul As Single = 0.3F
 
         Public Shield, Live As Single
